@@ -1257,4 +1257,11 @@ Public Class Form2
 
         Clipboard.SetText(FullText)
     End Sub
+    ''' <summary>
+    ''' Выгружает содержимое списка в файл OpenOffice/LibreOffice Calc (.ods)
+    ''' </summary>
+    Public Sub SaveFreeOffice(ByVal FileName As String)
+        FreeOffice.SaveListViewToOds(LV, FileName)
+    End Sub
+
 End Class

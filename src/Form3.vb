@@ -2110,4 +2110,11 @@ Public Class Form3
         End If
     End Sub
 
+    ''' <summary>
+    ''' Выгружает содержимое списка в файл OpenOffice/LibreOffice Calc (.ods)
+    ''' </summary>
+    Public Sub SaveFreeOffice(ByVal FileName As String)
+        FreeOffice.SaveListViewToOds(LV, FileName)
+    End Sub
+
 End Class

@@ -698,4 +698,11 @@ Public Class Form4
         LV.ListViewItemSorter = New ListViewItemComparer(e.Column, LV.Sorting)
     End Sub
 
+    ''' <summary>
+    ''' Выгружает содержимое списка в файл OpenOffice/LibreOffice Calc (.ods)
+    ''' </summary>
+    Public Sub SaveFreeOffice(ByVal FileName As String)
+        FreeOffice.SaveListViewToOds(LV, FileName)
+    End Sub
+
 End Class

@@ -942,4 +942,11 @@ Public Class Form6
             MessageBox.Show("В закрытии окна отказано, происходит загрузка новых накладных")
         End If
     End Sub
+    ''' <summary>
+    ''' Выгружает содержимое списка в файл OpenOffice/LibreOffice Calc (.ods)
+    ''' </summary>
+    Public Sub SaveFreeOffice(ByVal FileName As String)
+        FreeOffice.SaveListViewToOds(ListView1, FileName)
+    End Sub
+
 End Class

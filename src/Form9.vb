@@ -18,7 +18,7 @@ Public Class Form9
             Me.Text = "Накладная " & GetWayBill_Name(LoadedTTNForAdvancedView) & " от " & GetWayBill_Provider(LoadedTTNForAdvancedView) & " (" & Date.Parse(GetWayBill_Date(LoadedTTNForAdvancedView)).ToLongDateString & ") на сумму " & GetWayBill_Summ(LoadedTTNForAdvancedView) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol.ToString()
 
             'Проверяем, если ТТН свёрнута
-            Dim TransitFile As String = Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-TransitInfo.xml"
+            Dim TransitFile As String = Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-TransitInfo.xml"
             If FileIO.FileSystem.FileExists(TransitFile) Then
                 Dim ActDocTransit As New Xml.XmlDocument
                 Try
@@ -37,11 +37,11 @@ Public Class Form9
             End If
 
             'Устанавливаем имя файла, где хранится ожидающий GUID
-            WaitAnswerWayBillAct_GUID_txt = TTN_FolderRSA & "WaitAnswer_" & FileIO.FileSystem.GetName(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4)) & ".txt"
+            WaitAnswerWayBillAct_GUID_txt = TTN_FolderRSA & "WaitAnswer_" & FileIO.FileSystem.GetName(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4)) & ".txt"
             'Устаналиваем файл операции по накладной
-            WaitAnswer_Operation_file = TTN_FolderRSA & "WaitAnswer_" & FileIO.FileSystem.GetName(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4)) & "_Operation.txt"
+            WaitAnswer_Operation_file = TTN_FolderRSA & "WaitAnswer_" & FileIO.FileSystem.GetName(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4)) & "_Operation.txt"
             'Устанавливаем имя файла, где хранится признак ожидания распроведения от поставщика
-            WaitAnswer_Repeal_file = TTN_FolderRSA & "WaitAnswer_" & FileIO.FileSystem.GetName(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4)) & "_Repeal.txt"
+            WaitAnswer_Repeal_file = TTN_FolderRSA & "WaitAnswer_" & FileIO.FileSystem.GetName(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4)) & "_Repeal.txt"
 
             LoadWayBill()
 
@@ -353,10 +353,10 @@ Public Class Form9
                     Dim Result_WayBillAct As String = ""
                     Dim WayBillVersion As String = GetWayBill_Version(LoadedTTNForAdvancedView)
 
-                    If WayBillVersion = "WayBill" Then Result_WayBillAct = WayBillAct(LocalHost, GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), True)
-                    If WayBillVersion = "WayBill_v2" Then Result_WayBillAct = WayBillAct_v2(LocalHost, GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), True)
-                    If WayBillVersion = "WayBill_v3" Then Result_WayBillAct = WayBillAct_v3(LocalHost, GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), True)
-                    If WayBillVersion = "WayBill_v4" Then Result_WayBillAct = WayBillAct_v4(LocalHost, GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), True)
+                    If WayBillVersion = "WayBill" Then Result_WayBillAct = WayBillAct(LocalHost, GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), True)
+                    If WayBillVersion = "WayBill_v2" Then Result_WayBillAct = WayBillAct_v2(LocalHost, GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), True)
+                    If WayBillVersion = "WayBill_v3" Then Result_WayBillAct = WayBillAct_v3(LocalHost, GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), True)
+                    If WayBillVersion = "WayBill_v4" Then Result_WayBillAct = WayBillAct_v4(LocalHost, GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), True)
 
                     If Result_WayBillAct = "" Or Mid(Result_WayBillAct, 1, 5) = "error" Then
                         MsgBox(Result_WayBillAct)
@@ -389,7 +389,7 @@ Public Class Form9
     Private Sub WriteTransitInfo(state As String)
 
         Dim ActDoc As New Xml.XmlDocument
-        Dim TransitFile As String = Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-TransitInfo.xml"
+        Dim TransitFile As String = Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-TransitInfo.xml"
         If FileIO.FileSystem.FileExists(TransitFile) Then
             ActDoc.Load(TransitFile)
             For Each elem As Xml.XmlElement In ActDoc.GetElementsByTagName("WayBillTransit")
@@ -526,7 +526,7 @@ Public Class Form9
                                     TmrAnswer.Enabled = False
                                     SetStateOperationsButtons(True)
                                     ButtonNoWait.Enabled = False
-                                    Dim TTN_Transit As String = Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-TransitInfo.xml"
+                                    Dim TTN_Transit As String = Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-TransitInfo.xml"
                                     If FileIO.FileSystem.FileExists(TTN_Transit) Then FileIO.FileSystem.DeleteFile(TTN_Transit)
                                     If FileIO.FileSystem.FileExists(WaitAnswer_Repeal_file) Then FileIO.FileSystem.DeleteFile(WaitAnswer_Repeal_file)
                                     'удаляем WaitAnswer
@@ -607,10 +607,10 @@ Public Class Form9
                     Dim Result_WayBillAct As String = ""
                     Dim WayBillVersion As String = GetWayBill_Version(LoadedTTNForAdvancedView)
 
-                    If WayBillVersion = "WayBill" Then Result_WayBillAct = WayBillAct(LocalHost, GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), False)
-                    If WayBillVersion = "WayBill_v2" Then Result_WayBillAct = WayBillAct_v2(LocalHost, GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), False)
-                    If WayBillVersion = "WayBill_v3" Then Result_WayBillAct = WayBillAct_v3(LocalHost, GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), False)
-                    If WayBillVersion = "WayBill_v4" Then Result_WayBillAct = WayBillAct_v4(LocalHost, GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), False)
+                    If WayBillVersion = "WayBill" Then Result_WayBillAct = WayBillAct(LocalHost, GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), False)
+                    If WayBillVersion = "WayBill_v2" Then Result_WayBillAct = WayBillAct_v2(LocalHost, GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), False)
+                    If WayBillVersion = "WayBill_v3" Then Result_WayBillAct = WayBillAct_v3(LocalHost, GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), False)
+                    If WayBillVersion = "WayBill_v4" Then Result_WayBillAct = WayBillAct_v4(LocalHost, GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"), False)
 
                     If Result_WayBillAct = "" Or Mid(Result_WayBillAct, 1, 5) = "error" Then
                         MsgBox("Отправка акта не удалась: " & Result_WayBillAct)
@@ -650,7 +650,7 @@ Public Class Form9
                 If result = MsgBoxResult.Yes Then
                     SetStatus("Обработка запроса...")
                     Dim Result_WayBillAct As String = ""
-                    Dim WayBillRegId As String = GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId")
+                    Dim WayBillRegId As String = GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId")
 
                     Result_WayBillAct = RequestRepealWB(LocalHost, WayBillRegId)
 
@@ -823,7 +823,7 @@ Public Class Form9
             SetStateOperationsButtons(True)
             NoWaitAnswer()
             SetStatus()
-            Dim TTN_Transit As String = Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-TransitInfo.xml"
+            Dim TTN_Transit As String = Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-TransitInfo.xml"
             If FileIO.FileSystem.FileExists(TTN_Transit) Then FileIO.FileSystem.DeleteFile(TTN_Transit)
 
             If FileIO.FileSystem.FileExists(WaitAnswer_Repeal_file) Then FileIO.FileSystem.DeleteFile(WaitAnswer_Repeal_file)
@@ -846,6 +846,13 @@ Public Class Form9
         Button1.Enabled = OnOrOff
         Button2.Enabled = OnOrOff
         Button3.Enabled = OnOrOff
+    End Sub
+
+    ''' <summary>
+    ''' Выгружает содержимое списка в файл OpenOffice/LibreOffice Calc (.ods)
+    ''' </summary>
+    Public Sub SaveFreeOffice(ByVal FileName As String)
+        FreeOffice.SaveListViewToOds(LV, FileName)
     End Sub
 
 End Class

@@ -44,11 +44,11 @@ Public Class FormDivisive
 
 			' This path is relative to the working directory, with one folder per RSA.
 			TTN_FolderRSA = "db\Archived TTN\" & RSA & "\"
-			' Left(..., Length - 4) drops a four-character extension and GetName keeps only the
+			' Microsoft.VisualBasic.Left(..., Length - 4) drops a four-character extension and GetName keeps only the
 			' file name. For "...\TTN_15.xml" the wait file is TTN_FolderRSA &
 			' "WaitAnswer_TTN_15.txt".
-			WaitAnswerWayBillAct_GUID_txt = TTN_FolderRSA & "WaitAnswer_" & FileIO.FileSystem.GetName(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4)) & ".txt"
-			WaitAnswer_Operation_file = TTN_FolderRSA & "WaitAnswer_" & FileIO.FileSystem.GetName(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4)) & "_Operation.txt"
+			WaitAnswerWayBillAct_GUID_txt = TTN_FolderRSA & "WaitAnswer_" & FileIO.FileSystem.GetName(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4)) & ".txt"
+			WaitAnswer_Operation_file = TTN_FolderRSA & "WaitAnswer_" & FileIO.FileSystem.GetName(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4)) & "_Operation.txt"
 
 			LoadWayBill()
 
@@ -547,15 +547,15 @@ Public Class FormDivisive
 				If docType = "WayBill_v2" Then
 					' The registration id is read from the "-FormBRegInfo.xml" file next to the
 					' waybill. The v2 builder takes an empty id as is; v3 and v4 throw on it.
-					WayBillAct_GUID = WayBillAct_Divisive_v2(LocalHost, GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"))
+					WayBillAct_GUID = WayBillAct_Divisive_v2(LocalHost, GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"))
 				End If
 
 				If docType = "WayBill_v3" Then
-					WayBillAct_GUID = WayBillAct_Divisive_v3(LocalHost, GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"))
+					WayBillAct_GUID = WayBillAct_Divisive_v3(LocalHost, GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"))
 				End If
 
 				If docType = "WayBill_v4" Then
-					WayBillAct_GUID = WayBillAct_Divisive_v4(LocalHost, GetAtrib_Single(Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"))
+					WayBillAct_GUID = WayBillAct_Divisive_v4(LocalHost, GetAtrib_Single(Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml", "wbr:WBRegId"))
 				End If
 
 				' The builders return text starting with "error" on any failure, so both that and
@@ -712,7 +712,7 @@ Public Class FormDivisive
 										' one InformF2RegId holding the last child's text. With no
 										' file or no match the position has none.
 										NewIdentity = xmlTemplate.CreateNode(XmlNodeType.Element, NewPosition.Prefix, "InformF2RegId", NewPosition.NamespaceURI)
-										Dim path = Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml"
+										Dim path = Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml"
 										If FileIO.FileSystem.FileExists(path) Then
 											Dim xmlBRegInfo As New XmlDocument
 											xmlBRegInfo.Load(path)
@@ -828,7 +828,7 @@ Public Class FormDivisive
 						xe.FirstChild.Value = TTN_ID
 					Else
 						Throw New ArgumentNullException("TTN_ID", "Идентификатор накладной не может быть пустым." & vbNewLine &
-													"Возможно отсутствует файл """ & Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml""" & vbNewLine &
+													"Возможно отсутствует файл """ & Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml""" & vbNewLine &
 													"Удалите накладную через WayBillManager и загрузите её повторно")
 					End If
 				End If
@@ -890,7 +890,7 @@ Public Class FormDivisive
 										' FormBRegInfo entry j is used for list row i only when j
 										' = i.
 										NewIdentity = xmlTemplate.CreateNode(XmlNodeType.Element, NewPosition.Prefix, "InformF2RegId", NewPosition.NamespaceURI)
-										Dim path = Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml"
+										Dim path = Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml"
 										If FileIO.FileSystem.FileExists(path) Then
 											Dim xmlBRegInfo As New XmlDocument
 											xmlBRegInfo.Load(path)
@@ -1007,7 +1007,7 @@ Public Class FormDivisive
 						xe.FirstChild.Value = TTN_ID
 					Else
 						Throw New ArgumentNullException("TTN_ID", "Идентификатор накладной не может быть пустым." & vbNewLine &
-													"Возможно отсутствует файл """ & Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml""" & vbNewLine &
+													"Возможно отсутствует файл """ & Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml""" & vbNewLine &
 													"Удалите накладную через WayBillManager и загрузите её повторно")
 					End If
 				End If
@@ -1074,7 +1074,7 @@ Public Class FormDivisive
 										' FormBRegInfo entry j is used for list row i only when j
 										' = i.
 										NewIdentity = xmlTemplate.CreateNode(XmlNodeType.Element, NewPosition.Prefix, "InformF2RegId", NewPosition.NamespaceURI)
-										Dim path = Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml"
+										Dim path = Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml"
 										If FileIO.FileSystem.FileExists(path) Then
 											Dim xmlBRegInfo As New XmlDocument
 											xmlBRegInfo.Load(path)
@@ -1266,7 +1266,7 @@ Public Class FormDivisive
 			'Удаляем файл TransitInfo, т.к он более не нужен
 			WaitAnswer_GUID = ""
 			' The TransitInfo file sits next to the waybill and uses the same base name.
-			Dim WaitAnswerWayBillAct_TransitInfo_txt As String = Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-TransitInfo.xml"
+			Dim WaitAnswerWayBillAct_TransitInfo_txt As String = Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-TransitInfo.xml"
 			If FileIO.FileSystem.FileExists(WaitAnswerWayBillAct_TransitInfo_txt) Then
 				FileIO.FileSystem.DeleteFile(WaitAnswerWayBillAct_TransitInfo_txt)
 			End If

@@ -186,4 +186,11 @@ Public Class FormMarks
             FormMarksInfo.ShowDialog()
         End If
     End Sub
+    ''' <summary>
+    ''' Выгружает содержимое списка в файл OpenOffice/LibreOffice Calc (.ods)
+    ''' </summary>
+    Public Sub SaveFreeOffice(ByVal FileName As String)
+        FreeOffice.SaveListViewToOds(LV, FileName)
+    End Sub
+
 End Class

@@ -1609,4 +1609,11 @@ Partial Public Class FormRegister3
             MessageBox.Show("Выполняется автозапрос марок. Операция выхода отменена")
         End If
     End Sub
+    ''' <summary>
+    ''' Выгружает содержимое списка в файл OpenOffice/LibreOffice Calc (.ods)
+    ''' </summary>
+    Public Sub SaveFreeOffice(ByVal FileName As String)
+        FreeOffice.SaveListViewToOds(LV, FileName)
+    End Sub
+
 End Class
