@@ -1,0 +1,62 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' A fresh UTM stand-in on a free loopback port, with the program's globals pointed at it and
+''' Init run as frmMenu runs it. The working folder is the test folder, which holds templates\.
+''' </summary>
+Public Class TestUtm
+    Implements IDisposable
+
+    Public ReadOnly Server As UtmStandIn.UtmServer
+
+    Public Sub New()
+        Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
+        Directory.CreateDirectory("request_files")
+        Directory.CreateDirectory("db")
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Server = New UtmStandIn.UtmServer(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "seed.xml"), port)
+        Server.Start()
+        Module1.LocalHost = "http://localhost:" & port
+        Module1.OfflineMode = False
+        Module1.RSA = ""
+        Module1.Init()
+        If Directory.Exists(Module1.GlobalRSAFolder) Then Directory.Delete(Module1.GlobalRSAFolder, True)
+        Directory.CreateDirectory(Module1.GlobalRSAFolder)
+    End Sub
+
+    Public ReadOnly Property Egais As UtmStandIn.Egais
+        Get
+            Return Server.Egais
+        End Get
+    End Property
+
+    ''' <summary>The documents in /opt/out under a reply id.</summary>
+    Public Function Replies(replyId As String) As List(Of XmlDocument)
+        Return Egais.Out.Where(Function(d) d.ReplyId = replyId).Select(Function(d)
+                                                                          Dim x As New XmlDocument
+                                                                          x.LoadXml(d.Xml)
+                                                                          Return x
+                                                                      End Function).ToList()
+    End Function
+
+    Public Shared Function Text(doc As XmlDocument, tag As String) As String
+        Dim n = doc.GetElementsByTagName(tag)
+        Return If(n.Count = 0, "", n(0).InnerText)
+    End Function
+
+    ''' <summary>Runs a form's private handler, as its timer or button would.</summary>
+    Public Shared Sub Fire(target As Object, handler As String)
+        target.GetType().GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, {Nothing, EventArgs.Empty})
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Server.Stop()
+    End Sub
+End Class
