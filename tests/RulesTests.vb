@@ -23,7 +23,7 @@ Public Class RulesTests
 
     <Fact>
     Public Sub AListSortsByAColumnBothWays()
-        Dim lv As New ListView()
+        Dim lv As New ListView() With {.View = View.Details}
         For Each row In {({"1", "б"}), ({"2", "в"}), ({"3", "а"})}
             lv.Items.Add(New ListViewItem(row))
         Next

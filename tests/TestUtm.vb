@@ -56,6 +56,19 @@ Public Class TestUtm
         target.GetType().GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, {Nothing, EventArgs.Empty})
     End Sub
 
+    ''' <summary>Runs a form's private method that takes no arguments.</summary>
+    Public Shared Sub [Call](target As Object, method As String)
+        target.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, Nothing)
+    End Sub
+
+    ''' <summary>Saves the single reply to a request where the program's timer would save it.</summary>
+    Public Function SaveReply(replyId As String, file As String) As XmlDocument
+        Dim doc = Replies(replyId).Single()
+        Directory.CreateDirectory(Path.GetDirectoryName(Module1.PathCon(file)))
+        doc.Save(Module1.PathCon(file))
+        Return doc
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Server.Stop()
     End Sub

@@ -134,7 +134,7 @@ Public Class UtmServer
             If headEnd > 0 AndAlso part.Substring(0, headEnd).Contains("name=""xml_file""") Then
                 Dim content As String = part.Substring(headEnd + 4)
                 If content.EndsWith(vbCrLf) Then content = content.Substring(0, content.Length - 2)
-                Return content
+                Return content.TrimStart(ChrW(&HFEFF))
             End If
         Next
         Return ""

@@ -1,0 +1,96 @@
+''' <summary>
+''' Registers 1, 2 and 3 through the program's own forms against the UTM stand-in.
+''' </summary>
+Public Class RegisterTests
+    Private Shared Function Row(lv As ListView, column As Integer, text As String) As ListViewItem
+        Return lv.Items.Cast(Of ListViewItem).First(Function(i) i.SubItems(column).Text = text)
+    End Function
+
+    Private Shared Function LoadRegister1(utm As TestUtm) As Form2
+        utm.SaveReply(Module1.Ostatki(Module1.LocalHost), "db\" & Module1.RSA & "-ost.xml")
+        Dim f As New Form2()
+        TestUtm.Call(f, "LoadOst")
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub Register1StockIsRequestedListedAndKept()
+        Using utm As New TestUtm()
+            Dim f = LoadRegister1(utm)
+            Assert.Equal(4, f.LV.Items.Count)
+            Assert.Equal("20", Row(f.LV, 7, "FB-000000011111111").SubItems(4).Text)
+            Assert.Equal("ЗАО Винзавод", Row(f.LV, 7, "FB-000000022222222").SubItems(9).Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CheckedLotsMoveToTheShopFloorAndMarkedLotsAreRefused()
+        Using utm As New TestUtm()
+            Dim f = LoadRegister1(utm)
+            Dim lot = Row(f.LV, 7, "FB-000000011111111")
+            lot.SubItems(4).Text = "5"
+            lot.Checked = True
+            Dim reply = f.To2(Module1.LocalHost)
+            Assert.Equal("Accepted", TestUtm.Text(utm.Replies(reply).Single(), "tc:Conclusion"))
+            Assert.Equal(11D, utm.Egais.Register2("0000000000011111111"))
+            Assert.Equal(15D, utm.Egais.Register1.First(Function(r) r.FormB = "FB-000000011111111").Quantity)
+
+            lot.Checked = False
+            Row(f.LV, 7, "FB-000000022222222").Checked = True
+            reply = f.To2(Module1.LocalHost)
+            Dim ticket = utm.Replies(reply).Single()
+            Assert.Equal("Rejected", TestUtm.Text(ticket, "tc:Conclusion"))
+            Assert.Equal({"FB-000000022222222"}, f.getArrayForbiddenToTransferFormB(TestUtm.Text(ticket, "tc:Comments")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Register2IsListedAndWrittenOffFromTheShopFloor()
+        Using utm As New TestUtm()
+            utm.SaveReply(Module1.Ostatki_reg2(Module1.LocalHost), "db\" & Module1.RSA & "-ost_reg2.xml")
+            Dim f3 As New Form3()
+            TestUtm.Call(f3, "LoadOst")
+            Assert.Equal(2, f3.LV.Items.Count)
+            Row(f3.LV, 5, "0000000000044444444").Checked = True
+            TestUtm.Fire(f3, "Button1_Click")
+            Dim writeOff = ЕГАИС.My.MyProject.Forms.Form3_1
+            Assert.Equal(1, writeOff.LV.Items.Count)
+            writeOff.LV.Items(0).SubItems(4).Text = "4"
+            writeOff.LV.Items(0).Checked = True
+            Dim reply = writeOff.ActWriteOfShop(Module1.LocalHost)
+            Assert.Equal("Accepted", TestUtm.Text(utm.Replies(reply).Single(), "tc:Conclusion"))
+            Assert.Equal(6D, utm.Egais.Register2("0000000000044444444"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheMarksOfAFormBAreRequestedShownAndWrittenOff()
+        Using utm As New TestUtm()
+            Dim reply = Module1.QueryRestBCode(Module1.LocalHost, "FB-000000022222222")
+            Dim marks = utm.SaveReply(reply, "db\Archived FormB\" & Module1.RSA & "\FB-000000022222222.xml")
+            Assert.Equal(3, marks.GetElementsByTagName("ce:amc").Count)
+
+            Module1.FormBForAdvancedView = "FB-000000022222222"
+            Dim shown = ЕГАИС.My.MyProject.Forms.FormMarks
+            TestUtm.Fire(shown, "FormMarks_Load")
+            Assert.Equal(3, shown.LV.Items.Count)
+
+            Dim writeOff = ЕГАИС.My.MyProject.Forms.FormWriteOff
+            TestUtm.Fire(writeOff, "FormWriteOff_Load")
+            writeOff.LV.Items(0).Checked = True
+            reply = writeOff.ActWriteOff(Module1.LocalHost)
+            Assert.Equal("Accepted", TestUtm.Text(utm.Replies(reply).Single(), "tc:Conclusion"))
+            Dim lot = utm.Egais.Register1.First(Function(r) r.FormB = "FB-000000022222222")
+            Assert.Equal(2D, lot.Quantity)
+            Assert.DoesNotContain(shown.LV.Items(0).SubItems(1).Text, lot.Marks)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnUnknownFormBIsRefused()
+        Using utm As New TestUtm()
+            Dim reply = Module1.QueryRestBCode(Module1.LocalHost, "FB-999")
+            Assert.Equal("Rejected", TestUtm.Text(utm.Replies(reply).Single(), "tc:Conclusion"))
+        End Using
+    End Sub
+End Class
