@@ -24,6 +24,7 @@ Public Class RulesTests
     <Fact>
     Public Sub AListSortsByAColumnBothWays()
         Dim lv As New ListView() With {.View = View.Details}
+        Dim handle = lv.Handle
         For Each row In {({"1", "б"}), ({"2", "в"}), ({"3", "а"})}
             lv.Items.Add(New ListViewItem(row))
         Next
