@@ -384,7 +384,7 @@ Public Class Form12
                         If kol = ListView1.Items.Count Then
                             SetStatus("Все накладные загружены")
                             FileIO.FileSystem.DeleteFile(GlobalRSAFolder & "\lastrequesttime.txt")
-                            FileIO.FileSystem.DeleteFile(GlobalRSAFolder & "\QNATTN.xml")
+                            FileIO.FileSystem.DeleteFile(GlobalRSAFolder & "\QueryNATTN.xml")
                             FileIO.FileSystem.DeleteFile(WaitresendDoc_file)
                             Timer1.Enabled = False
                         End If

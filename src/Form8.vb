@@ -164,7 +164,7 @@ Public Class Form8
                             If tmpNode.Name = "pref:Producer" Then
                                 ' Children are cast to XmlElement. Any other node kind here, such
                                 ' as a comment, ends the whole load in the catch.
-                                For Each xml_el_1 As XmlElement In tmpNode
+                                For Each xml_el_1 As XmlElement In ClientFields(tmpNode)
                                     If xml_el_1.Name = "oref:ClientRegId" Then ClientRegId = xml_el_1.InnerText
                                     If xml_el_1.Name = "oref:INN" Then INN = xml_el_1.InnerText
                                     If xml_el_1.Name = "oref:ShortName" Then ShortName = xml_el_1.InnerText
@@ -178,7 +178,7 @@ Public Class Form8
                             End If
 
                             If tmpNode.Name = "pref:Importer" Then
-                                For Each xml_el_1 As XmlElement In tmpNode
+                                For Each xml_el_1 As XmlElement In ClientFields(tmpNode)
                                     If xml_el_1.Name = "oref:ClientRegId" Then ClientRegId_Imp = xml_el_1.InnerText
                                     If xml_el_1.Name = "oref:INN" Then INN_Imp = xml_el_1.InnerText
                                     If xml_el_1.Name = "oref:ShortName" Then ShortName_Imp = xml_el_1.InnerText
@@ -422,7 +422,7 @@ Public Class Form8
                                         If tmpNode.Name = "pref:ProductVCode" Then ProductVCode = tmpNode.InnerText
 
                                         If tmpNode.Name = "pref:Producer" Then
-                                            For Each xml_el_1 As XmlElement In tmpNode
+                                            For Each xml_el_1 As XmlElement In ClientFields(tmpNode)
                                                 If xml_el_1.Name = "oref:ClientRegId" Then ClientRegId = xml_el_1.InnerText
                                                 If xml_el_1.Name = "oref:INN" Then INN = xml_el_1.InnerText
                                                 If xml_el_1.Name = "oref:ShortName" Then ShortName = xml_el_1.InnerText
@@ -436,7 +436,7 @@ Public Class Form8
                                         End If
 
                                         If tmpNode.Name = "pref:Importer" Then
-                                            For Each xml_el_1 As XmlElement In tmpNode
+                                            For Each xml_el_1 As XmlElement In ClientFields(tmpNode)
                                                 If xml_el_1.Name = "oref:ClientRegId" Then ClientRegId_Imp = xml_el_1.InnerText
                                                 If xml_el_1.Name = "oref:INN" Then INN_Imp = xml_el_1.InnerText
                                                 If xml_el_1.Name = "oref:ShortName" Then ShortName_Imp = xml_el_1.InnerText
@@ -595,5 +595,14 @@ Public Class Form8
 
         LV.ListViewItemSorter = New ListViewItemComparer(e.Column, LV.Sorting)
     End Sub
+
+    ''' <summary>
+    ''' Реквизиты производителя или импортёра: в ReplyAP_v2 они вложены в oref:UL (FL, FO, TS), в ReplyAP лежат прямо в элементе.
+    ''' </summary>
+    Private Function ClientFields(ByVal Client As XmlNode) As XmlNodeList
+        Dim Wrapper As XmlNode = Client.FirstChild
+        If Wrapper IsNot Nothing AndAlso {"oref:UL", "oref:FL", "oref:FO", "oref:TS"}.Contains(Wrapper.Name) Then Return Wrapper.ChildNodes
+        Return Client.ChildNodes
+    End Function
 
 End Class

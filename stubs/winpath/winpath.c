@@ -3,11 +3,14 @@
  * test host). The program builds paths such as "db\RSA\" & RSA & "\INN.txt"; Mono's MONO_IOMAP maps
  * them when a file is opened, but not when it is tested (File.Exists, Directory.Exists), listed or
  * created (Directory.CreateDirectory makes a folder whose name holds the backslashes). These wrappers
- * turn every backslash of a path into a slash before the C library sees it.
+ * turn every backslash of a path into a slash before the C library sees it, and a test for a path
+ * that is not found is retried ignoring letter case, as on Windows.
  */
 #define _GNU_SOURCE
 #include <dlfcn.h>
 #include <dirent.h>
+#include <errno.h>
+#include <strings.h>
 #include <fcntl.h>
 #include <stdarg.h>
 #include <stdio.h>
@@ -27,6 +30,53 @@ static const char *fix(const char *path, char *buf)
     return buf;
 }
 
+/* The path with each missing component replaced by a folder entry that differs only in letter case;
+   NULL when there is none. */
+static const char *nocase(const char *path, char *out)
+{
+    static __typeof__(opendir) *od;
+    static __typeof__(readdir) *rd;
+    static __typeof__(closedir) *cd;
+    static __typeof__(access) *ac;
+    char comp[4096];
+    const char *p = path;
+    size_t n = 0;
+    if (!od) { od = dlsym(RTLD_NEXT, "opendir"); rd = dlsym(RTLD_NEXT, "readdir"); cd = dlsym(RTLD_NEXT, "closedir"); ac = dlsym(RTLD_NEXT, "access"); }
+    if (!path || strlen(path) >= 4000) return NULL;
+    out[0] = 0;
+    if (*p == '/') { strcpy(out, "/"); n = 1; p++; }
+    while (*p) {
+        size_t len = strcspn(p, "/");
+        memcpy(comp, p, len);
+        comp[len] = 0;
+        p += len;
+        if (*p == '/') p++;
+        if (len == 0) continue;
+        strcpy(out + n, comp);
+        if (ac(out, F_OK) != 0) {
+            DIR *d;
+            struct dirent *e;
+            int found = 0;
+            out[n] = 0;
+            d = od(n ? out : ".");
+            if (!d) return NULL;
+            while ((e = rd(d)) != NULL)
+                if (strcasecmp(e->d_name, comp) == 0) { strcpy(out + n, e->d_name); found = 1; break; }
+            cd(d);
+            if (!found) return NULL;
+        }
+        n = strlen(out);
+        if (*p) { out[n++] = '/'; out[n] = 0; }
+    }
+    return out;
+}
+
+/* Calls the real function on the fixed path; when it is not found, once more ignoring letter case. */
+#define NOCASE(call_on)                                                     \
+    { int r = call_on(f); char c[4096];                                     \
+      if (r != 0 && errno == ENOENT && nocase(f, c)) r = call_on(c);        \
+      return r; }
+
 #define REAL(name) static __typeof__(name) *real; if (!real) real = dlsym(RTLD_NEXT, #name)
 
 #define WRAP1(ret, name, T2, a2)                                            \
@@ -36,11 +86,31 @@ static const char *fix(const char *path, char *buf)
 #define WRAPAT2(ret, name, T3, a3, T4, a4)                                  \
     ret name(int d, const char *p, T3 a3, T4 a4) { char b[4096]; REAL(name); return real(d, fix(p, b), a3, a4); }
 
-WRAP1(int, stat, struct stat *, s)
-WRAP1(int, stat64, struct stat64 *, s)
-WRAP1(int, lstat, struct stat *, s)
-WRAP1(int, lstat64, struct stat64 *, s)
-WRAP1(int, access, int, m)
+int stat(const char *p, struct stat *s) { char b[4096]; const char *f = fix(p, b); REAL(stat);
+#define CALL(x) real(x, s)
+    NOCASE(CALL)
+#undef CALL
+}
+int stat64(const char *p, struct stat64 *s) { char b[4096]; const char *f = fix(p, b); REAL(stat64);
+#define CALL(x) real(x, s)
+    NOCASE(CALL)
+#undef CALL
+}
+int lstat(const char *p, struct stat *s) { char b[4096]; const char *f = fix(p, b); REAL(lstat);
+#define CALL(x) real(x, s)
+    NOCASE(CALL)
+#undef CALL
+}
+int lstat64(const char *p, struct stat64 *s) { char b[4096]; const char *f = fix(p, b); REAL(lstat64);
+#define CALL(x) real(x, s)
+    NOCASE(CALL)
+#undef CALL
+}
+int access(const char *p, int m) { char b[4096]; const char *f = fix(p, b); REAL(access);
+#define CALL(x) real(x, m)
+    NOCASE(CALL)
+#undef CALL
+}
 WRAP1(int, chmod, mode_t, m)
 WRAP1(int, truncate, off_t, l)
 WRAP1(FILE *, fopen, const char *, m)
@@ -102,7 +172,9 @@ int link(const char *o, const char *n)
         char b[4096]; mode_t m = 0; va_list ap;                             \
         REAL(name);                                                         \
         va_start(ap, f); if (f & (O_CREAT | O_TMPFILE)) m = va_arg(ap, mode_t); va_end(ap); \
-        return real(fix(p, b), f, m);                                       \
+        { const char *x = fix(p, b); char c[4096]; int r = real(x, f, m);   \
+          if (r < 0 && errno == ENOENT && nocase(x, c)) r = real(c, f, m);  \
+          return r; }                                                       \
     }
 WRAPOPEN(open)
 WRAPOPEN(open64)
@@ -113,7 +185,9 @@ WRAPOPEN(open64)
         char b[4096]; mode_t m = 0; va_list ap;                             \
         REAL(name);                                                         \
         va_start(ap, f); if (f & (O_CREAT | O_TMPFILE)) m = va_arg(ap, mode_t); va_end(ap); \
-        return real(d, fix(p, b), f, m);                                    \
+        { const char *x = fix(p, b); char c[4096]; int r = real(d, x, f, m); \
+          if (r < 0 && errno == ENOENT && (d == AT_FDCWD || *x == '/') && nocase(x, c)) r = real(d, c, f, m); \
+          return r; }                                                       \
     }
 WRAPOPENAT(openat)
 WRAPOPENAT(openat64)
