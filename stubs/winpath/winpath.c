@@ -30,8 +30,8 @@ static const char *fix(const char *path, char *buf)
     return buf;
 }
 
-/* The path with each missing component replaced by a folder entry that differs only in letter case;
-   NULL when there is none. */
+/* The path with each missing component replaced by a folder entry that differs only in letter case
+   (a missing last component stays, for a file about to be made); NULL when a folder has none. */
 static const char *nocase(const char *path, char *out)
 {
     static __typeof__(opendir) *od;
@@ -63,7 +63,8 @@ static const char *nocase(const char *path, char *out)
             while ((e = rd(d)) != NULL)
                 if (strcasecmp(e->d_name, comp) == 0) { strcpy(out + n, e->d_name); found = 1; break; }
             cd(d);
-            if (!found) return NULL;
+            if (!found && *p) return NULL;
+            if (!found) strcpy(out + n, comp);
         }
         n = strlen(out);
         if (*p) { out[n++] = '/'; out[n] = 0; }
