@@ -16,6 +16,7 @@ Public Class TestUtm
     Public Sub New()
         Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
         Directory.CreateDirectory("request_files")
+        If Directory.Exists("db") Then Directory.Delete("db", True)
         Directory.CreateDirectory("db")
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()
@@ -56,10 +57,10 @@ Public Class TestUtm
         target.GetType().GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, {Nothing, EventArgs.Empty})
     End Sub
 
-    ''' <summary>Runs a form's private method that takes no arguments.</summary>
-    Public Shared Sub [Call](target As Object, method As String)
-        target.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, Nothing)
-    End Sub
+    ''' <summary>Runs a form's private method.</summary>
+    Public Shared Function [Call](target As Object, method As String, ParamArray args As Object()) As Object
+        Return target.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, args)
+    End Function
 
     ''' <summary>Saves the single reply to a request where the program's timer would save it.</summary>
     Public Function SaveReply(replyId As String, file As String) As XmlDocument

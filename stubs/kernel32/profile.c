@@ -2,7 +2,7 @@
  * Stand-in for the two kernel32 profile (INI) calls that DllImports.vb declares, for Mono on Linux.
  * The program's config maps "kernel32" to this library (libkernel32ini.so) with a dllmap.
  * Windows semantics the program relies on: sections and keys match case-insensitively, the value
- * is copied into the caller's buffer cut to nSize-1 characters and its length returned, a missing
+ * is copied into the caller's buffer cut to nSize-1 characters and its length in characters returned, a missing
  * key gives the default, writing creates the section/key or replaces the value (a NULL value
  * deletes the key), and backslashes in the file path mean slashes here.
  */
@@ -68,6 +68,16 @@ static char *key_of(char *line, char **value)
     return trim(line);
 }
 
+/* Mono hands the buffer back decoded as UTF-8, so the length the caller cuts it to is counted in
+   characters, as the ANSI call counts them on Windows. */
+static int chars(const char *s, int bytes)
+{
+    int i, n = 0;
+    for (i = 0; i < bytes; i++)
+        if (((unsigned char)s[i] & 0xC0) != 0x80) n++;
+    return n;
+}
+
 int GetPrivateProfileStringA(const char *app, const char *key, const char *def,
                              char *ret, int size, const char *file)
 {
@@ -96,12 +106,13 @@ int GetPrivateProfileStringA(const char *app, const char *key, const char *def,
         len -= 2;
     }
     n = size <= 0 ? 0 : (int)(len < (size_t)size - 1 ? len : (size_t)size - 1);
+    while (n > 0 && ((unsigned char)found[n] & 0xC0) == 0x80 && (size_t)n < len) n--;
     if (size > 0) {
         memcpy(ret, found, n);
         ret[n] = 0;
     }
     free(text);
-    return n;
+    return chars(ret, size > 0 ? n : 0);
 }
 
 int WritePrivateProfileStringA(const char *app, const char *key, const char *str, const char *file)
