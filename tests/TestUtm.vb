@@ -28,7 +28,8 @@ Public Class TestUtm
         Module1.OfflineMode = False
         Module1.RSA = ""
         Module1.Init()
-        If Directory.Exists(Module1.GlobalRSAFolder) Then Directory.Delete(Module1.GlobalRSAFolder, True)
+        ' The program runs from its own folder, where db\RSA\<RSA> and GlobalRSAFolder are one folder.
+        Module1.GlobalRSAFolder = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "db", "RSA", Module1.RSA)
         Directory.CreateDirectory(Module1.GlobalRSAFolder)
     End Sub
 

@@ -118,6 +118,8 @@ Public Class WayBillTests
             utm.Egais.WayBills(1).State = "Accepted"
             Dim reply = Module1.QueryNATTN(Module1.LocalHost)
             utm.SaveReply(reply, "db\RSA\" & Module1.RSA & "\QueryNATTN.xml")
+            Directory.CreateDirectory(Module1.PathCon(Folder & Module1.RSA))
+            Module_INI.WriteIni(Folder & Module1.RSA & "\TTN_List.ini", "TTNFileList", "ВЗ-100", "earlier.xml")
             Dim f12 As New Form12()
             TestUtm.Call(f12, "QNATTN_Load")
             Assert.Equal(1, f12.ListView1.Items.Count)
@@ -141,6 +143,26 @@ Public Class WayBillTests
             Dim ticket = utm.Replies(reply).Single()
             Assert.StartsWith("TTN-", TestUtm.Text(ticket, "tc:RegID"))
             Assert.Equal(6D, utm.Egais.Register1.Single(Function(r) r.FormB = "FB-000000030100001").Quantity)
+        End Using
+    End Sub
+    <Fact>
+    Public Sub TheResendCooldownEndsOnceTheAwaitedWaybillHasArrived()
+        Using utm As New TestUtm()
+            utm.Egais.WayBills(1).State = "Accepted"
+            utm.SaveReply(Module1.QueryNATTN(Module1.LocalHost), "db\RSA\" & Module1.RSA & "\QueryNATTN.xml")
+            Dim wait = Module1.PathCon("db\RSA\" & Module1.RSA & "\WaitResendDoc.txt")
+            File.WriteAllText(wait, "TTN-0000000301")
+            File.WriteAllText(Path.Combine(Module1.GlobalRSAFolder, "lastrequesttime.txt"), Date.Now.ToString())
+            Directory.CreateDirectory(Module1.PathCon(Folder & Module1.RSA))
+            Module_INI.WriteIni(Folder & Module1.RSA & "\TTN_List.ini", "TTNFileList", "ВЗ-100", "earlier.xml")
+            Dim f12 As New Form12()
+            TestUtm.Call(f12, "QNATTN_Load")
+            Assert.Equal("Ожидание...", f12.ListView1.Items(0).SubItems(4).Text)
+            LoadWayBills(utm)
+            TestUtm.Fire(f12, "Timer1_Tick")
+            Assert.Equal("Загружена", f12.ListView1.Items(0).SubItems(4).Text)
+            Assert.False(File.Exists(wait))
+            Assert.False(File.Exists(Path.Combine(Module1.GlobalRSAFolder, "QueryNATTN.xml")))
         End Using
     End Sub
 End Class
