@@ -93,4 +93,19 @@ Public Class RegisterTests
             Assert.Equal("Rejected", TestUtm.Text(utm.Replies(reply).Single(), "tc:Conclusion"))
         End Using
     End Sub
+    <Fact>
+    Public Sub AlcocodesAddedToTheChargeOnActGoOnTheShopFloor()
+        Using utm As New TestUtm()
+            utm.SaveReply(Module1.Ostatki_reg2(Module1.LocalHost), "db\" & Module1.RSA & "-ost_reg2.xml")
+            Dim add = ЕГАИС.My.MyProject.Forms.FormAddAlcocodeToLV
+            add.TextBox1.Text = "0000000000011111111"
+            TestUtm.Fire(add, "Button1_Click")
+            Dim chargeOn = ЕГАИС.My.MyProject.Forms.Form3_2
+            Assert.Equal("0000000000011111111", chargeOn.LV.Items.Cast(Of ListViewItem).Single().SubItems(5).Text)
+            chargeOn.LV.Items(0).SubItems(4).Text = "5"
+            Dim reply = chargeOn.ActWriteOnShop(Module1.LocalHost)
+            Assert.Equal("Accepted", TestUtm.Text(utm.Replies(reply).Single(), "tc:Conclusion"))
+            Assert.Equal(11D, utm.Egais.Register2("0000000000011111111"))
+        End Using
+    End Sub
 End Class
