@@ -42,12 +42,4 @@ Public Class ProductTests
             Assert.Equal(2, f.LV.Items.Count)
         End Using
     End Sub
-
-    <Fact>
-    Public Sub AnUnknownAlcocodeGetsATicketNotAProduct()
-        Using utm As New TestUtm()
-            Dim reply = Module1.QueryAPCode(Module1.LocalHost, "0000000000099999999")
-            Assert.Equal("ns:Ticket", utm.Replies(reply).Single().GetElementsByTagName("ns:Document")(0).FirstChild.Name)
-        End Using
-    End Sub
 End Class

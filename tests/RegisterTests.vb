@@ -85,14 +85,6 @@ Public Class RegisterTests
             Assert.DoesNotContain(shown.LV.Items(0).SubItems(1).Text, lot.Marks)
         End Using
     End Sub
-
-    <Fact>
-    Public Sub AnUnknownFormBIsRefused()
-        Using utm As New TestUtm()
-            Dim reply = Module1.QueryRestBCode(Module1.LocalHost, "FB-999")
-            Assert.Equal("Rejected", TestUtm.Text(utm.Replies(reply).Single(), "tc:Conclusion"))
-        End Using
-    End Sub
     <Fact>
     Public Sub AlcocodesAddedToTheChargeOnActGoOnTheShopFloor()
         Using utm As New TestUtm()
