@@ -285,6 +285,13 @@ Public Class Egais
     End Sub
 
     ''' <summary>
+    ''' Register 2's quantity of an alcocode, 0 when it has none.
+    ''' </summary>
+    Private Function ShopQuantity(code As String) As Decimal
+        Return If(Register2.ContainsKey(code), Register2(code), 0)
+    End Function
+
+    ''' <summary>
     ''' TransferToShop moves each position from register 1 (by its FormB) to register 2;
     ''' TransferFromShop moves it back.
     ''' </summary>
@@ -304,7 +311,7 @@ Public Class Egais
                 forbidden.Add(formB)
             ElseIf toShop AndAlso q > r.Quantity Then
                 errors.Add("Недостаточно остатка по справке " & formB & ": " & Qty(r.Quantity))
-            ElseIf Not toShop AndAlso (Not Register2.ContainsKey(code) OrElse q > Register2(code)) Then
+            ElseIf Not toShop AndAlso q > ShopQuantity(code) Then
                 errors.Add("Недостаточно остатка в торговом зале по коду " & code)
             Else
                 moves.Add(Tuple.Create(r, code, q))
@@ -318,7 +325,7 @@ Public Class Egais
             Dim sign As Integer = If(toShop, 1, -1)
             For Each m In moves
                 m.Item1.Quantity -= sign * m.Item3
-                Register2(m.Item2) = If(Register2.ContainsKey(m.Item2), Register2(m.Item2), 0) + sign * m.Item3
+                Register2(m.Item2) = ShopQuantity(m.Item2) + sign * m.Item3
             Next
             Ticket(replyId, docType, True, "Документ успешно обработан. Перемещено позиций: " & moves.Count)
         End If
@@ -332,7 +339,7 @@ Public Class Egais
         For Each pos In All(body, "Position")
             Dim code = First(pos, "AlcCode")
             Dim q = Num(First(pos, "Quantity"))
-            If sign < 0 AndAlso (Not Register2.ContainsKey(code) OrElse Register2(code) < q) Then
+            If sign < 0 AndAlso ShopQuantity(code) < q Then
                 Ticket(replyId, body.LocalName, False, "Недостаточно остатка в торговом зале по коду " & code)
                 Return
             End If
@@ -343,7 +350,7 @@ Public Class Egais
             changes.Add(Tuple.Create(code, q))
         Next
         For Each c In changes
-            Register2(c.Item1) = If(Register2.ContainsKey(c.Item1), Register2(c.Item1), 0) + sign * c.Item2
+            Register2(c.Item1) = ShopQuantity(c.Item1) + sign * c.Item2
         Next
         Ticket(replyId, body.LocalName, True, "Документ успешно обработан. Позиций: " & changes.Count)
     End Sub

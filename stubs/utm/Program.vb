@@ -29,11 +29,9 @@ Public Class UtmServer
     Public ReadOnly Egais As Egais
     Public Const Version As String = "4.2.0"
     Private ReadOnly listener As New HttpListener
-    Private ReadOnly port As Integer
     Private certificate As Byte()
 
     Public Sub New(seedFile As String, port As Integer)
-        Me.port = port
         Egais = New Egais(seedFile)
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
         listener.Prefixes.Add("http://localhost:" & port & "/")
