@@ -13,7 +13,6 @@ Public Class Form1
 
     Private Sub TextBox1_KeyDown(sender As Object, e As KeyEventArgs) Handles TextBox1.KeyDown
         If e.KeyCode = Keys.Enter Then
-            Me.Hide()
             If ComboBox1.Text = "литры" Then
                 ' Swaps "." for "," before the implicit number conversion, so this relies on a
                 ' comma decimal separator. Example: "25" litres becomes "2.5".
@@ -21,6 +20,7 @@ Public Class Form1
                 TextBox1.Text = StringsFortranslateTo.Replace(",", ".")
             End If
             AcceptValue = True
+            Me.DialogResult = DialogResult.OK
         End If
     End Sub
 
@@ -57,8 +57,8 @@ Public Class Form1
 
     Private Sub ComboBox1_KeyDown(sender As Object, e As KeyEventArgs) Handles ComboBox1.KeyDown
         If e.KeyCode = Keys.Enter Then
-            Me.Hide()
             AcceptValue = True
+            Me.DialogResult = DialogResult.OK
         End If
     End Sub
 

@@ -727,6 +727,7 @@ Public Class Form2
                             ' after a restart.
                             FileIO.FileSystem.WriteAllText(GlobalRSAFolder & "\WaitTo.txt", WaitAnswerGUID, False)
                             Button4.Enabled = False
+                            DefTextButton4 = Button4.Text
                             TmrAnswer.Start()
                             SetStatus("Ожидание перемещения...")
                         End If

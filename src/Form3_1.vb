@@ -134,19 +134,19 @@ Public Class Form3_1
             Form1.Text = LV.Items(CurrentRow).SubItems(1).Text
             Form1.TextBox1.Text = LV.Items(CurrentRow).SubItems(4).Text
 
-            ' Column 7 sets the unit in the quantity dialog: decalitres for "Unpacked", pieces for
+            ' Column 6 sets the unit in the quantity dialog: decalitres for "Unpacked", pieces for
             ' "Packed". Any other value leaves the dialog as it was last set.
-            If LV.Items(CurrentRow).SubItems(7).Text = "Unpacked" Then
+            If LV.Items(CurrentRow).SubItems(6).Text = "Unpacked" Then
                 Form1.ComboBox1.Visible = True
                 Form1.Measure = "декалитры"
             End If
-            If LV.Items(CurrentRow).SubItems(7).Text = "Packed" Then
+            If LV.Items(CurrentRow).SubItems(6).Text = "Packed" Then
                 Form1.ComboBox1.Visible = False
                 Form1.Measure = "шт"
             End If
             Form1.ShowDialog()
             ' Unpacked quantities are stored exactly as typed. All others get the ".0000" suffix.
-            If LV.Items(CurrentRow).SubItems(7).Text <> "Unpacked" Then
+            If LV.Items(CurrentRow).SubItems(6).Text <> "Unpacked" Then
                 For i As Integer = 1 To Form1.TextBox1.Text.Length
                     If Mid(Form1.TextBox1.Text, i, 5) = ".0000" Then
                         LV.Items(CurrentRow).SubItems(4).Text = Form1.TextBox1.Text

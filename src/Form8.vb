@@ -534,7 +534,7 @@ Public Class Form8
                                     My.Computer.FileSystem.DeleteFile("db\WaitCode.txt")
                                 End If
                                 Button1.Enabled = True
-                                TextBox2.Enabled = False
+                                TextBox2.Enabled = True
 
                                 tmrOst.Enabled = False
                                 ReplyID_AP = ""

@@ -14,10 +14,10 @@ Public Class FormAddAlcocodeToLV
             ' The counter is reset on every click because it indexes the split array.
             AlcoCodeAddCount = 0
             'делаем извлечение алкокодов тут, по одному алкокоду на строку
-            Dim AlcoCodeAddArray() = TextBox1.Text.Split(vbNewLine)
+            Dim AlcoCodeAddArray() = TextBox1.Text.Split(vbLf)
             For Each AlcoCodeAddArrayElements In AlcoCodeAddArray
-                ' Split with vbNewLine splits on its first character only, the CR, so each piece
-                ' except the first still starts with an LF. These Replace calls strip it.
+                ' Split on LF, so CRLF and LF line ends both separate the codes; a piece ended by
+                ' CRLF still ends with a CR. These Replace calls strip it.
                 AlcoCodeAddArrayElements = AlcoCodeAddArrayElements.Replace(vbLf, "")
                 AlcoCodeAddArrayElements = AlcoCodeAddArrayElements.Replace(vbCr, "")
                 AlcoCodeAddArrayElements = AlcoCodeAddArrayElements.Replace(vbCrLf, "")

@@ -194,6 +194,7 @@ L0:
                 Dim node_list As XmlNodeList
 
                 node_list = xmlDoc.GetElementsByTagName("ns:WayBill_v3")
+                If node_list.Count = 0 Then node_list = xmlDoc.GetElementsByTagName("ns:WayBill_v4")
                 Dim count As Integer
                 count = node_list.Item(0).ChildNodes.Count
                 If count <= 0 Then
