@@ -85,19 +85,77 @@ Public Class RegisterTests
             Assert.DoesNotContain(shown.LV.Items(0).SubItems(1).Text, lot.Marks)
         End Using
     End Sub
+    ''' <summary>
+    ''' Double-clicks a row of a shown form and answers the quantity dialog (Form1) with a typed
+    ''' value and OK; returns the unit the dialog offered.
+    ''' </summary>
+    Private Shared Function TypeQuantity(f As Form, row As ListViewItem, value As String) As String
+        Dim unit As String = Nothing
+        ' A fresh dialog, as on the first edit after the program starts.
+        ЕГАИС.My.MyProject.Forms.Form1 = Nothing
+        row.Selected = True
+        Using New Dialogs(Function(d)
+                              Dim q = TryCast(d, Form1)
+                              If q Is Nothing Then Return False
+                              unit = If(q.ComboBox1.Visible, q.ComboBox1.Text, "шт")
+                              q.TextBox1.Text = value
+                              q.Button1.PerformClick()
+                              Return True
+                          End Function)
+            TestUtm.Call(f, "LV_MouseDoubleClick", Nothing, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0))
+        End Using
+        Return unit
+    End Function
+
+    Private Shared Function AddAlcocodes(utm As TestUtm, text As String, several As Boolean) As Form3_2
+        utm.SaveReply(Module1.Ostatki_reg2(Module1.LocalHost), "db\" & Module1.RSA & "-ost_reg2.xml")
+        ЕГАИС.My.MyProject.Forms.Form3_2 = Nothing
+        Dim add = ЕГАИС.My.MyProject.Forms.FormAddAlcocodeToLV
+        add.CheckBox1.Checked = several
+        add.TextBox1.Text = text
+        TestUtm.Fire(add, "Button1_Click")
+        Return ЕГАИС.My.MyProject.Forms.Form3_2
+    End Function
+
     <Fact>
     Public Sub AlcocodesAddedToTheChargeOnActGoOnTheShopFloor()
         Using utm As New TestUtm()
-            utm.SaveReply(Module1.Ostatki_reg2(Module1.LocalHost), "db\" & Module1.RSA & "-ost_reg2.xml")
-            Dim add = ЕГАИС.My.MyProject.Forms.FormAddAlcocodeToLV
-            add.TextBox1.Text = "0000000000011111111"
-            TestUtm.Fire(add, "Button1_Click")
-            Dim chargeOn = ЕГАИС.My.MyProject.Forms.Form3_2
+            Dim chargeOn = AddAlcocodes(utm, "0000000000011111111", False)
             Assert.Equal("0000000000011111111", chargeOn.LV.Items.Cast(Of ListViewItem).Single().SubItems(5).Text)
-            chargeOn.LV.Items(0).SubItems(4).Text = "5"
+            chargeOn.Show()
+            Assert.Equal("шт", TypeQuantity(chargeOn, chargeOn.LV.Items(0), "5"))
+            Assert.Equal("5.0000", chargeOn.LV.Items(0).SubItems(4).Text)
+            ' The dialog leaves the form that opened it usable.
+            Assert.True(chargeOn.Enabled)
+            chargeOn.Hide()
             Dim reply = chargeOn.ActWriteOnShop(Module1.LocalHost)
             Assert.Equal("Accepted", TestUtm.Text(utm.Replies(reply).Single(), "tc:Conclusion"))
             Assert.Equal(11D, utm.Egais.Register2("0000000000011111111"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SeveralAlcocodesOnePerLineGiveOneRowEach()
+        Using utm As New TestUtm()
+            Dim chargeOn = AddAlcocodes(utm, "0000000000011111111" & vbLf & "0000000000044444444" & vbCrLf, True)
+            Assert.Equal({"0000000000011111111", "0000000000044444444"}, chargeOn.LV.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(5).Text))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LooseGoodsAreWrittenOffInDecalitresAsTyped()
+        Using utm As New TestUtm()
+            utm.Egais.Register2("0000000000033333333") = 12.5D
+            utm.SaveReply(Module1.Ostatki_reg2(Module1.LocalHost), "db\" & Module1.RSA & "-ost_reg2.xml")
+            Dim f3 As New Form3()
+            TestUtm.Call(f3, "LoadOst")
+            Row(f3.LV, 5, "0000000000033333333").Checked = True
+            TestUtm.Fire(f3, "Button1_Click")
+            Dim writeOff = ЕГАИС.My.MyProject.Forms.Form3_1
+            Dim row1 = Row(writeOff.LV, 5, "0000000000033333333")
+            Assert.Equal("декалитры", TypeQuantity(writeOff, row1, "2,5"))
+            Assert.Equal("2,5", row1.SubItems(4).Text)
+            writeOff.Hide()
         End Using
     End Sub
 End Class
