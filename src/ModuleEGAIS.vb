@@ -183,7 +183,7 @@ L0:
         Return returnvalue
     End Function
 
-    'Получаем ИД из WayBill_v3
+    'Получаем ИД из WayBill_v3 или WayBill_v4
 
     Public Function GetWayBill_Id(ByVal XML_path As String) As String
         Try
