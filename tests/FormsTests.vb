@@ -23,15 +23,6 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub TheIdentityOfAV4WaybillIsRead()
-        Using utm As New TestUtm()
-            TestUtm.Fire(New Form6(), "TmrLoadWayBill_Tick")
-            Dim file = "db\Archived TTN\" & Module1.RSA & "\" & Module_INI.ReadIni("db\Archived TTN\" & Module1.RSA & "\TTN_List.ini", "TTNFileList", "ПВ-402")
-            Assert.Equal("7a1f0c2e-2222-4c55-9d00-000000000402", ModuleEGAIS.GetWayBill_Id(file))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub AnInvalidINNIsRefusedAndAValidOneIsSaved()
         Using utm As New TestUtm()
             Dim change As New Form22()

@@ -13,6 +13,13 @@ Public Class RegisterTests
         Return f
     End Function
 
+    Private Shared Function LoadRegister2(utm As TestUtm) As Form3
+        utm.SaveReply(Module1.Ostatki_reg2(Module1.LocalHost), "db\" & Module1.RSA & "-ost_reg2.xml")
+        Dim f As New Form3()
+        TestUtm.Call(f, "LoadOst")
+        Return f
+    End Function
+
     <Fact>
     Public Sub Register1StockIsRequestedListedAndKept()
         Using utm As New TestUtm()
@@ -47,9 +54,7 @@ Public Class RegisterTests
     <Fact>
     Public Sub Register2IsListedAndWrittenOffFromTheShopFloor()
         Using utm As New TestUtm()
-            utm.SaveReply(Module1.Ostatki_reg2(Module1.LocalHost), "db\" & Module1.RSA & "-ost_reg2.xml")
-            Dim f3 As New Form3()
-            TestUtm.Call(f3, "LoadOst")
+            Dim f3 = LoadRegister2(utm)
             Assert.Equal(2, f3.LV.Items.Count)
             Row(f3.LV, 5, "0000000000044444444").Checked = True
             TestUtm.Fire(f3, "Button1_Click")
@@ -146,9 +151,7 @@ Public Class RegisterTests
     Public Sub LooseGoodsAreWrittenOffInDecalitresAsTyped()
         Using utm As New TestUtm()
             utm.Egais.Register2("0000000000033333333") = 12.5D
-            utm.SaveReply(Module1.Ostatki_reg2(Module1.LocalHost), "db\" & Module1.RSA & "-ost_reg2.xml")
-            Dim f3 As New Form3()
-            TestUtm.Call(f3, "LoadOst")
+            Dim f3 = LoadRegister2(utm)
             Row(f3.LV, 5, "0000000000033333333").Checked = True
             TestUtm.Fire(f3, "Button1_Click")
             Dim writeOff = ЕГАИС.My.MyProject.Forms.Form3_1

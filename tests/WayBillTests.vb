@@ -52,6 +52,14 @@ Public Class WayBillTests
     End Sub
 
     <Fact>
+    Public Sub TheIdentityOfAV4WaybillIsRead()
+        Using utm As New TestUtm()
+            LoadWayBills(utm)
+            Assert.Equal("7a1f0c2e-2222-4c55-9d00-000000000402", ModuleEGAIS.GetWayBill_Id(SavedFile("ПВ-402")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AcceptingAWaybillPutsItsGoodsOnRegister1()
         Using utm As New TestUtm()
             LoadWayBills(utm)
