@@ -877,7 +877,7 @@ Public Class Form3
                         On Error Resume Next
                         ' The range 1 to 19 follows the 20-column layout that LoadOst builds.
                         For H As Integer = 1 To 19
-                            Lvi.SubItems.Add(LV.CheckedItems.Item(i).SubItems(H))
+                            Lvi.SubItems.Add(LV.CheckedItems.Item(i).SubItems(H).Text)
                         Next
 
                     Next

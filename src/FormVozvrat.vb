@@ -499,7 +499,7 @@ Public Class FormVozvrat
         End Try
     End Sub
 
-    Private Sub LV_KeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub LV_KeyDown(sender As Object, e As KeyEventArgs) Handles LV.KeyDown
         Try
             If e.KeyCode = Keys.Enter Then
                 Dim Index As Integer = LV.SelectedIndices.Item(LV.SelectedIndices.Count - 1)

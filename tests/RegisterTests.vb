@@ -148,16 +148,20 @@ Public Class RegisterTests
     End Sub
 
     <Fact>
-    Public Sub LooseGoodsAreWrittenOffInDecalitresAsTyped()
+    Public Sub LooseGoodsAreWrittenOffInDecalitresAsTypedAndForm3KeepsItsStock()
         Using utm As New TestUtm()
             utm.Egais.Register2("0000000000033333333") = 12.5D
             Dim f3 = LoadRegister2(utm)
-            Row(f3.LV, 5, "0000000000033333333").Checked = True
+            Dim stock = Row(f3.LV, 5, "0000000000033333333")
+            Dim stockQuantity = stock.SubItems(4).Text
+            stock.Checked = True
             TestUtm.Fire(f3, "Button1_Click")
             Dim writeOff = ЕГАИС.My.MyProject.Forms.Form3_1
             Dim row1 = Row(writeOff.LV, 5, "0000000000033333333")
             Assert.Equal("декалитры", TypeQuantity(writeOff, row1, "2,5"))
             Assert.Equal("2,5", row1.SubItems(4).Text)
+            ' Form3_1 gets copies of the cells, so Form3's row still reads its stock.
+            Assert.Equal(stockQuantity, stock.SubItems(4).Text)
             writeOff.Hide()
         End Using
     End Sub
