@@ -1,4 +1,4 @@
-''' <summary>
+﻿''' <summary>
 ''' Quantity dialog. The caller sets Measure and TextBox1.Text, shows the dialog, and reads
 ''' TextBox1.Text and AcceptValue afterwards. Values typed in litres are converted back by dividing
 ''' by ten.
@@ -15,7 +15,9 @@ Public Class Form1
         If e.KeyCode = Keys.Enter Then
             If ComboBox1.Text = "литры" Then
                 ' Swaps "." for "," before the implicit number conversion, so this relies on a
-                ' comma decimal separator. Example: "25" litres becomes "2.5".
+                ' comma decimal separator. Example: "25" litres becomes "2.5". A value that is not
+                ' a number is not accepted and the dialog stays open.
+                If Not IsNumeric(TextBox1.Text.Replace(".", ",")) Then Exit Sub
                 StringsFortranslateTo = (TextBox1.Text.Replace(".", ",")) / 10  'CDbl
                 TextBox1.Text = StringsFortranslateTo.Replace(",", ".")
             End If
@@ -28,6 +30,8 @@ Public Class Form1
         ' Stops the index 0 change during load from dividing the value. Selecting index 1 still
         ' multiplies it by ten.
         FirtsOpen = True
+        ' Captured before the unit is set, since selecting litres multiplies the text by ten.
+        DefaultValue = TextBox1.Text
         Select Case Measure
             Case "декалитры"
                 ComboBox1.SelectedIndex = 0
@@ -40,7 +44,6 @@ Public Class Form1
         End Select
         ' Cleared on every load so an earlier acceptance does not carry over.
         AcceptValue = False
-        DefaultValue = TextBox1.Text
         TextBox1.Focus()
         TextBox1.SelectAll()
         FirtsOpen = False

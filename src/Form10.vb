@@ -18,7 +18,7 @@ Public Class Form10
                     Answer = RequestRepealWB(LocalHost, MaskedTextBox1.Text)
                     ' A reply starting with "error" is shown, nothing is saved, and the dialog
                     ' stays open.
-                    If Mid(Answer, 1, 5) = "error" Then
+                    If Answer = "" Or Mid(Answer, 1, 5) = "error" Then
                         MsgBox(Answer)
                         SetStatus("")
                         Exit Sub

@@ -120,7 +120,7 @@ Public Class Form12
                 SetStatus("Обработка запроса...")
                 Dim res As String = QueryNATTN(LocalHost)
                 ' QueryNATTN returns either a reply id or text beginning with "error".
-                If Mid(res, 1, 5) = "error" Then
+                If res = "" Or Mid(res, 1, 5) = "error" Then
                     MsgBox(res)
                     Button1.Enabled = True
                     TmrQNTTN.Stop()
@@ -318,7 +318,7 @@ Public Class Form12
             If MsgBox("Перезапросить?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 If ListView1.FocusedItem.Index = -1 Then Exit Sub
                 Dim res As String = ResendTTN(LocalHost, ListView1.FocusedItem.SubItems(0).Text)
-                If Mid(res, 1, 5) = "error" Then
+                If res = "" Or Mid(res, 1, 5) = "error" Then
                     MsgBox(res)
                     Exit Sub
                 Else

@@ -381,7 +381,7 @@ Public Class Form2
 
                     ' Errors from Ostatki come back as text starting with "error". The saved list
                     ' is reloaded because the view was just cleared.
-                    If Mid(ResultOst, 1, 5) = "error" Then
+                    If ResultOst = "" Or Mid(ResultOst, 1, 5) = "error" Then
                         MsgBox(ResultOst)
                         Button2.Enabled = True
                         tmrOst.Stop()
@@ -502,11 +502,12 @@ Public Class Form2
                                         If ChildNode.Name = "rst:Quantity" Then
                                             Kolvo = ChildNode.InnerText
                                         End If
-                                        If ChildNode.Name = "rst:InformARegId" Then
+                                        ' F1 and F2 registration IDs fill the same columns as A and B.
+                                        If ChildNode.Name = "rst:InformARegId" Or ChildNode.Name = "rst:InformF1RegId" Then
                                             KodeA = ChildNode.InnerText
                                         End If
 
-                                        If ChildNode.Name = "rst:InformBRegId" Then
+                                        If ChildNode.Name = "rst:InformBRegId" Or ChildNode.Name = "rst:InformF2RegId" Then
                                             KodeB = ChildNode.InnerText
                                         End If
                                         If ChildNode.Name = "rst:Product" Then
@@ -527,7 +528,8 @@ Public Class Form2
                                                     Product_Vcode = barcarNode2.InnerText
                                                 End If
                                                 If barcarNode2.Name = "pref:Producer" Then
-                                                    For Each ProducerNode As XmlElement In barcarNode2
+                                                    ' The producer's fields stand under oref:UL in the newer format.
+                                                    For Each ProducerNode As XmlElement In If(barcarNode2("oref:UL"), barcarNode2)
                                                         If ProducerNode.Name = "oref:ClientRegId" Then
                                                             RegID = ProducerNode.InnerText
                                                         End If
@@ -581,6 +583,9 @@ Public Class Form2
 
                                 tmrOst.Stop()
                                 Button2.Enabled = True
+                                ' A wait restored at load had the cancel hint added to the caption.
+                                If DefTextButton2 <> "" Then Button2.Text = DefTextButton2
+                                Button2.ForeColor = Color.Black
                                 tmrOst.Enabled = False
                                 ReplyID_OSTATKI = ""
 
@@ -602,6 +607,8 @@ Public Class Form2
                                 If tc_comment = "" And tc_OperationComment = "" Then strerrtmp = strerrtmp & "Незвестный результат по ссылке " & strLinks1.Item(i).InnerText & vbNewLine & vbNewLine
 
                                 Button2.Enabled = True
+                                If DefTextButton2 <> "" Then Button2.Text = DefTextButton2
+                                Button2.ForeColor = Color.Black
                                 tmrOst.Enabled = False
                                 ReplyID_OSTATKI = ""
                                 SetStatus()
@@ -679,18 +686,18 @@ Public Class Form2
             ' With alerts off, SaveAs overwrites an existing file without asking. Alerts are
             ' switched back on before Excel is released.
             x.DisplayAlerts = 0
-            ab.SaveAs(FileName)
+            ab.SaveAs(FileName, If(LCase(FileName).EndsWith(".xls"), 56, 51)) ' 56: .xls, 51: .xlsx
         Catch ex As Exception
             'ОБРАБАТЫВАЕМ ОШИБКУ.
 
             ErrorLogWrite(ex)
+            Throw
+        Finally
+            x.Workbooks.Close
+            x.quit
+            x.DisplayAlerts = 1
+            x = Nothing
         End Try
-
-        ' Only SaveAs is inside Try, so Excel is closed and quit even when saving failed.
-        x.Workbooks.Close
-        x.quit
-        x.DisplayAlerts = 1
-        x = Nothing
     End Sub
 
 
@@ -714,9 +721,9 @@ Public Class Form2
                         'Запрашиваем у программы перемещение во второй регистр (На склад, в Торговый зал)
                         Dim ResultTo2 As String = To2(LocalHost)
 
-                        ' Same "error" prefix convention as the balance request. On error no wait
-                        ' file is written.
-                        If Mid(ResultTo2, 1, 5) = "error" Then
+                        ' Same "error" prefix convention as the balance request. On error, or with
+                        ' no reply id at all, no wait file is written.
+                        If ResultTo2 = "" Or Mid(ResultTo2, 1, 5) = "error" Then
                             MsgBox(ResultTo2)
                             Button4.Enabled = True
                             TmrAnswer.Stop()
@@ -1199,7 +1206,8 @@ Public Class Form2
     ''' <remarks></remarks>
     Private Sub LV_MouseClick(sender As Object, e As MouseEventArgs) Handles LV.MouseClick
         Dim i As Integer = 0
-        Dim totalWidth As Integer = 0
+        ' Column spans start at the row's left edge, which moves left as the list scrolls.
+        Dim totalWidth As Integer = LV.FocusedItem.Bounds.Left
 
         ' Finds the column under X by summing column widths from the left. Example: with widths 60
         ' and 400 and X = 100, the first span 0–60 is skipped and the loop stops in 60–460, giving

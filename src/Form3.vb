@@ -414,7 +414,7 @@ Public Class Form3
                     ' for.
                     Dim ost As String = Ostatki_reg2(LocalHost)
                     ' This is a case-sensitive check of the first 5 characters only.
-                    If Mid$(ost, 1, 5) = "error" Then
+                    If ost = "" Or Mid$(ost, 1, 5) = "error" Then
                         MsgBox(ost)
                         Button2.Enabled = True
                         tmrOst.Stop()
@@ -594,21 +594,19 @@ Public Class Form3
 
         Try
             ' DisplayAlerts off lets SaveAs overwrite an existing file without a second prompt. A
-            ' save failure is only logged, and the caller still reports the export as finished.
+            ' save failure is logged and passed on to the caller once Excel is closed.
             oExcel.DisplayAlerts = 0
-            oBook.SaveAs(FileName)
+            oBook.SaveAs(FileName, If(LCase(FileName).EndsWith(".xls"), 56, 51)) ' 56: .xls, 51: .xlsx
         Catch ex As Exception
             ErrorLogWrite(ex)
+            Throw
+        Finally
+            ' Closes every workbook of this Excel instance before quitting it.
+            oExcel.Workbooks.Close() 'end excel file
+            oExcel.quit()
+            oExcel.DisplayAlerts = 1
+            oExcel = Nothing
         End Try
-
-
-        ' Closes every workbook of this Excel instance before quitting it.
-        oExcel.Workbooks.Close() 'end excel file
-        oExcel.quit()
-        oExcel.DisplayAlerts = 1
-        oExcel = Nothing
-
-
     End Sub
 
 
@@ -826,8 +824,12 @@ Public Class Form3
                     FileSystem.DeleteFile(GlobalRSAFolder & "\WaitOffShop.txt")
                 End If
             Catch ex As SystemException
-                ' While the module is unreachable, this message appears on every 10 s tick.
+                ' While the module is unreachable, this message appears again on the next tick
+                ' after it is closed: the timer is held while the box is open.
+                Dim Polling As Boolean = TmrAnswer.Enabled
+                TmrAnswer.Stop()
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Ошибка!")
+                TmrAnswer.Enabled = Polling
             End Try
         End If
     End Sub
@@ -1310,6 +1312,9 @@ Public Class Form3
                                         Next 'For I = CellStartRows(0) + 1 To 1000 - От первой строки после подстановочной и до конца списка
                                     Catch ex As Exception
                                         ' Ошибка перебора списка - может случиться, например если Количество тары будет не числом или Объём тары не будет стоять
+                                        ' The list is incomplete: the warning below is shown and the write-off stays disabled.
+                                        ErrorLogWrite(ex)
+                                        DataOk = True
                                     End Try
 
                                     SetStatus()
@@ -1720,6 +1725,9 @@ Public Class Form3
                                     Next 'For I = CellStartRows(0) + 1 To 1000 - От первой строки после подстановочной и до конца списка
                                 Catch ex As Exception
                                     ' Ошибка перебора списка - может случиться, например если Количество тары будет не числом или Объём тары не будет стоять
+                                    ' The list is incomplete: the warning below is shown and the write-off stays disabled.
+                                    ErrorLogWrite(ex)
+                                    DataOk = True
                                 End Try
 
 
@@ -2105,7 +2113,11 @@ Public Class Form3
                     If FileSystem.FileExists(WaitOnShop_txt) Then FileSystem.DeleteFile(WaitOnShop_txt)
                 End If
             Catch ex As SystemException
+                ' The timer is held while the box is open, so boxes do not pile up.
+                Dim Polling As Boolean = TmrAnswer2.Enabled
+                TmrAnswer2.Stop()
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Ошибка!")
+                TmrAnswer2.Enabled = Polling
             End Try
         End If
     End Sub

@@ -52,8 +52,8 @@ Public Class Form3_1
                         otvet = ActWriteOfShop(LocalHost)
                     End If
                     ' The builders mark a UTM error by returning text that starts with "error: ",
-                    ' so checking the first five characters is enough.
-                    If Mid(otvet, 1, 5) = "error" Then
+                    ' and give Nothing when offline or when building the act failed.
+                    If otvet = "" Or Mid(otvet, 1, 5) = "error" Then
                         MsgBox(otvet)
                         Button1.Enabled = True
                         TmrAnswer.Stop()
@@ -99,30 +99,10 @@ Public Class Form3_1
     Private Sub LV_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles LV.KeyDown
         If e.KeyCode = Keys.Enter Then
             If LV.SelectedIndices.Count > 0 Then
-
-                ' Remember that the current row is the selected row.
-                Dim CurrentRow As Integer
-                ' With several rows selected, the last selected index is edited.
-                CurrentRow = LV.SelectedIndices.Item(LV.SelectedIndices.Count - 1)
-                Form1.Text = LV.Items(CurrentRow).SubItems(1).Text
-                Form1.TextBox1.Text = LV.Items(CurrentRow).SubItems(4).Text
-                Form1.ShowDialog()
-
-                ' Appends ".0000" unless the text already contains ".0000" somewhere. For example,
-                ' "3" becomes "3.0000" and "3.0000" stays as it is. An empty text skips the loop
-                ' and leaves the quantity unchanged.
-                For i As Integer = 1 To Form1.TextBox1.Text.Length
-                    If Mid(Form1.TextBox1.Text, i, 5) = ".0000" Then
-                        LV.Items(CurrentRow).SubItems(4).Text = Form1.TextBox1.Text
-                        Exit Sub
-                    Else
-                        LV.Items(CurrentRow).SubItems(4).Text = Form1.TextBox1.Text & ".0000"
-                    End If
-                Next
-
+                ' Enter edits the row as a double click does, with the row's unit.
+                LV_MouseDoubleClick(sender, Nothing)
             End If
         End If
-
     End Sub
 
     Private Sub LV_MouseDoubleClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LV.MouseDoubleClick
@@ -296,13 +276,13 @@ Public Class Form3_1
                                         amount.InnerText = CStr(qqq + 1)
                                         NewContentNode.AppendChild(amount)
                                         amount = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Quantity", NewContentNode.NamespaceURI)
-                                        amount.InnerText = LV.CheckedItems(qqq).SubItems(4).Text
+                                        amount.InnerText = Replace(LV.CheckedItems(qqq).SubItems(4).Text, ",", ".")
                                         NewContentNode.AppendChild(amount)
                                         amount = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "SumSale", NewContentNode.NamespaceURI)
                                         ' SumSale is unit price times quantity, for example 250 ×
-                                        ' 2.0000 = 500. CDbl parses with the current culture, so
-                                        ' both texts must use that culture's number format.
-                                        amount.InnerText = CDbl(LV.CheckedItems(qqq).SubItems(5).Text) * CDbl(LV.CheckedItems(qqq).SubItems(4).Text)
+                                        ' 2.0000 = 500. Either decimal mark is read, and the sum is
+                                        ' written with a point.
+                                        amount.InnerText = (Double.Parse(LV.CheckedItems(qqq).SubItems(5).Text.Replace(",", "."), Globalization.CultureInfo.InvariantCulture) * Double.Parse(LV.CheckedItems(qqq).SubItems(4).Text.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)).ToString(Globalization.CultureInfo.InvariantCulture)
                                         NewContentNode.AppendChild(amount)
 
                                         'построение тела документа на основании имеющихся данных справочника (если таковой имеется)
@@ -324,10 +304,9 @@ Public Class Form3_1
                                                         For Each NodeLevel3 As XmlNode In NodeLevel22
                                                             If NodeLevel3.Name = "pref:AlcCode" Then
                                                                 ' The match is on the alcohol code only. If several
-                                                                ' register products share a code, each match appends
-                                                                ' another position, and every later copy carries all
-                                                                ' the Product nodes gathered so far.
-                                                                If NodeLevel3.InnerText = LV.CheckedItems(qqq).SubItems(6).Text Then
+                                                                ' register products share a code, only the first one
+                                                                ' gives the position its Product.
+                                                                If NodeLevel3.InnerText = LV.CheckedItems(qqq).SubItems(6).Text AndAlso NewContentNode.LastChild.LocalName <> "Product" Then
                                                                     Dim NodeLevel5 As XmlNode = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Product", NewContentNode.NamespaceURI)
 
                                                                     For NodeLevel4indx As Integer = 0 To (NodeLevel22.ChildNodes.Count - 1)
@@ -559,7 +538,7 @@ Public Class Form3_1
                                         amount.InnerText = CStr(qqq + 1)
                                         NewContentNode.AppendChild(amount)
                                         amount = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Quantity", NewContentNode.NamespaceURI)
-                                        amount.InnerText = LV.CheckedItems(qqq).SubItems(4).Text
+                                        amount.InnerText = Replace(LV.CheckedItems(qqq).SubItems(4).Text, ",", ".")
                                         NewContentNode.AppendChild(amount)
                                         'построение тела документа на основании имеющихся данных справочника (если таковой имеется)
                                         If FileIO.FileSystem.FileExists(xmlDocReg2Path) Then
@@ -576,7 +555,7 @@ Public Class Form3_1
                                                             If NodeLevel3.Name = "pref:AlcCode" Then
                                                                 ' In this layout the alcohol code is in column 5,
                                                                 ' not column 6.
-                                                                If NodeLevel3.InnerText = LV.CheckedItems(qqq).SubItems(5).Text Then
+                                                                If NodeLevel3.InnerText = LV.CheckedItems(qqq).SubItems(5).Text AndAlso NewContentNode.LastChild.LocalName <> "Product" Then
                                                                     Dim NodeLevel5 As XmlNode = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Product", NewContentNode.NamespaceURI)
 
                                                                     For NodeLevel4indx As Integer = 0 To (NodeLevel22.ChildNodes.Count - 1)

@@ -39,10 +39,12 @@ Public Class Form3_2
 
                         'Запись акта поставки
                         SetStatus("Обработка запроса...")
+                        ' Disabled while the act is built, so a click cannot send it twice.
+                        Button1.Enabled = False
                         Dim OnShopAns As String = ActWriteOnShop(LocalHost)
-                        ' Only a result that starts with "error" counts as a failure; any other
+                        ' An empty result or one that starts with "error" is a failure; any other
                         ' text is stored as the GUID to wait for.
-                        If Mid(OnShopAns, 1, 5) = "error" Then
+                        If OnShopAns = "" Or Mid(OnShopAns, 1, 5) = "error" Then
                             ' This is the loader's message for an empty reply, which is why it
                             ' points to a possible lost connection to the UTM.
                             If OnShopAns = "error: Отсутствует корневой элемент." Then
@@ -124,31 +126,15 @@ Public Class Form3_2
     End Function
 
     ''' <summary>
-    ''' Edits the quantity of the last selected row in the Form1 dialog. Form1.Measure and its
-    ''' ComboBox1 are not set here, so they keep what the last double-click left.
+    ''' Edits the quantity of the last selected row in the Form1 dialog, as a double click does.
     ''' </summary>
     Private Sub LV_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles LV.KeyDown
         If e.KeyCode = Keys.Return Then
 
             'изменение количества по нажатию клавиши Enter
             If LV.SelectedIndices.Count <> 0 Then
-                Dim ind As Integer = LV.SelectedIndices(LV.SelectedIndices.Count - 1)
-                Form1.Text = LV.Items.Item(ind).SubItems(1).Text
-                Form1.TextBox1.Text = LV.Items.Item(ind).SubItems(4).Text
-                Form1.ShowDialog()
-                ' Appends ".0000" unless the text already contains ".0000", so "12" becomes
-                ' "12.0000". An empty entry leaves the cell unchanged, because the loop body never
-                ' runs.
-                For i As Integer = 1 To Form1.TextBox1.Text.Length
-                    If Mid(Form1.TextBox1.Text, i, 5) = ".0000" Then
-                        LV.Items.Item(ind).SubItems(4).Text = Form1.TextBox1.Text
-                        Exit For
-                    Else
-                        LV.Items.Item(ind).SubItems(4).Text = Form1.TextBox1.Text & ".0000"
-                    End If
-                Next
-                Call ReCalcBottle()
-
+                ' Enter edits the row as a double click does, with the row's unit.
+                LV_MouseDoubleClick(sender, Nothing)
             End If
         End If
     End Sub
@@ -335,9 +321,9 @@ Public Class Form3_2
                                         LinePosition.AppendChild(NodeID)
 
                                         NodeID = doc.CreateNode(Xml.XmlNodeType.Element, LinePosition.Prefix, "Quantity", LinePosition.NamespaceURI)
-                                        ' Quantity goes into the act exactly as the cell text,
-                                        ' e.g. "12.0000" for packed goods.
-                                        NodeID.InnerText = LV.Items.Item(i).SubItems(4).Text
+                                        ' Quantity goes into the act as the cell text with a
+                                        ' decimal point, e.g. "12.0000" for packed goods.
+                                        NodeID.InnerText = Replace(LV.Items.Item(i).SubItems(4).Text, ",", ".")
                                         LinePosition.AppendChild(NodeID)
 
                                         ''---------- 
@@ -673,7 +659,11 @@ Public Class Form3_2
 
             Catch ex1 As System.SystemException
                 ErrorLogWrite(ex1)
+                ' The timer is held while the box is open, so boxes do not pile up.
+                Dim Polling As Boolean = TmrAnswer.Enabled
+                TmrAnswer.Stop()
                 MsgBox(ex1.Message, MsgBoxStyle.Critical, "Ошибка!")
+                TmrAnswer.Enabled = Polling
             End Try
 
         End If
@@ -1169,15 +1159,14 @@ Public Class Form3_2
     ''' </summary>
     Private Sub ReCalcBottle()
         Dim StrCountConvert As String = ""
-        Dim CountConvert As Integer = 0
+        Dim CountConvert As Double = 0
         Call SetStatus("Выполняется подсчёт количества единиц продукции...")
         For i As Integer = 0 To LV.Items.Count - 1
             StrCountConvert = LV.Items.Item(i).SubItems(4).Text
             Try
                 ' The dot becomes a comma because CDbl parses with the current culture, which is
-                ' expected to use a comma as decimal separator. CountConvert is an Integer, so
-                ' each partial sum is rounded when stored: "1.5000" twice gives 2, then 4, while
-                ' the exact sum is 3. Empty or non-numeric cells are logged and skipped.
+                ' expected to use a comma as decimal separator. CountConvert is a Double, so
+                ' "1.5000" twice gives 3. Empty or non-numeric cells are logged and skipped.
                 CountConvert = CountConvert + CDbl(StrCountConvert.Replace(".", ","))
             Catch ex As Exception
                 ErrorLogWrite(ex)

@@ -115,16 +115,6 @@ Public Class Form4
             If FileIO.FileSystem.FileExists(myDoc) = True Then
 
                 Dim docCPP As New XmlDocument
-                Dim ClientRegId As String = ""
-                Dim INN As String = ""
-                Dim KPP As String = ""
-                Dim Country As String = ""
-                Dim RegionCode As String = ""
-                Dim State As String = ""
-                Dim isLicense As Boolean = False
-                Dim VersionWB As String = ""
-                Dim Description As String = ""
-                Dim FullName As String = ""
 
                 docCPP.Load(myDoc)
 
@@ -133,6 +123,18 @@ Public Class Form4
                 ' If the file has no rc:Clients element, NODE1 is Nothing and this line throws.
                 ' The Catch logs it, and the table keeps only its headers.
                 For i As Integer = 0 To NODE1.ChildNodes.Count - 1
+                    ' Declared in the loop, so a field a client lacks is empty rather than the
+                    ' previous client's.
+                    Dim ClientRegId As String = ""
+                    Dim INN As String = ""
+                    Dim KPP As String = ""
+                    Dim Country As String = ""
+                    Dim RegionCode As String = ""
+                    Dim State As String = ""
+                    Dim isLicense As Boolean = False
+                    Dim VersionWB As String = ""
+                    Dim Description As String = ""
+                    Dim FullName As String = ""
                     Dim Get3 As XmlNodeList = NODE1.ChildNodes.Item(i).ChildNodes
 
                     ' Deep
@@ -323,7 +325,7 @@ Public Class Form4
             Dim res As String = CurrentCPP(Module1.LocalHost)
             ' CurrentCPP returns either an error text beginning with "error" or the reply ID that
             ' the later answer will carry.
-            If Mid(res, 1, 5) = "error" Then
+            If res = "" Or Mid(res, 1, 5) = "error" Then
                 MsgBox(res)
                 Button2.Enabled = True
 
@@ -355,6 +357,10 @@ Public Class Form4
         Dim excel As Object = CreateObject("Excel.Application")
         excel.screenupdating = True
         excel.visible = False
+        ' The list request's timer would clear the list during the export, so it is held until
+        ' the export ends.
+        Dim Polling As Boolean = TmrCPP.Enabled
+        TmrCPP.Enabled = False
         '-----------------------------------------------------------
         Dim workbook As Object = excel.workbooks.add                             'Открывается новая книга Excel
         '-----------------------------------------------------------
@@ -394,17 +400,20 @@ Public Class Form4
         '-----------------------------------------------------------
         Try
             ' With alerts off, SaveAs replaces an existing file without asking. A failed save is
-            ' only logged, and Excel is still closed afterwards.
+            ' logged and passed on to the caller once Excel is closed.
             excel.DisplayAlerts = 0
-            workbook.SaveAs(FileName)                                            'Сохраняется книга
+            workbook.SaveAs(FileName, If(LCase(FileName).EndsWith(".xls"), 56, 51))    'Сохраняется книга (56: .xls, 51: .xlsx)
         Catch ex As Exception
             ErrorLogWrite(ex)
+            Throw
+        Finally
+            '-----------------------------------------------------------
+            excel.Workbooks.Close()                                               'Книга закрывается
+            excel.quit()                                                          'Приложение закрывается
+            excel.DisplayAlerts = 1
+            excel = Nothing
+            TmrCPP.Enabled = Polling
         End Try
-        '-----------------------------------------------------------
-        excel.Workbooks.Close()                                               'Книга закрывается
-        excel.quit()                                                          'Приложение закрывается
-        excel.DisplayAlerts = 1
-        excel = Nothing
     End Sub
     Function From2(ByVal url) As String
         Try
@@ -603,6 +612,15 @@ Public Class Form4
                                     MsgBox("Список торговых точек загружен")
                                     FileIO.FileSystem.DeleteFile(WaitCPP)
                                 End If
+                            Else
+                                ' A ticket under this ID refuses the request: the wait ends and the
+                                ' saved list is shown again.
+                                TmrCPP.Enabled = False
+                                Call SetStatus()
+                                Button2.Enabled = True
+                                If FileIO.FileSystem.FileExists(WaitCPP) Then FileIO.FileSystem.DeleteFile(WaitCPP)
+                                Call LoadCPP()
+                                MsgBox(GetAtrib_Single(nodelist.Item(i).InnerText, "tc:Comments"))
                             End If
 
                         End If

@@ -83,8 +83,8 @@ Public Class Form5
 
                         ' The match is checked after every child element, so pref:FullName must
                         ' come before pref:AlcCode inside rst:Product, or another product's name
-                        ' comes back.
-                        If AlcocodeV = ac Then
+                        ' comes back. An empty code matches nothing.
+                        If ac <> "" AndAlso AlcocodeV = ac Then
                             SearchFromAlcocode = FullName
                             Exit Function
                         End If
@@ -124,7 +124,7 @@ Public Class Form5
                         If elmw.Name = "pref:ProductVCode" Then Dim ProductVCode As String = elmw.InnerText
                         If elmw.Name = "pref:UnitType" Then Dim UnitType As String = elmw.InnerText
 
-                        If AlcocodeV = ac Then
+                        If ac <> "" AndAlso AlcocodeV = ac Then
                             SearchFromAlcocode2 = FullName
                             Exit Function
                         End If

@@ -251,20 +251,21 @@ Public Class Form6
                                 ErrorLogWrite(ex)
                             End Try
 
-                            ' Every Act element adds a row with its text as the status. The
-                            ' subitems below go onto the row added last.
+                            ' One row per waybill, even when the file cannot be read; the last Act
+                            ' element gives its status.
+                            LVI = ListView1.Items.Add("")
                             For Each TransitNode In Doc.GetElementsByTagName("WayBillTransit")
                                 For Each elm As XmlElement In TransitNode
                                     If elm.Name = "Act" Then
-                                        LVI = ListView1.Items.Add(elm.FirstChild.Value)
+                                        LVI.Text = elm.FirstChild.Value
                                     End If
                                 Next
                             Next
 
                             ' The row index in ListView1 is what the open handlers use to look up
-                            ' WayBillListFileID, so each row added here must get the path at the
-                            ' matching position.
-                            WayBillListFileID(i - 1) = FilePath
+                            ' WayBillListFileID, so each row added here gets the path at its own
+                            ' index, also when an earlier waybill's file was missing.
+                            WayBillListFileID(ListView1.Items.Count - 1) = FilePath
 
                             LVI.SubItems.Add(GetWayBill_Name(FilePath))
                             LVI.SubItems.Add(GetWayBill_Date(FilePath))
@@ -295,7 +296,7 @@ Public Class Form6
                             ' Without a TransitInfo file the status column stays empty.
                             LVI = ListView1.Items.Add("")
 
-                            WayBillListFileID(i - 1) = FilePath
+                            WayBillListFileID(ListView1.Items.Count - 1) = FilePath
 
                             LVI.SubItems.Add(GetWayBill_Name(FilePath))
                             LVI.SubItems.Add(GetWayBill_Date(FilePath))
@@ -476,162 +477,169 @@ Public Class Form6
     ''' </summary>
     Private Sub TmrLoadWayBill_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TmrLoadWayBill.Tick
         If OfflineMode = False Then
+            ' An unreachable module or a failed save is logged, and the window can be closed again.
+            Try
 
-            Dim Folder As String = "db\Archived TTN"
+                Dim Folder As String = "db\Archived TTN"
 
-            ' The current row count is the next free index in WayBillListFileID.
-            Dim Folder_Count As Integer = Me.ListView1.Items.Count
+                ' The current row count is the next free index in WayBillListFileID.
+                Dim Folder_Count As Integer = Me.ListView1.Items.Count
 
-            If FileIO.FileSystem.DirectoryExists(Folder) Then
-                If FileIO.FileSystem.DirectoryExists(TTN_FolderRSA) = False Then
+                If FileIO.FileSystem.DirectoryExists(Folder) Then
+                    If FileIO.FileSystem.DirectoryExists(TTN_FolderRSA) = False Then
+                        FileIO.FileSystem.CreateDirectory(TTN_FolderRSA)
+                    End If
+                Else
+                    FileIO.FileSystem.CreateDirectory(Folder)
                     FileIO.FileSystem.CreateDirectory(TTN_FolderRSA)
                 End If
-            Else
-                FileIO.FileSystem.CreateDirectory(Folder)
-                FileIO.FileSystem.CreateDirectory(TTN_FolderRSA)
-            End If
 
-            SetStatus("Проверка новых накладных...")
+                SetStatus("Проверка новых накладных...")
 
-            Dim Doc = New XmlDocument
-            Dim Url = LocalHost & "/opt/out"
+                Dim Doc = New XmlDocument
+                Dim Url = LocalHost & "/opt/out"
 
-            Doc.Load(Url)
+                Doc.Load(Url)
 
-            Dim nodeList As XmlNodeList = Doc.GetElementsByTagName("url")
-            Dim url_Count As Integer = nodeList.Count
+                Dim nodeList As XmlNodeList = Doc.GetElementsByTagName("url")
+                Dim url_Count As Integer = nodeList.Count
 
-            Dim WaybillsAndForms As New List(Of String)
-            For Each UrlElement As XmlElement In nodeList
-                ' The match is case-insensitive and covers every URL naming a waybill or a form,
-                ' including versioned form names.
-                If UrlElement.InnerText.ToUpper().Contains("WAYBILL") Or UrlElement.InnerText.ToUpper().Contains("FORM") Then
+                Dim WaybillsAndForms As New List(Of String)
+                For Each UrlElement As XmlElement In nodeList
+                    ' The match is case-insensitive and covers every URL naming a waybill or a form,
+                    ' including versioned form names.
+                    If UrlElement.InnerText.ToUpper().Contains("WAYBILL") Or UrlElement.InnerText.ToUpper().Contains("FORM") Then
 
-                    ' добавляем все что содержат Waybill или Form(встречается FormBRegInfo_v2)
-                    WaybillsAndForms.Add(UrlElement.InnerText)
-                End If
-            Next
-
-            Dim TTNPairList = New List(Of TTNPair)
-            Dim TTNList = New List(Of TTN)
-            Dim Form2List = New List(Of Form2RegInfo)
-
-            For Each record As String In WaybillsAndForms
-                ' A URL containing both WAYBILL and FORM is treated as a waybill. Only URLs with
-                ' FORM alone become registration forms.
-                If record.ToUpper().Contains("WAYBILL") Then
-                    TTNList.Add(New TTN(record))
-                Else
-                    Form2List.Add(New Form2RegInfo(record))
-                End If
-            Next
-
-            ' A waybill is kept only if a registration form with the same Identity and Number was
-            ' fetched in this tick. A waybill without its form is not saved this time.
-            For Each waybill As TTN In TTNList
-                For Each form As Form2RegInfo In Form2List
-                    If waybill.Identity = form.Identity And waybill.Number = form.Number Then
-                        TTNPairList.Add(New TTNPair(waybill, form))
+                        ' добавляем все что содержат Waybill или Form(встречается FormBRegInfo_v2)
+                        WaybillsAndForms.Add(UrlElement.InnerText)
                     End If
                 Next
-            Next
 
-            ' Raised for the saving loop only; Form6_Closing refuses to close while it is True.
-            IsWaybillProcessing = True
+                Dim TTNPairList = New List(Of TTNPair)
+                Dim TTNList = New List(Of TTN)
+                Dim Form2List = New List(Of Form2RegInfo)
 
-            For Each TTNPair As TTNPair In TTNPairList
-                Dim TTNNumber_INI As String = ReadIni(TTN_FolderRSA & "TTN_List.ini",
-                                                      "TTNFileList",
-                                                      TTNPair.Number)
+                For Each record As String In WaybillsAndForms
+                    ' A URL containing both WAYBILL and FORM is treated as a waybill. Only URLs with
+                    ' FORM alone become registration forms.
+                    If record.ToUpper().Contains("WAYBILL") Then
+                        TTNList.Add(New TTN(record))
+                    Else
+                        Form2List.Add(New Form2RegInfo(record))
+                    End If
+                Next
 
-                ' A number already present in TTN_List.ini is skipped. This is the only check that
-                ' keeps a waybill from being saved twice, so the key is the waybill number, not
-                ' the file.
-                If Not (TTNNumber_INI = "") Then
-                    Continue For
-                End If
+                ' A waybill is kept only if a registration form with the same Identity and Number was
+                ' fetched in this tick. A waybill without its form is not saved this time.
+                For Each waybill As TTN In TTNList
+                    For Each form As Form2RegInfo In Form2List
+                        If waybill.Identity = form.Identity And waybill.Number = form.Number Then
+                            TTNPairList.Add(New TTNPair(waybill, form))
+                        End If
+                    Next
+                Next
 
-                SetStatus("Загрузка новых накладных...")
+                ' Raised for the saving loop only; Form6_Closing refuses to close while it is True.
+                IsWaybillProcessing = True
 
-                ' Name = date prefix + number without forbidden characters + a new GUID. For
-                ' example, number "A/12" gives "<date>-A12-<guid>". The GUID keeps names unique
-                ' when sanitized numbers collide.
-                Dim outputFile As String = GetDateTire() & "-" & ToAcceptedFileName(TTNPair.Number) & "-" & Guid.NewGuid().ToString()
-                Dim FileList = outputFile & ".xml"
-                Dim FileListFormFBRegInfo = outputFile & "-FormBRegInfo.xml"
+                For Each TTNPair As TTNPair In TTNPairList
+                    Dim TTNNumber_INI As String = ReadIni(TTN_FolderRSA & "TTN_List.ini",
+                                                          "TTNFileList",
+                                                          TTNPair.Number)
 
-                Dim fileName = TTN_FolderRSA & FileList
-
-                SetStatus(String.Format("Сохранение новой накладной {0}...", TTNPair.Number))
-
-                ' Both files are saved before any index entry is written. If a save throws, the
-                ' index is never updated for this number, and the number is not skipped on a later
-                ' tick.
-                TTNPair.TTN.XMLDoc.Save(fileName)
-                TTNPair.Form2RegInfo.XMLDoc.Save(TTN_FolderRSA & FileListFormFBRegInfo)
-
-                ' The file name is stored without the folder; LoadTTNList prefixes the folder
-                ' again.
-                WriteIni(TTN_FolderRSA & "TTN_List.ini",
-                         "TTNFileList",
-                         TTNPair.Number,
-                         FileList)
-
-                '--- проверка на файл n записать в файл новый номер накладной
-                If IO.File.Exists(TTN_FolderRSA & "TTN_NumberList.ini") Then
-                    Dim StrCount As String = ReadIni(TTN_FolderRSA & "TTN_NumberList.ini", "TTNNumberList", "Count")
-
-                    ' StrCount is read as a string, and VB converts it for the addition. For
-                    ' example, Count "3" becomes 4, and the new number is written under key 4, so
-                    ' the keys stay 1..Count.
-                    WriteIni(TTN_FolderRSA & "TTN_NumberList.ini", "TTNNumberList", "Count", StrCount + 1)
-                    WriteIni(TTN_FolderRSA & "TTN_NumberList.ini", "TTNNumberList", StrCount + 1, TTNPair.Number)
-                Else
-                    '--- запись в файл n numberwaybill
-                    WriteIni(TTN_FolderRSA & "TTN_NumberList.ini", "TTNNumberList", "Count", 1)
-                    WriteIni(TTN_FolderRSA & "TTN_NumberList.ini", "TTNNumberList", 1, TTNPair.Number)
-
-                End If
-                SetStatus(String.Format("Загрузка накладной {0} в программу...", TTNPair.Number))
-
-                ' The array grows so that the new path sits at the same index as the row added
-                ' below. Folder_Count started at the row count, so row index and array index stay
-                ' aligned.
-                ReDim Preserve WayBillListFileID(Folder_Count)
-
-                WayBillListFileID(Folder_Count) = TTN_FolderRSA & FileList
-                Folder_Count += 1
-
-                With Me.ListView1
-                    ' The number comes from the pair here, not from GetWayBill_Name as in
-                    ' LoadTTNList.
-                    Dim LVI = .Items.Add("")
-                    LVI.SubItems.Add(TTNPair.Number)
-                    LVI.SubItems.Add(GetWayBill_Date(fileName))
-                    LVI.SubItems.Add(GetWayBill_ShippingDate(fileName))
-                    LVI.SubItems.Add(GetWayBill_Provider(fileName))
-                    LVI.SubItems.Add(GetWayBill_Summ(fileName) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol.ToString())
-
-                    Dim UnLoadPoint As String = GetAtrib_Single(fileName, "wb:TRAN_UNLOADPOINT")
-
-                    If UnLoadPoint = "" Then
-                        UnLoadPoint = GetAtrib_Single(fileName, "wb2:TRAN_UNLOADPOINT")
+                    ' A number already present in TTN_List.ini is skipped. This is the only check that
+                    ' keeps a waybill from being saved twice, so the key is the waybill number, not
+                    ' the file.
+                    If Not (TTNNumber_INI = "") Then
+                        Continue For
                     End If
 
-                    If UnLoadPoint = "" Then
-                        UnLoadPoint = GetAtrib_Single(fileName, "wb3:TRAN_UNLOADPOINT")
+                    SetStatus("Загрузка новых накладных...")
+
+                    ' Name = date prefix + number without forbidden characters + a new GUID. For
+                    ' example, number "A/12" gives "<date>-A12-<guid>". The GUID keeps names unique
+                    ' when sanitized numbers collide.
+                    Dim outputFile As String = GetDateTire() & "-" & ToAcceptedFileName(TTNPair.Number) & "-" & Guid.NewGuid().ToString()
+                    Dim FileList = outputFile & ".xml"
+                    Dim FileListFormFBRegInfo = outputFile & "-FormBRegInfo.xml"
+
+                    Dim fileName = TTN_FolderRSA & FileList
+
+                    SetStatus(String.Format("Сохранение новой накладной {0}...", TTNPair.Number))
+
+                    ' Both files are saved before any index entry is written. If a save throws, the
+                    ' index is never updated for this number, and the number is not skipped on a later
+                    ' tick.
+                    TTNPair.TTN.XMLDoc.Save(fileName)
+                    TTNPair.Form2RegInfo.XMLDoc.Save(TTN_FolderRSA & FileListFormFBRegInfo)
+
+                    ' The file name is stored without the folder; LoadTTNList prefixes the folder
+                    ' again.
+                    WriteIni(TTN_FolderRSA & "TTN_List.ini",
+                             "TTNFileList",
+                             TTNPair.Number,
+                             FileList)
+
+                    '--- проверка на файл n записать в файл новый номер накладной
+                    If IO.File.Exists(TTN_FolderRSA & "TTN_NumberList.ini") Then
+                        Dim StrCount As String = ReadIni(TTN_FolderRSA & "TTN_NumberList.ini", "TTNNumberList", "Count")
+
+                        ' StrCount is read as a string, and VB converts it for the addition. For
+                        ' example, Count "3" becomes 4, and the new number is written under key 4, so
+                        ' the keys stay 1..Count.
+                        WriteIni(TTN_FolderRSA & "TTN_NumberList.ini", "TTNNumberList", "Count", StrCount + 1)
+                        WriteIni(TTN_FolderRSA & "TTN_NumberList.ini", "TTNNumberList", StrCount + 1, TTNPair.Number)
+                    Else
+                        '--- запись в файл n numberwaybill
+                        WriteIni(TTN_FolderRSA & "TTN_NumberList.ini", "TTNNumberList", "Count", 1)
+                        WriteIni(TTN_FolderRSA & "TTN_NumberList.ini", "TTNNumberList", 1, TTNPair.Number)
+
                     End If
+                    SetStatus(String.Format("Загрузка накладной {0} в программу...", TTNPair.Number))
 
-                    If UnLoadPoint = "" Then
-                        UnLoadPoint = GetAtrib_Single(fileName, "wb4:TRAN_UNLOADPOINT")
-                    End If
+                    ' The array grows so that the new path sits at the same index as the row added
+                    ' below. Folder_Count started at the row count, so row index and array index stay
+                    ' aligned.
+                    ReDim Preserve WayBillListFileID(Folder_Count)
 
-                    LVI.SubItems.Add(UnLoadPoint)
+                    WayBillListFileID(Folder_Count) = TTN_FolderRSA & FileList
+                    Folder_Count += 1
 
-                End With
-            Next
-            IsWaybillProcessing = False
-            SetStatus()
+                    With Me.ListView1
+                        ' The number comes from the pair here, not from GetWayBill_Name as in
+                        ' LoadTTNList.
+                        Dim LVI = .Items.Add("")
+                        LVI.SubItems.Add(TTNPair.Number)
+                        LVI.SubItems.Add(GetWayBill_Date(fileName))
+                        LVI.SubItems.Add(GetWayBill_ShippingDate(fileName))
+                        LVI.SubItems.Add(GetWayBill_Provider(fileName))
+                        LVI.SubItems.Add(GetWayBill_Summ(fileName) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol.ToString())
+
+                        Dim UnLoadPoint As String = GetAtrib_Single(fileName, "wb:TRAN_UNLOADPOINT")
+
+                        If UnLoadPoint = "" Then
+                            UnLoadPoint = GetAtrib_Single(fileName, "wb2:TRAN_UNLOADPOINT")
+                        End If
+
+                        If UnLoadPoint = "" Then
+                            UnLoadPoint = GetAtrib_Single(fileName, "wb3:TRAN_UNLOADPOINT")
+                        End If
+
+                        If UnLoadPoint = "" Then
+                            UnLoadPoint = GetAtrib_Single(fileName, "wb4:TRAN_UNLOADPOINT")
+                        End If
+
+                        LVI.SubItems.Add(UnLoadPoint)
+
+                    End With
+                Next
+                IsWaybillProcessing = False
+                SetStatus()
+            Catch ex As Exception
+                ErrorLogWrite(ex)
+                IsWaybillProcessing = False
+                SetStatus()
+            End Try
         End If
     End Sub
 
@@ -867,19 +875,19 @@ Public Class Form6
 
         Try
             ' Suppresses Excel prompts, such as overwriting an existing file, during SaveAs. A
-            ' save error is only logged.
+            ' save error is logged and passed on to the caller once Excel is closed.
             objExcel.DisplayAlerts = 0
-            excelwb.SaveAs(FileName)
+            excelwb.SaveAs(FileName, If(LCase(FileName).EndsWith(".xls"), 56, 51)) ' 56: .xls, 51: .xlsx
         Catch ee As Exception
             ErrorLogWrite(ee)
+            Throw
+        Finally
+            ' Workbooks are closed and Excel is quit so no hidden Excel process stays behind.
+            objExcel.Workbooks.Close()
+            objExcel.quit()
+            objExcel.DisplayAlerts = 1
+            objExcel = Nothing
         End Try
-
-
-        ' Workbooks are closed and Excel is quit so no hidden Excel process stays behind.
-        objExcel.Workbooks.Close()
-        objExcel.quit()
-        objExcel.DisplayAlerts = 1
-        objExcel = Nothing
     End Sub
 
     Private Sub MicrosoftOfficeToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles MicrosoftOfficeToolStripMenuItem.Click

@@ -57,6 +57,10 @@ Public Class Form7
                 .Columns.Add("ИНН")
                 .Columns.Add("Производитель", 150)
                 .Columns.Add("Полный адрес", 500)
+                .Columns.Add("FSRAR_ID импортёра", 100)
+                .Columns.Add("ИНН импортёра")
+                .Columns.Add("Импортёр", 150)
+                .Columns.Add("Полный адрес", 500)
                 .FullRowSelect = True
             End With
 
@@ -70,10 +74,10 @@ Public Class Form7
                 tmrOst.Enabled = True
                 Button1.Enabled = False
                 TextBox1.Enabled = False
+                SetStatus("Ожидание продукции проивзодителя...")
                 ' Check straight away for a reply to the request saved before the restart, instead
                 ' of waiting a full 60000 ms interval.
                 tmrost_Tick(Me, e)
-                SetStatus("Ожидание продукции проивзодителя...")
             End If
         Catch ex As Exception
             ErrorLogWrite(ex)
@@ -262,11 +266,15 @@ Public Class Form7
                 .Columns.Add("ИНН")
                 .Columns.Add("Производитель", 150)
                 .Columns.Add("Полный адрес", 500)
+                .Columns.Add("FSRAR_ID импортёра", 100)
+                .Columns.Add("ИНН импортёра")
+                .Columns.Add("Импортёр", 150)
+                .Columns.Add("Полный адрес", 500)
                 .FullRowSelect = True
             End With
             ' QueryAP returns either text starting with "error" or the reply id to wait for.
             Dim str As String = QueryAP(LocalHost, TextBox1.Text)
-            If (Mid(str, 1, 5) = "error") Then
+            If (str = "" Or Mid(str, 1, 5) = "error") Then
                 MsgBox(str)
                 Button1.Enabled = True
                 TextBox1.Enabled = True

@@ -73,10 +73,10 @@ Public Class Form8
                 tmrOst.Enabled = True
                 Button1.Enabled = False
                 TextBox2.Enabled = False
-                ' Polling once right away avoids waiting the full 60 000 ms timer interval before
-                ' the first check.
-                tmrost_Tick(Me, e)
                 SetStatus("Ожидание информации...")
+                ' Polling once right away avoids waiting the full 60 000 ms timer interval before
+                ' the first check; a reply found now resets the title.
+                tmrost_Tick(Me, e)
             End If
         Catch ex As Exception
             ErrorLog.ErrorLogWrite(ex)
@@ -265,7 +265,7 @@ Public Class Form8
             tmpStr = QueryAPCode(LocalHost, TextBox2.Text.Trim)
             ' QueryAPCode returns either a reply ID or a message whose first five characters are
             ' "error".
-            If Mid(tmpStr, 1, 5) = "error" Then
+            If tmpStr = "" Or Mid(tmpStr, 1, 5) = "error" Then
                 MsgBox(tmpStr)
                 Button1.Enabled = True
                 TextBox2.Enabled = True
@@ -495,6 +495,10 @@ Public Class Form8
                                         My.Computer.FileSystem.WriteAllText("db\Archived QueryAP\QueryApCodeList.txt", TextBox2.Text & vbCrLf, True)
                                         My.Computer.FileSystem.WriteAllText("db\Archived QueryAP\QueryApCodeName.txt", ADDRESS_description_tmp & vbCrLf, True)
                                     End If
+                                    ' Appending nothing makes both lists exist for the reads below,
+                                    ' also when the first reply had no name to keep.
+                                    My.Computer.FileSystem.WriteAllText("db\Archived QueryAP\QueryApCodeList.txt", "", True)
+                                    My.Computer.FileSystem.WriteAllText("db\Archived QueryAP\QueryApCodeName.txt", "", True)
 
                                     If My.Computer.FileSystem.FileExists("db\WaitQueryAPCode.txt") Then My.Computer.FileSystem.DeleteFile("db\WaitQueryAPCode.txt")
                                     If My.Computer.FileSystem.FileExists("db\WaitCode.txt") Then My.Computer.FileSystem.DeleteFile("db\WaitCode.txt")

@@ -590,7 +590,11 @@ Public Class Form9
                 End If
             Catch ex As SystemException
                 ErrorLogWrite(ex)
+                ' The timer is held while the box is open, so boxes do not pile up.
+                Dim Polling As Boolean = TmrAnswer.Enabled
+                TmrAnswer.Stop()
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Ошибка!")
+                TmrAnswer.Enabled = Polling
             End Try
         End If
     End Sub
@@ -767,15 +771,16 @@ Public Class Form9
 
         Try
             app.DisplayAlerts = 0
-            libro.SaveAs(FileName)
+            libro.SaveAs(FileName, If(LCase(FileName).EndsWith(".xls"), 56, 51)) ' 56: .xls, 51: .xlsx
         Catch ex As Exception
             ErrorLogWrite(ex)
+            Throw
+        Finally
+            app.Workbooks.Close()
+            app.quit()
+            app.DisplayAlerts = 1
+            app = Nothing
         End Try
-
-        app.Workbooks.Close()
-        app.quit()
-        app.DisplayAlerts = 1
-        app = Nothing
     End Sub
 
     Private Sub MicrosoftOfficeToolStripMenuItem_Click(sender As Object, e As System.EventArgs) Handles MicrosoftOfficeToolStripMenuItem.Click

@@ -694,19 +694,18 @@ Public Class FormDivisive
 										Dim NewPosition As XmlNode = xmlTemplate.CreateNode(XmlNodeType.Element, quant.Prefix, "Position", quant.NamespaceURI)
 
 										Dim NewIdentity As XmlNode = xmlTemplate.CreateNode(XmlNodeType.Element, NewPosition.Prefix, "Identity", NewPosition.NamespaceURI)
-										NewIdentity.InnerText = i + 1
+										NewIdentity.InnerText = LV.Items.Item(i).Text
 										NewPosition.AppendChild(NewIdentity)
 
 										NewIdentity = xmlTemplate.CreateNode(XmlNodeType.Element, NewPosition.Prefix, "RealQuantity", NewPosition.NamespaceURI)
-										' RealQuantity is the column 3 text as displayed. Unless
-										' edited, a waybill quantity of "12.5" goes out as "12,5",
-										' because loading turned the point into a comma.
-										NewIdentity.InnerText = LV.Items.Item(i).SubItems(3).Text
+										' RealQuantity is the column 3 text with the comma that
+										' loading put in turned back into a decimal point.
+										NewIdentity.InnerText = Replace(LV.Items.Item(i).SubItems(3).Text, ",", ".")
 										NewPosition.AppendChild(NewIdentity)
 
 										' The id comes from the child of wbr:Content in
-										' "-FormBRegInfo.xml" whose index equals the row index i,
-										' so that file and the list must be in the same order. The
+										' "-FormBRegInfo.xml" whose index matches the row's number,
+										' so a sorted list still pairs each row with its own. The
 										' same node is appended for every child found. A node
 										' already in the tree is moved, so the position ends with
 										' one InformF2RegId holding the last child's text. With no
@@ -719,7 +718,7 @@ Public Class FormDivisive
 
 											Dim BRegInfo As XmlNode = xmlBRegInfo.GetElementsByTagName("wbr:Content").Item(0)
 											For j As Integer = 0 To BRegInfo.ChildNodes.Count - 1
-												If i = j Then
+												If CInt(LV.Items.Item(i).Text) - 1 = j Then
 													Dim position As XmlNodeList = BRegInfo.ChildNodes.Item(j).ChildNodes
 													For Each xe As XmlNode In position
 														If xe.Name = "wbr:InformBRegId" Or xe.Name = "wbr:InformF2RegId" Then
@@ -879,16 +878,15 @@ Public Class FormDivisive
 										Dim NewPosition As XmlNode = xmlTemplate.CreateNode(XmlNodeType.Element, quant.Prefix, "Position", quant.NamespaceURI)
 
 										Dim NewIdentity As XmlNode = xmlTemplate.CreateNode(XmlNodeType.Element, NewPosition.Prefix, "Identity", NewPosition.NamespaceURI)
-										NewIdentity.InnerText = i + 1
+										NewIdentity.InnerText = LV.Items.Item(i).Text
 										NewPosition.AppendChild(NewIdentity)
 
 										NewIdentity = xmlTemplate.CreateNode(XmlNodeType.Element, NewPosition.Prefix, "RealQuantity", NewPosition.NamespaceURI)
-										NewIdentity.InnerText = LV.Items.Item(i).SubItems(3).Text
+										NewIdentity.InnerText = Replace(LV.Items.Item(i).SubItems(3).Text, ",", ".")
 										NewPosition.AppendChild(NewIdentity)
 
-										' Same index-based lookup as in WayBillAct_Divisive_v2:
-										' FormBRegInfo entry j is used for list row i only when j
-										' = i.
+										' Same lookup as in WayBillAct_Divisive_v2: FormBRegInfo
+										' entry j is used for the row whose number is j + 1.
 										NewIdentity = xmlTemplate.CreateNode(XmlNodeType.Element, NewPosition.Prefix, "InformF2RegId", NewPosition.NamespaceURI)
 										Dim path = Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml"
 										If FileIO.FileSystem.FileExists(path) Then
@@ -897,7 +895,7 @@ Public Class FormDivisive
 
 											Dim BRegInfo As XmlNode = xmlBRegInfo.GetElementsByTagName("wbr:Content").Item(0)
 											For j As Integer = 0 To BRegInfo.ChildNodes.Count - 1
-												If i = j Then
+												If CInt(LV.Items.Item(i).Text) - 1 = j Then
 													Dim position As XmlNodeList = BRegInfo.ChildNodes.Item(j).ChildNodes
 													For Each xe As XmlNode In position
 														If xe.Name = "wbr:InformBRegId" Or xe.Name = "wbr:InformF2RegId" Then
@@ -1063,16 +1061,15 @@ Public Class FormDivisive
 										Dim NewPosition As XmlNode = xmlTemplate.CreateNode(XmlNodeType.Element, quant.Prefix, "Position", quant.NamespaceURI)
 
 										Dim NewIdentity As XmlNode = xmlTemplate.CreateNode(XmlNodeType.Element, NewPosition.Prefix, "Identity", NewPosition.NamespaceURI)
-										NewIdentity.InnerText = i + 1
+										NewIdentity.InnerText = LV.Items.Item(i).Text
 										NewPosition.AppendChild(NewIdentity)
 
 										NewIdentity = xmlTemplate.CreateNode(XmlNodeType.Element, NewPosition.Prefix, "RealQuantity", NewPosition.NamespaceURI)
-										NewIdentity.InnerText = LV.Items.Item(i).SubItems(3).Text
+										NewIdentity.InnerText = Replace(LV.Items.Item(i).SubItems(3).Text, ",", ".")
 										NewPosition.AppendChild(NewIdentity)
 
-										' Same index-based lookup as in WayBillAct_Divisive_v2:
-										' FormBRegInfo entry j is used for list row i only when j
-										' = i.
+										' Same lookup as in WayBillAct_Divisive_v2: FormBRegInfo
+										' entry j is used for the row whose number is j + 1.
 										NewIdentity = xmlTemplate.CreateNode(XmlNodeType.Element, NewPosition.Prefix, "InformF2RegId", NewPosition.NamespaceURI)
 										Dim path = Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-FormBRegInfo.xml"
 										If FileIO.FileSystem.FileExists(path) Then
@@ -1081,7 +1078,7 @@ Public Class FormDivisive
 
 											Dim BRegInfo As XmlNode = xmlBRegInfo.GetElementsByTagName("wbr:Content").Item(0)
 											For j As Integer = 0 To BRegInfo.ChildNodes.Count - 1
-												If i = j Then
+												If CInt(LV.Items.Item(i).Text) - 1 = j Then
 													Dim position As XmlNodeList = BRegInfo.ChildNodes.Item(j).ChildNodes
 													For Each xe As XmlNode In position
 														If xe.Name = "wbr:InformBRegId" Or xe.Name = "wbr:InformF2RegId" Then
@@ -1212,7 +1209,11 @@ Public Class FormDivisive
 				End If
 
 			Catch ex As System.SystemException
+				' The timer is held while the box is open, so boxes do not pile up.
+				Dim Polling As Boolean = TmrAnswer.Enabled
+				TmrAnswer.Stop()
 				MsgBox(ex.Message, MsgBoxStyle.Critical, "Ошибка!")
+				TmrAnswer.Enabled = Polling
 				ErrorLogWrite(ex)
 			End Try
 		End If
@@ -1235,7 +1236,7 @@ Public Class FormDivisive
 		End If
 
 		' Sorting reorders LV.Items. The act builders number positions and pick the FormBRegInfo
-		' entry by list index, not by the "№" column, so rows go out in the order currently shown.
+		' entry by the "№" column, so each row keeps its own entry in any order shown.
 		LV.ListViewItemSorter = New ListViewItemComparer(e.Column,
 			 LV.Sorting)
 

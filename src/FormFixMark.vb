@@ -107,7 +107,8 @@ Public Class FormFixMark
 
     Private Sub LV_KeyDown(sender As Object, e As KeyEventArgs) Handles LV.KeyDown
         If e.KeyCode = Keys.Return Then
-            If LV.SelectedIndices.Count = 0 Then Exit Sub
+            ' The marks list has no quantity column, so there is nothing to edit in it.
+            If LV.SelectedIndices.Count = 0 OrElse LV.Columns.Count < 5 Then Exit Sub
             Dim _ListSelectIndex As Integer
 
             ' With several rows selected, the last selected index is used.
@@ -199,13 +200,21 @@ Public Class FormFixMark
                 ' again.
                 WaitAnswerGUID_Off = ""
                 Button1.Enabled = True
+                ' A wait restored at load had turned the button into the cancel button.
+                If DefTextButton1 <> "" Then Button1.Text = DefTextButton1
+                Button1.ForeColor = Color.Black
+                SetStatus()
                 If FileExists(GlobalRSAFolder & "\" & "WaitOff.txt") Then
                     DeleteFile(GlobalRSAFolder & "\" & "WaitOff.txt")
                 End If
             End If
         Catch ex As SystemException
             ErrorLogWrite(ex)
+            ' The timer is held while the box is open, so boxes do not pile up.
+            Dim Polling As Boolean = TmrAnswer.Enabled
+            TmrAnswer.Stop()
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Ошибка!")
+            TmrAnswer.Enabled = Polling
         End Try
     End Sub
 

@@ -26,9 +26,9 @@ Public Class FormMarks
 
         xDoc.Load(FormBPath)
 
-        ' Only the first rst:MarkInfo element is read. A file without one leaves XmlNodes as
-        ' Nothing, and the next line throws.
+        ' Only the first rst:MarkInfo element is read. A file without one lists no marks.
         XmlNodes = xDoc.GetElementsByTagName("rst:MarkInfo").Item(0)
+        If XmlNodes Is Nothing Then Exit Sub
 
         XmlElement = XmlNodes.ChildNodes
         Dim Counter As Integer = XmlElement.Count
@@ -87,18 +87,20 @@ Public Class FormMarks
         '---------------------------------------------------------------------------
         Try
             ' Alerts are turned off so SaveAs overwrites an existing file without an Excel prompt.
-            ' A failed save is only logged, and Excel is still closed below.
+            ' A failed save is logged and passed on to the caller once Excel is closed.
             objApp.DisplayAlerts = 0
-            objBook.SaveAs(FileName)
+            objBook.SaveAs(FileName, If(LCase(FileName).EndsWith(".xls"), 56, 51)) ' 56: .xls, 51: .xlsx
         Catch ex As Exception
             ErrorLogWrite(ex)
+            Throw
+        Finally
+            '---------------------------------------------------------------------------
+            objApp.Workbooks.Close
+            ' Quit stops the hidden Excel process started by CreateObject.
+            objApp.quit
+            objApp.DisplayAlerts = 1
+            objApp = Nothing
         End Try
-        '---------------------------------------------------------------------------
-        objApp.Workbooks.Close
-        ' Quit stops the hidden Excel process started by CreateObject.
-        objApp.quit
-        objApp.DisplayAlerts = 1
-        objApp = Nothing
     End Sub
 
     Public Sub SetStatus(Optional ByVal msg As String = "")

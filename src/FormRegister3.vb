@@ -108,6 +108,11 @@ Partial Public Class FormRegister3
                 SetStatus("Ожидание перемещения...")
             End If
 
+            ' The automatic query still waiting for its reply is looked for again by AutoRequest.
+            If FileIO.FileSystem.FileExists(GlobalRSAFolder & "\WaitRestBCode_AUTOMATED.txt") Then
+                WaitMarkAnswerGUID_AUTOMATED = FileIO.FileSystem.ReadAllText(GlobalRSAFolder & "\WaitRestBCode_AUTOMATED.txt")
+            End If
+
             ' Set before the check, so Button1's caption can be restored even when no mark request
             ' was pending.
             DefTextButton1 = Button1.Text
@@ -321,7 +326,7 @@ Partial Public Class FormRegister3
 
                     ' A result starting with "error" is a failure message; anything else is taken
                     ' as the reply id.
-                    If Mid(ret, 1, 5) = "error" Then
+                    If ret = "" Or Mid(ret, 1, 5) = "error" Then
                         MsgBox(ret)
                         Button2.Enabled = True
                         tmrOst.Stop()
@@ -411,6 +416,8 @@ Partial Public Class FormRegister3
                                 ' Button2_Click, which includes producer data.
                                 Dim RSTNodess As XmlNode = NewDoc.GetElementsByTagName("rst:Products").Item(0)
                                 OSTATKI_Count = RSTNodess.ChildNodes.Count
+                                ' The rows LoadOst showed at load are replaced, not added to.
+                                LV.Items.Clear()
 
                                 For J = 0 To OSTATKI_Count - 1
                                     Dim RSTListItems As XmlNodeList = RSTNodess.ChildNodes.Item(J).ChildNodes
@@ -517,6 +524,9 @@ Partial Public Class FormRegister3
 
                                 tmrOst.Stop()
                                 Button2.Enabled = True
+                                ' A wait restored at load had the cancel hint added to the caption.
+                                If DefTextButton2 <> "" Then Button2.Text = DefTextButton2
+                                Button2.ForeColor = Color.Black
                                 tmrOst.Enabled = False
                                 ReplyID_OSTATKI = ""
                                 SetStatus()
@@ -544,6 +554,8 @@ Partial Public Class FormRegister3
                                 If tagComments = "" And tagOperationComm = "" Then Reply_Comm = Reply_Comm & "Незвестный результат по ссылке " & RSTNodes.Item(i).InnerText & vbNewLine & vbNewLine
 
                                 Button2.Enabled = True
+                                If DefTextButton2 <> "" Then Button2.Text = DefTextButton2
+                                Button2.ForeColor = Color.Black
                                 tmrOst.Enabled = False
                                 ReplyID_OSTATKI = ""
                                 SetStatus()
@@ -614,15 +626,16 @@ Partial Public Class FormRegister3
         Try
             ' Suppresses the overwrite prompt when the chosen file already exists.
             ExcelAppL.DisplayAlerts = 0
-            ExcelBookL.SaveAs(FileName)
+            ExcelBookL.SaveAs(FileName, If(LCase(FileName).EndsWith(".xls"), 56, 51)) ' 56: .xls, 51: .xlsx
         Catch ex As Exception
             ErrorLogWrite(ex)
+            Throw
+        Finally
+            ExcelAppL.Workbooks.Close()
+            ExcelAppL.quit()
+            ExcelAppL.DisplayAlerts = 1
+            ExcelAppL = Nothing
         End Try
-
-        ExcelAppL.Workbooks.Close()
-        ExcelAppL.quit()
-        ExcelAppL.DisplayAlerts = 1
-        ExcelAppL = Nothing
     End Sub
 
     ''' <summary>
@@ -750,7 +763,7 @@ Partial Public Class FormRegister3
 
                                 Dim ret = QueryRestBCode(LocalHost, AlcoCode)
 
-                                If Mid(ret, 1, 5) = "error" Then
+                                If ret = "" Or Mid(ret, 1, 5) = "error" Then
                                     MsgBox(ret)
                                     Button1.Enabled = True
                                     tmrMark.Stop()
@@ -1104,9 +1117,9 @@ Partial Public Class FormRegister3
 
             End If
 
-            ' forSet is exactly zero only when a tick lands on 10:00. Within this method, only
-            ' this branch restores Button1's default caption.
-            If forSet = TimeSpan.Zero Then
+            ' Once the ten minutes are over, whichever tick comes first restores Button1's default
+            ' caption. Within this method, only this branch restores it.
+            If forSet <= TimeSpan.Zero Then
                 Button1.Enabled = True
                 Timer1.Enabled = False
                 Button1.Text = DefTextButton1
@@ -1389,6 +1402,7 @@ Partial Public Class FormRegister3
         Else
             Button7.Text = "Автозапрос марок (Завершается...)"
             If LastReplyIsReceived Then
+                Button7.Text = "Автозапрос марок"
                 If Not Timer10MinCalc.Enabled Then
                     ' Manual requests are allowed again only if the ten-minute window is over.
                     Button1.Enabled = True
@@ -1407,8 +1421,8 @@ Partial Public Class FormRegister3
 
     ''' <summary>
     ''' One step of the automatic mark request for the head of ListAllFormB. The cycle is: send a
-    ''' query, start Timer10MinCalc, poll for the reply while the window runs, and send the next
-    ''' query only after the window ends. Queries are therefore at least ten minutes apart.
+    ''' query, start Timer10MinCalc, poll for the reply until it comes, and send the next query
+    ''' only after the window ends. Queries are therefore at least ten minutes apart.
     ''' </summary>
     Private Sub AutoRequest()
         Application.DoEvents()
@@ -1427,7 +1441,7 @@ Partial Public Class FormRegister3
                         ' tmrAutoRequestMark_Tick keeps polling until this query is answered.
                         LastReplyIsReceived = False
                         Dim ret = QueryRestBCode(LocalHost, AlcoCode)
-                        If Mid(ret, 1, 5) = "error" Then
+                        If ret = "" Or Mid(ret, 1, 5) = "error" Then
                             ' On error, the run is switched off and marked as answered, so
                             ' tmrAutoRequestMark_Tick can finish on its next tick.
                             Button7_Enabled = False
@@ -1447,6 +1461,10 @@ Partial Public Class FormRegister3
                     Catch ex As Exception
                         ErrorLogWrite(ex)
                     End Try
+                Else
+                    ' A reply that comes after the window, or after the form was reopened, is
+                    ' still looked for.
+                    LastReplyIsReceived = IsMarkRequestReceived()
                 End If
             Else
                 ' Polling happens only inside the ten-minute window, and stops once the reply to

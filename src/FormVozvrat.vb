@@ -34,8 +34,9 @@ Public Class FormVozvrat
 
     ''' <summary>
     ''' Opens Form1 as a quantity editor, prefilled with the row's name and quantity. The loop keeps
-    ''' the typed text if ".0000" occurs anywhere in it and otherwise appends ".0000": "12" becomes
-    ''' "12.0000", and "12.0000" stays. Empty text skips the loop and leaves the cell as it was.
+    ''' the typed text if ".0000" or a decimal comma occurs in it and otherwise appends ".0000": "12"
+    ''' becomes "12.0000", and "12.0000" and "2,5" stay. Empty text skips the loop and leaves the cell
+    ''' as it was.
     ''' </summary>
     Private Sub LV_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LV.MouseDoubleClick
         Try
@@ -46,7 +47,8 @@ Public Class FormVozvrat
             Form1.TextBox1.Text = LV.Items.Item(Index).SubItems(2).Text
             Form1.ShowDialog()
             For q As Integer = 1 To Form1.TextBox1.Text.Length
-                If Mid(Form1.TextBox1.Text, q, 5) = ".0000" Then
+                ' A fractional quantity such as "2,5" is kept as typed.
+                If Mid(Form1.TextBox1.Text, q, 5) = ".0000" Or InStr(Form1.TextBox1.Text, ",") > 0 Then
                     LV.Items.Item(Index).SubItems(2).Text = Form1.TextBox1.Text
                     Exit For
                 Else
@@ -423,10 +425,12 @@ Public Class FormVozvrat
             End If
 
         Catch ex As SystemException
-            ' The timer is not stopped here, so polling continues and this box appears again on
-            ' each failing tick.
             ErrorLogWrite(ex)
+            ' The timer is held while the box is open, so boxes do not pile up.
+            Dim Polling As Boolean = TmrAnswer.Enabled
+            TmrAnswer.Stop()
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Ошибка!")
+            TmrAnswer.Enabled = Polling
             Button6.Enabled = True
         End Try
     End Sub
@@ -454,7 +458,7 @@ Public Class FormVozvrat
 
                             SetStatus("Обработка запроса...")
                             Dim sS As String = SendTTNFromVosvrat(LocalHost)
-                            If Mid(sS, 1, 5) = "error" Then
+                            If sS = "" Or Mid(sS, 1, 5) = "error" Then
                                 MsgBox(sS)
                                 Button6.Enabled = True
                                 TmrAnswer.Stop()
@@ -476,10 +480,10 @@ Public Class FormVozvrat
                 Case 1
                     If MsgBox("Переместить данные позиции на Склад?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                         SetStatus("Обработка запроса...")
-                        ' No count check here; From2 skips only rows whose quantity is exactly
-                        ' "0".
+                        ' No count check here; From2 skips rows whose quantity is exactly "0" or
+                        ' "0.0000".
                         Dim sS As String = From2(LocalHost)
-                        If Mid(sS, 1, 5) = "error" Then
+                        If sS = "" Or Mid(sS, 1, 5) = "error" Then
                             MsgBox(sS)
                             Button6.Enabled = True
                             TmrAnswer.Stop()
@@ -507,7 +511,7 @@ Public Class FormVozvrat
                 Form1.TextBox1.Text = LV.Items.Item(Index).SubItems(2).Text
                 Form1.ShowDialog()
                 For q As Integer = 1 To Form1.TextBox1.Text.Length
-                    If Mid(Form1.TextBox1.Text, q, 5) = ".0000" Then
+                    If Mid(Form1.TextBox1.Text, q, 5) = ".0000" Or InStr(Form1.TextBox1.Text, ",") > 0 Then
                         LV.Items.Item(Index).SubItems(2).Text = Form1.TextBox1.Text
                         Exit For
                     Else
@@ -604,14 +608,14 @@ Public Class FormVozvrat
             ' they get 1 and 2.
             Dim clientid As Integer = 0
             For i As Integer = 0 To LV.Items.Count - 1
-                If LV.Items.Item(i).SubItems(2).Text <> "0" Then
+                If LV.Items.Item(i).SubItems(2).Text <> "0" And LV.Items.Item(i).SubItems(2).Text <> "0.0000" Then
                     Dim nodeClone As XmlNode = oXmlNd_Position.CloneNode(True)
                     For Each xmlElement As XmlElement In nodeClone
                         If xmlElement.Name = "tfs:Identity" Then xmlElement.InnerText = clientid + 1
                         ' Product code and form B reg ID come from list columns 7 and 9, not from
                         ' the waybill file.
                         If xmlElement.Name = "tfs:ProductCode" Then xmlElement.InnerText = LV.Items.Item(i).SubItems(7).Text
-                        If xmlElement.Name = "tfs:Quantity" Then xmlElement.InnerText = LV.Items.Item(i).SubItems(2).Text
+                        If xmlElement.Name = "tfs:Quantity" Then xmlElement.InnerText = Replace(LV.Items.Item(i).SubItems(2).Text, ",", ".")
                         If xmlElement.Name = "tfs:InformF2" Then
                             xmlElement.FirstChild.InnerText = LV.Items.Item(i).SubItems(9).Text
 
@@ -669,6 +673,8 @@ Public Class FormVozvrat
     Public Function SendTTNFromVosvrat(url As String) As String
         Try
             Dim newtname As String = InputBox("Введите уникальное имя для новой накладной, которое будет отображено получателю возврата", "Имя новой накладной", "Возврат-" & GetWayBill_Name(LoadedTTNForAdvancedView) & "-" & GetDateTire())
+            ' Cancel gives an empty name, and nothing is sent.
+            If newtname = "" Then Return "error: Не указано имя новой накладной"
             Dim xdoc As New XmlDocument
             Dim sFile As String = "templates\TTNv4.xml"
             Dim sFileOut As String = "request_files\TTNv4.xml"
@@ -755,7 +761,7 @@ Public Class FormVozvrat
                                     For Each nodeRootElement As XmlElement In nodeClone
                                         nodeRootElement.Prefix = "wb"
                                         If nodeRootElement.LocalName = "Identity" Then identity = nodeRootElement.InnerText
-                                        If nodeRootElement.LocalName = "Quantity" Then nodeRootElement.InnerText = LV.Items.Item(ii).SubItems(2).Text
+                                        If nodeRootElement.LocalName = "Quantity" Then nodeRootElement.InnerText = Replace(LV.Items.Item(ii).SubItems(2).Text, ",", ".")
                                         If nodeRootElement.LocalName = "InformF1" Or nodeRootElement.LocalName = "FARegId" Then nodeRootElement.FirstChild.InnerText = LV.Items.Item(ii).SubItems(8).Text
                                         ' identity is filled from the Identity child earlier in
                                         ' this same loop. This lookup therefore relies on Identity
@@ -786,7 +792,7 @@ Public Class FormVozvrat
             Dim url_ As String = ""
             Dim xmlR_ As New XmlDocument
             xmlR_.XmlResolver = Nothing
-            Dim RR As String = RequestUTM(url & "/opt/in/WayBill_v3", sFileOut)
+            Dim RR As String = RequestUTM(url & "/opt/in/WayBill_v4", sFileOut)
             xmlR_.LoadXml(RR)
             Dim Elem As XmlNodeList = xmlR_.GetElementsByTagName("url")
             For Each ELXData As XmlElement In Elem

@@ -170,7 +170,8 @@ Public Class FormWriteOff
 
     Private Sub LV_KeyDown(sender As Object, e As KeyEventArgs) Handles LV.KeyDown
         If e.KeyCode = Keys.Enter Then
-            If LV.SelectedIndices.Count Then
+            ' The marks list has no quantity column, so there is nothing to edit in it.
+            If LV.SelectedIndices.Count <> 0 AndAlso LV.Columns.Count > 4 Then
                 Dim ind = LV.SelectedIndices(LV.SelectedIndices.Count - 1)
 
                 Form1.Text = LV.Items(ind).SubItems(1).Text
@@ -431,12 +432,19 @@ Public Class FormWriteOff
                     MsgBox(strResults) '--- Выводим ответ-------------------------------------------------------------------------------------------------------------------------------------------------
                     Me.WaitAnswerGUID_Off = ""
                     Button1.Enabled = True
+                    ' A wait restored at load had turned the button into the cancel button.
+                    If DefTextButton1 <> "" Then Button1.Text = DefTextButton1
+                    Button1.ForeColor = Color.Black
                     If FileIO.FileSystem.FileExists(GlobalRSAFolder & "\WaitOff.txt") Then FileIO.FileSystem.DeleteFile(GlobalRSAFolder & "\WaitOff.txt")
                 End If
 
             Catch ex As SystemException
                 ErrorLog.ErrorLogWrite(ex)
+                ' The timer is held while the box is open, so boxes do not pile up.
+                Dim Polling As Boolean = TmrAnswer.Enabled
+                TmrAnswer.Stop()
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Ошибка!")
+                TmrAnswer.Enabled = Polling
             End Try
 
         End If

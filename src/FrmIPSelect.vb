@@ -29,14 +29,13 @@ Public Class FrmIPSelect
                         ' Config.ini keeps a [UTM] section where Count holds how many addresses
                         ' are stored and keys 1..Count hold the addresses.
                         Count = ReadIni(Application.StartupPath & "\Config.ini", "UTM", "Count")
-                        ' The string Count is converted at run time, so "3" + 1 writes key 4. If
-                        ' Count is empty the conversion throws, and the Catch shows the connection
-                        ' message.
-                        WriteIni(Application.StartupPath & "\Config.ini", "UTM", Count + 1, Mid(ComboBox1.Text, 1, ComboBox1.Text.Length - 1))
+                        ' Val reads the stored Count, so "3" writes key 4; with no Count yet the
+                        ' first address goes to key 1.
+                        WriteIni(Application.StartupPath & "\Config.ini", "UTM", Val(Count) + 1, Mid(ComboBox1.Text, 1, ComboBox1.Text.Length - 1))
                         ' The address is written before Count is raised. If this write fails, the
                         ' next save reuses the same key instead of leaving Count pointing past the
                         ' last entry.
-                        WriteIni(Application.StartupPath & "\Config.ini", "UTM", "Count", Count + 1)
+                        WriteIni(Application.StartupPath & "\Config.ini", "UTM", "Count", Val(Count) + 1)
                         frmMenu.Show()
                         Me.Close()
                     End If
@@ -56,8 +55,8 @@ Public Class FrmIPSelect
                         Me.UseWaitCursor = True
                         Dim Count As String
                         Count = ReadIni(Application.StartupPath & "\Config.ini", "UTM", "Count")
-                        WriteIni(Application.StartupPath & "\Config.ini", "UTM", Count + 1, ComboBox1.Text)
-                        WriteIni(Application.StartupPath & "\Config.ini", "UTM", "Count", Count + 1)
+                        WriteIni(Application.StartupPath & "\Config.ini", "UTM", Val(Count) + 1, ComboBox1.Text)
+                        WriteIni(Application.StartupPath & "\Config.ini", "UTM", "Count", Val(Count) + 1)
                         frmMenu.Show()
                         Me.Close()
                     End If
@@ -247,8 +246,8 @@ Public Class FrmIPSelect
                         Me.UseWaitCursor = True
                         Dim Count As String
                         Count = ReadIni(PathCon(Application.StartupPath & "\Config.ini"), "UTM", "Count")
-                        WriteIni(PathCon(Application.StartupPath & "\Config.ini"), "UTM", Count + 1, Mid(ComboBox1.Text, 1, ComboBox1.Text.Length - 1))
-                        WriteIni(PathCon(Application.StartupPath & "\Config.ini"), "UTM", "Count", Count + 1)
+                        WriteIni(PathCon(Application.StartupPath & "\Config.ini"), "UTM", Val(Count) + 1, Mid(ComboBox1.Text, 1, ComboBox1.Text.Length - 1))
+                        WriteIni(PathCon(Application.StartupPath & "\Config.ini"), "UTM", "Count", Val(Count) + 1)
                         frmMenu.Show()
                         Me.Close()
                     End If
@@ -268,8 +267,8 @@ Public Class FrmIPSelect
                         Me.UseWaitCursor = True
                         Dim Count As String
                         Count = ReadIni(PathCon(Application.StartupPath & "\Config.ini"), "UTM", "Count")
-                        WriteIni(PathCon(Application.StartupPath & "\Config.ini"), "UTM", Count + 1, ComboBox1.Text)
-                        WriteIni(PathCon(Application.StartupPath & "\Config.ini"), "UTM", "Count", Count + 1)
+                        WriteIni(PathCon(Application.StartupPath & "\Config.ini"), "UTM", Val(Count) + 1, ComboBox1.Text)
+                        WriteIni(PathCon(Application.StartupPath & "\Config.ini"), "UTM", "Count", Val(Count) + 1)
                         frmMenu.Show()
                         Me.Close()
                     End If

@@ -288,6 +288,7 @@ Module Module1
                 Return ""
             End Try
         End If
+        Return strCard
     End Function
 
     ''' <summary>
@@ -1553,11 +1554,8 @@ Module Module1
                     If el_2.Name = "qp:RequestDate" Then
                         Dim strSecond As String
                         Dim t As DateTime = DateTime.Now
-                        strSecond = t.ToLongTimeString
-                        ' ToLongTimeString follows the current culture. For an H:mm:ss pattern the
-                        ' hour is padded, so "9:05:07" becomes "09:05:07"; other patterns pass
-                        ' through unchanged.
-                        If Mid(strSecond, 2, 1) = ":" Then strSecond = "0" & strSecond
+                        ' The time is always HH:mm:ss, whatever the culture, e.g. "09:05:07".
+                        strSecond = t.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
                         el_2.FirstChild.Value = GetDateTire() & "T" & strSecond
                     End If
                     If el_2.Name = "qp:WBRegId" Then

@@ -86,9 +86,13 @@ Module Module2
 
             End With
             oProcess.Start()
+            ' stderr is drained in the background and stdout is read before the wait, so a full
+            ' pipe cannot block either side.
+            oProcess.BeginErrorReadLine()
             Dim oStreamReader As System.IO.StreamReader = oProcess.StandardOutput
+            Dim Output As String = oStreamReader.ReadToEnd
             oProcess.WaitForExit()
-            Return oStreamReader.ReadToEnd
+            Return Output
         Catch ex As Exception
             ErrorLogWrite(ex)
             Return Nothing
@@ -118,9 +122,11 @@ Module Module2
 
             End With
             oProcess.Start()
+            oProcess.BeginErrorReadLine()
             Dim oStreamReader As System.IO.StreamReader = oProcess.StandardOutput
+            Dim Output As String = oStreamReader.ReadToEnd
             oProcess.WaitForExit()
-            Return oStreamReader.ReadToEnd
+            Return Output
         Catch ex As Exception
             ErrorLogWrite(ex)
             Return Nothing
@@ -207,7 +213,8 @@ Module Module2
         Return returnvalue
     End Function
     ''' <summary>
-    ''' Always returns Nothing; the reply is only shown in a message box.
+    ''' Uploads the document as the multipart field xml_file. Always returns Nothing; the reply is
+    ''' only shown in a message box.
     ''' </summary>
     Public Function PostXML(ByVal URL_upload As String, ByVal file_path As String) As String
 
@@ -218,11 +225,12 @@ Module Module2
         Dim boundary = "----------------------------" & Int(Rnd(DateTime.Now.Ticks) * 10 ^ 7) & DateTime.Now.Ticks.ToString("x")
         wbClient.Headers.Add("Content-Type", "multipart/form-data; boundary=" & boundary)
 
-        Dim str As String = xml.OuterXml
-        Dim data = Encoding.ASCII.GetBytes(str)
+        Dim str As String = "--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""xml_file""; filename=""" & IO.Path.GetFileName(file_path) & """" & vbCrLf &
+            "Content-Type: text/xml" & vbCrLf & vbCrLf & xml.OuterXml & vbCrLf & "--" & boundary & "--" & vbCrLf
+        Dim data = Encoding.UTF8.GetBytes(str)
         Dim resp = wbClient.UploadData(URL_upload, "POST", data)
 
-        MsgBox(resp.ToString())
+        MsgBox(Encoding.UTF8.GetString(resp))
 
         PostXML = Nothing
         Exit Function

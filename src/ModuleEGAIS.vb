@@ -216,7 +216,8 @@ L0:
             End If
             Return returnvalue
         Catch ex As Exception
-            Return 0
+            ErrorLogWrite(ex)
+            Return ""
         End Try
 
     End Function

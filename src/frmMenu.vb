@@ -36,38 +36,38 @@ Public Class frmMenu
             End If
         End If
 
-        If OfflineMode = False Then
+        ' The inner Catch logs everything raised from here on. The outer handler with the address
+        ' prompt runs when the module cannot be reached at load, or if ErrorLogWrite itself throws.
+        Try
+            If OfflineMode = False Then
 
-            Dim wc = New System.Net.WebClient
-            ' The window is made visible here only when the page title at LocalHost is something
-            ' other than "УТМ".
-            If Regex.Match(wc.DownloadString(LocalHost), "\<title\b[^>]*\>\s*(?<Title>[\s\S]*?)\</title\>", RegexOptions.IgnoreCase).Groups("Title").Value <> "УТМ" Then
-                Me.Visible = True
-                Me.Show()
-            End If
-            wc.Dispose()
+                Dim wc = New System.Net.WebClient
+                ' The window is made visible here only when the page title at LocalHost is something
+                ' other than "УТМ".
+                If Regex.Match(wc.DownloadString(LocalHost), "\<title\b[^>]*\>\s*(?<Title>[\s\S]*?)\</title\>", RegexOptions.IgnoreCase).Groups("Title").Value <> "УТМ" Then
+                    Me.Visible = True
+                    Me.Show()
+                End If
+                wc.Dispose()
 
-            Init()
-            Label4.Text = UTM_ver
-            If FileIO.FileSystem.DirectoryExists(GlobalRSAFolder) = False Then
-                FileIO.FileSystem.CreateDirectory(GlobalRSAFolder)
-            End If
+                Init()
+                Label4.Text = UTM_ver
+                If FileIO.FileSystem.DirectoryExists(GlobalRSAFolder) = False Then
+                    FileIO.FileSystem.CreateDirectory(GlobalRSAFolder)
+                End If
 
-        Else
-            ErrorLog.LogInit()
+            Else
+                ErrorLog.LogInit()
 
-            ' INN is reread from INN.txt only in offline mode, and only when it is empty or a
-            ' change was flagged.
-            If INN = "" Or isINNChange Then
-                If FileIO.FileSystem.FileExists(PathCon(GlobalRSAFolder & "\INN.txt")) Then
-                    INN = FileIO.FileSystem.ReadAllText(PathCon(GlobalRSAFolder & "\INN.txt"))
+                ' INN is reread from INN.txt only in offline mode, and only when it is empty or a
+                ' change was flagged.
+                If INN = "" Or isINNChange Then
+                    If FileIO.FileSystem.FileExists(PathCon(GlobalRSAFolder & "\INN.txt")) Then
+                        INN = FileIO.FileSystem.ReadAllText(PathCon(GlobalRSAFolder & "\INN.txt"))
+                    End If
                 End If
             End If
-        End If
 
-        ' The inner Catch logs everything raised from here on. The outer handler with the address
-        ' prompt runs only if ErrorLogWrite itself throws.
-        Try
 20:         Try
 
 30:             Label5.Text = RSA
@@ -239,9 +239,9 @@ Public Class frmMenu
 
     Private Sub Label6_LinkClicked(sender As Object, e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles Label6.LinkClicked
 
-        ' Form22 is shown owned by this form. Its text box is filled only after Show, so it holds
-        ' the current INN.
-        Form22.Show(Me)
+        ' Form22 is shown owned by this form, or brought to the front when it is already open. Its
+        ' text box is filled only after Show, so it holds the current INN.
+        If Form22.Visible Then Form22.Activate() Else Form22.Show(Me)
         Form22.TextBox1.Text = INN
 
     End Sub
