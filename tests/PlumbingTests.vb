@@ -63,6 +63,26 @@ Public Class PlumbingTests
     End Sub
 
     <Fact>
+    Public Sub AProgramThatWritesMuchToItsErrorStreamStillEnds()
+        Dim run = Threading.Tasks.Task.Run(Function() Module2.RunProg("sh", "-c ""head -c 300000 /dev/zero | tr '\0' x >&2; echo done"""))
+        Assert.True(run.Wait(30000))
+        Assert.Equal("done", run.Result.Trim())
+    End Sub
+
+    <Fact>
+    Public Sub AnUploadedDocumentIsAFormFieldAndItsAnswerIsShown()
+        Using utm As New TestUtm()
+            Module1.QueryAPCode(Module1.LocalHost, "0000000000011111111")
+            Dim sent = utm.Egais.Out.Count
+            Using answers As New Dialogs()
+                Module2.PostXML(Module1.LocalHost & "/opt/in/QueryAP_v2", Module1.PathCon("request_files\QueryAPCode.xml"))
+                Assert.Contains("<url>", answers.Messages.Single())
+            End Using
+            Assert.Equal(sent + 1, utm.Egais.Out.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ADocumentTheModuleRefusesComesBackAsAnError()
         Using utm As New TestUtm()
             Module1.RSA = "030000999999"

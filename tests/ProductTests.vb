@@ -10,6 +10,35 @@ Public Class ProductTests
             TestUtm.Call(f, "LoadCPP")
             Assert.Equal(2, f.LV.Items.Count)
             Assert.Contains(f.LV.Items.Cast(Of ListViewItem), Function(i) i.SubItems.Cast(Of ListViewItem.ListViewSubItem).Any(Function(s) s.Text = "Москва, ул. Мира, д. 5, магазин 2"))
+
+            ' A client without a state or an address shows them empty, not the previous client's.
+            Dim saved As New XmlDocument
+            saved.Load(Module1.PathCon("db\" & Module1.INN & "-cpp.xml"))
+            Dim second = saved.GetElementsByTagName("rc:Client")(1)
+            For Each gone In {"oref:State", "oref:address"}
+                Dim n = CType(second, XmlElement).GetElementsByTagName(gone)(0)
+                n.ParentNode.RemoveChild(n)
+            Next
+            saved.Save(Module1.PathCon("db\" & Module1.INN & "-cpp.xml"))
+            TestUtm.Call(f, "LoadCPP")
+            Assert.Equal("", f.LV.Items(1).SubItems(5).Text)
+            Assert.Equal("", f.LV.Items(1).SubItems(6).Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARefusedOutletsRequestEndsTheWait()
+        Using utm As New TestUtm()
+            Module1.INN = "7700000000"
+            Dim f As New Form4()
+            f.ReplyID_CPP = Module1.CurrentCPP(Module1.LocalHost)
+            f.TmrCPP.Enabled = True
+            Using answers As New Dialogs()
+                TestUtm.Fire(f, "TmrCPP_Tick")
+                Assert.Contains("не найдены", answers.Messages.Single())
+            End Using
+            Assert.False(f.TmrCPP.Enabled)
+            Assert.True(f.Button2.Enabled)
         End Using
     End Sub
 
@@ -40,6 +69,15 @@ Public Class ProductTests
             TestUtm.Fire(f, "Form7_Load")
             f.ComboBox1.SelectedIndex = 0
             Assert.Equal(2, f.LV.Items.Count)
+
+            ' A fresh request's answer shows the importer's columns too.
+            f.TextBox1.Text = "7800000002"
+            TestUtm.Fire(f, "Button1_Click")
+            Using New Dialogs()
+                TestUtm.Fire(f, "tmrost_Tick")
+            End Using
+            Assert.Equal(2, f.LV.Items.Count)
+            Assert.Equal(f.LV.Items(0).SubItems.Count, f.LV.Columns.Count)
         End Using
     End Sub
 End Class

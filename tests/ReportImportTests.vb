@@ -24,6 +24,13 @@ Public Class ReportImportTests
             Assert.Equal("85", rows(0).SubItems(5).Text)
             Assert.Equal("0000000000044444444", rows(0).SubItems(6).Text)
             Assert.Equal("<пусто>", rows(2).SubItems(1).Text)
+
+            ' The priced act reads a quantity with a decimal point and writes the sum with one.
+            rows(0).SubItems(4).Text = "3.0000"
+            rows(0).Checked = True
+            Dim reply = ЕГАИС.My.MyProject.Forms.Form3_1.ActWriteOfShopWithPrice(Module1.LocalHost)
+            Assert.Equal("Accepted", TestUtm.Text(utm.Replies(reply).Single(), "tc:Conclusion"))
+            Assert.Contains(">255<", File.ReadAllText(Module1.PathCon("request_files\ActWriteOfShopv2_SumSale.xml")))
         End Using
     End Sub
 End Class

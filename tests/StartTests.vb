@@ -24,4 +24,18 @@ Public Class StartTests
             Assert.Equal("ООО Ромашка", menu.Label8.Text)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub AModuleGoneAtMenuLoadOffersTheAddressPicker()
+        Using utm As New TestUtm()
+            Module1.LocalHost = TestUtm.DeadHost()
+            Dim menu As New frmMenu()
+            Using answers As New Dialogs()
+                menu.Menu_Load(menu, EventArgs.Empty)
+                Assert.Equal(2, answers.Messages.Count)
+            End Using
+            Assert.True(ЕГАИС.My.MyProject.Forms.FrmIPSelect.Visible)
+            ЕГАИС.My.MyProject.Forms.FrmIPSelect.Hide()
+        End Using
+    End Sub
 End Class

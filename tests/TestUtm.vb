@@ -18,10 +18,7 @@ Public Class TestUtm
         Directory.CreateDirectory("request_files")
         If Directory.Exists("db") Then Directory.Delete("db", True)
         Directory.CreateDirectory("db")
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port As Integer = New Uri(DeadHost()).Port
         Server = New UtmStandIn.UtmServer(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "seed.xml"), port)
         Server.Start()
         Module1.LocalHost = "http://localhost:" & port
@@ -53,10 +50,24 @@ Public Class TestUtm
         Return If(n.Count = 0, "", n(0).InnerText)
     End Function
 
+    ''' <summary>An address on this machine where no module answers.</summary>
+    Public Shared Function DeadHost() As String
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Return "http://localhost:" & port
+    End Function
+
     ''' <summary>Runs a form's private handler, as its timer or button would.</summary>
     Public Shared Sub Fire(target As Object, handler As String)
         target.GetType().GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, {Nothing, EventArgs.Empty})
     End Sub
+
+    ''' <summary>A form's private field.</summary>
+    Public Shared Function Field(target As Object, name As String) As Object
+        Return target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(target)
+    End Function
 
     ''' <summary>Runs a form's private method.</summary>
     Public Shared Function [Call](target As Object, method As String, ParamArray args As Object()) As Object

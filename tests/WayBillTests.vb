@@ -52,6 +52,50 @@ Public Class WayBillTests
     End Sub
 
     <Fact>
+    Public Sub EachSavedWaybillKeepsOneRowAndItsOwnFile()
+        Using utm As New TestUtm()
+            LoadWayBills(utm)
+            File.Delete(Module1.PathCon(SavedFile("ВЗ-301")))
+            Dim kept = SavedFile("ПВ-402")
+            File.WriteAllText(Module1.PathCon(Microsoft.VisualBasic.Left(kept, kept.Length - 4) & "-TransitInfo.xml"), "не XML")
+            Dim f6 As New Form6()
+            TestUtm.Call(f6, "LoadTTNList")
+            Assert.Equal(1, f6.ListView1.Items.Count)
+            Assert.Equal("ПВ-402", f6.ListView1.Items(0).SubItems(1).Text)
+            Assert.EndsWith(Path.GetFileName(kept), CType(TestUtm.Field(f6, "WayBillListFileID"), String())(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnUnreachableModuleLeavesTheWaybillListFreeToClose()
+        Using utm As New TestUtm()
+            Module1.LocalHost = TestUtm.DeadHost()
+            Dim f6 = LoadWayBills(utm)
+            Assert.False(f6.IsWaybillProcessing)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheAnswerTimerWaitsWhileItsErrorIsShown()
+        Using utm As New TestUtm()
+            LoadWayBills(utm)
+            Dim f9 = Open("ВЗ-301")
+            f9.TmrAnswer.Start()
+            Module1.LocalHost = TestUtm.DeadHost()
+            Dim ticking As New List(Of Boolean)
+            Using New Dialogs(Function(d)
+                                  ticking.Add(f9.TmrAnswer.Enabled)
+                                  Return False
+                              End Function)
+                TestUtm.Fire(f9, "TmrAnswer_Tick")
+            End Using
+            Assert.Equal({False}, ticking)
+            Assert.True(f9.TmrAnswer.Enabled)
+            f9.TmrAnswer.Stop()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheIdentityOfAV4WaybillIsRead()
         Using utm As New TestUtm()
             LoadWayBills(utm)
@@ -93,11 +137,18 @@ Public Class WayBillTests
             Module1.LoadedTTNForAdvancedView = SavedFile("ВЗ-301")
             Dim fd As New FormDivisive()
             TestUtm.Fire(fd, "FormDivisive_Load")
-            fd.LV.Items(0).SubItems(3).Text = "7"
+            ' Sorted by name, the first position is no longer the first row.
+            Dim handle = fd.LV.Handle
+            TestUtm.Call(fd, "LV_ColumnClick", fd.LV, New ColumnClickEventArgs(1))
+            Dim first = fd.LV.Items.Cast(Of ListViewItem).Single(Function(i) i.Text = "1")
+            Assert.NotEqual(0, first.Index)
+            first.SubItems(3).Text = "6,5"
             Dim reply As String = TestUtm.Call(fd, "WayBillAct_Divisive_v3", Module1.LocalHost, "TTN-0000000301")
-            Assert.Equal("Differences", TestUtm.Text(LoadRequest("request_files\WayBillAct_Divisive_v3.xml"), "wa:IsAccept"))
+            Dim act = LoadRequest("request_files\WayBillAct_Divisive_v3.xml")
+            Assert.Equal("Differences", TestUtm.Text(act, "wa:IsAccept"))
+            Assert.Contains(act.GetElementsByTagName("wa:RealQuantity").Cast(Of XmlNode), Function(n) n.InnerText = "6.5")
             Assert.Equal("Confirm", TestUtm.Text(utm.Replies(reply)(1), "tc:OperationName"))
-            Assert.Equal(7D, utm.Egais.Register1.Single(Function(r) r.FormB = "FB-000000030100001").Quantity)
+            Assert.Equal(6.5D, utm.Egais.Register1.Single(Function(r) r.FormB = "FB-000000030100001").Quantity)
         End Using
     End Sub
 
@@ -142,15 +193,41 @@ Public Class WayBillTests
             Module1.LoadedTTNForAdvancedView = SavedFile("ВЗ-301")
             Dim fv As New FormVozvrat()
             TestUtm.Fire(fv, "FormVozvrat_Load")
-            fv.LV.Items(0).SubItems(2).Text = "4"
+            ' A fractional quantity typed in the dialog stays as typed.
+            ЕГАИС.My.MyProject.Forms.Form1 = Nothing
+            fv.Show()
+            fv.LV.Items(0).Selected = True
+            Using New Dialogs(Function(d)
+                                  Dim q = TryCast(d, Form1)
+                                  If q Is Nothing Then Return False
+                                  q.TextBox1.Text = "2,5"
+                                  q.Button1.PerformClick()
+                                  Return True
+                              End Function)
+                TestUtm.Call(fv, "LV_MouseDoubleClick", Nothing, Nothing)
+            End Using
+            Assert.Equal("2,5", fv.LV.Items(0).SubItems(2).Text)
+            fv.Hide()
             fv.LV.Items(1).SubItems(2).Text = "0"
+            ' Cancel in the name prompt sends nothing.
+            Dim sent = utm.Egais.Out.Count
+            Using New Dialogs(Function(d)
+                                  Dim cancel = d.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.DialogResult = DialogResult.Cancel)
+                                  If cancel Is Nothing Then Return False
+                                  cancel.PerformClick()
+                                  Return True
+                              End Function)
+                Assert.StartsWith("error", fv.SendTTNFromVosvrat(Module1.LocalHost))
+            End Using
+            Assert.Equal(sent, utm.Egais.Out.Count)
             Dim reply As String
             Using New Dialogs()
                 reply = fv.SendTTNFromVosvrat(Module1.LocalHost)
             End Using
             Dim ticket = utm.Replies(reply).Single()
             Assert.StartsWith("TTN-", TestUtm.Text(ticket, "tc:RegID"))
-            Assert.Equal(6D, utm.Egais.Register1.Single(Function(r) r.FormB = "FB-000000030100001").Quantity)
+            Assert.Equal("2.5", TestUtm.Text(LoadRequest("request_files\TTNv4.xml"), "wb:Quantity"))
+            Assert.Equal(7.5D, utm.Egais.Register1.Single(Function(r) r.FormB = "FB-000000030100001").Quantity)
         End Using
     End Sub
     <Fact>
