@@ -28,7 +28,10 @@ Public Class ReportImportTests
             ' The priced act reads a quantity with a decimal point and writes the sum with one.
             rows(0).SubItems(4).Text = "3.0000"
             rows(0).Checked = True
-            Dim reply = ЕГАИС.My.MyProject.Forms.Form3_1.ActWriteOfShopWithPrice(Module1.LocalHost)
+            Dim reply As String
+            Using New Dialogs()
+                reply = ЕГАИС.My.MyProject.Forms.Form3_1.ActWriteOfShopWithPrice(Module1.LocalHost)
+            End Using
             Assert.Equal("Accepted", TestUtm.Text(utm.Replies(reply).Single(), "tc:Conclusion"))
             Assert.Contains(">255<", File.ReadAllText(Module1.PathCon("request_files\ActWriteOfShopv2_SumSale.xml")))
         End Using
