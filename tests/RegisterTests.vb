@@ -161,7 +161,7 @@ Public Class RegisterTests
     ''' Double-clicks a row of a shown form and answers the quantity dialog (Form1) with a typed
     ''' value and OK; returns the unit the dialog offered.
     ''' </summary>
-    Private Shared Function TypeQuantity(f As Form, row As ListViewItem, value As String, Optional enter As Boolean = False) As String
+    Friend Shared Function TypeQuantity(f As Form, row As ListViewItem, value As String, Optional enter As Boolean = False) As String
         Dim unit As String = Nothing
         ' A fresh dialog, as on the first edit after the program starts.
         ЕГАИС.My.MyProject.Forms.Form1 = Nothing

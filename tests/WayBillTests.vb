@@ -194,18 +194,8 @@ Public Class WayBillTests
             Dim fv As New FormVozvrat()
             TestUtm.Fire(fv, "FormVozvrat_Load")
             ' A fractional quantity typed in the dialog stays as typed.
-            ЕГАИС.My.MyProject.Forms.Form1 = Nothing
             fv.Show()
-            fv.LV.Items(0).Selected = True
-            Using New Dialogs(Function(d)
-                                  Dim q = TryCast(d, Form1)
-                                  If q Is Nothing Then Return False
-                                  q.TextBox1.Text = "2,5"
-                                  q.Button1.PerformClick()
-                                  Return True
-                              End Function)
-                TestUtm.Call(fv, "LV_MouseDoubleClick", Nothing, Nothing)
-            End Using
+            RegisterTests.TypeQuantity(fv, fv.LV.Items(0), "2,5")
             Assert.Equal("2,5", fv.LV.Items(0).SubItems(2).Text)
             fv.Hide()
             fv.LV.Items(1).SubItems(2).Text = "0"
