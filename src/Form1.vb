@@ -1,4 +1,4 @@
-﻿''' <summary>
+''' <summary>
 ''' Quantity dialog. The caller sets Measure and TextBox1.Text, shows the dialog, and reads
 ''' TextBox1.Text and AcceptValue afterwards. Values typed in litres are converted back by dividing
 ''' by ten.
