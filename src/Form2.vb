@@ -204,9 +204,9 @@ Public Class Form2
                     Dim RegID As String = ""
                     Dim INN As String = ""
                     Dim KPP As String = ""
-                    Dim FSRAR_ID As String = ""
-                    Dim RegIOnCode As String = ""
+                    Dim RegionCode As String = ""
                     Dim Country As String = ""
+                    Dim ShortName As String = ""
                     Dim Adres As String = ""
                     For Each ChildNode As XmlNode In NodeList
                         If ChildNode.Name = "rst:Quantity" Then
@@ -222,27 +222,27 @@ Public Class Form2
                         End If
 
                         If ChildNode.Name = "rst:Product" Then
-                            For Each barcarNode2 As XmlNode In ChildNode
-                                If barcarNode2.Name = "pref:AlcCode" Then
-                                    AlkoKode = barcarNode2.InnerText
+                            For Each ProductField As XmlNode In ChildNode
+                                If ProductField.Name = "pref:AlcCode" Then
+                                    AlkoKode = ProductField.InnerText
                                 End If
-                                If barcarNode2.Name = "pref:FullName" Then
-                                    ExportName = barcarNode2.InnerText
+                                If ProductField.Name = "pref:FullName" Then
+                                    ExportName = ProductField.InnerText
                                 End If
-                                If barcarNode2.Name = "pref:Capacity" Then
-                                    Capacti = barcarNode2.InnerText
+                                If ProductField.Name = "pref:Capacity" Then
+                                    Capacti = ProductField.InnerText
                                 End If
-                                If barcarNode2.Name = "pref:AlcVolume" Then
-                                    Obem = barcarNode2.InnerText
+                                If ProductField.Name = "pref:AlcVolume" Then
+                                    Obem = ProductField.InnerText
                                 End If
-                                If barcarNode2.Name = "pref:ProductVCode" Then
-                                    Product_Vcode = barcarNode2.InnerText
+                                If ProductField.Name = "pref:ProductVCode" Then
+                                    Product_Vcode = ProductField.InnerText
                                 End If
-                                If barcarNode2.Name = "pref:Producer" Then
+                                If ProductField.Name = "pref:Producer" Then
                                     ' The producer is read in two shapes: fields nested under
                                     ' oref:UL, and fields directly under pref:Producer. The second
                                     ' pass runs after the first and overwrites any field it finds.
-                                    For Each ProducerNode As XmlElement In barcarNode2
+                                    For Each ProducerNode As XmlElement In ProductField
                                         If ProducerNode.Name = "oref:UL" Then
                                             For Each ULNode As XmlElement In ProducerNode
                                                 If ULNode.Name = "oref:ClientRegId" Then
@@ -255,15 +255,15 @@ Public Class Form2
                                                     KPP = ULNode.InnerText
                                                 End If
                                                 If ULNode.Name = "oref:ShortName" Then
-                                                    Country = ULNode.InnerText
+                                                    ShortName = ULNode.InnerText
                                                 End If
                                                 If ULNode.Name = "oref:address" Then
                                                     For Each AdressNode As XmlElement In ULNode
                                                         If AdressNode.Name = "oref:Country" Then
-                                                            RegIOnCode = AdressNode.InnerText
+                                                            Country = AdressNode.InnerText
                                                         End If
                                                         If AdressNode.Name = "oref:RegionCode" Then
-                                                            FSRAR_ID = AdressNode.InnerText
+                                                            RegionCode = AdressNode.InnerText
                                                         End If
                                                         If AdressNode.Name = "oref:description" Then
                                                             Adres = AdressNode.InnerText
@@ -273,7 +273,7 @@ Public Class Form2
                                             Next
                                         End If
                                     Next
-                                    For Each ProducerNode As XmlElement In barcarNode2
+                                    For Each ProducerNode As XmlElement In ProductField
                                         If ProducerNode.Name = "oref:ClientRegId" Then
                                             RegID = ProducerNode.InnerText
                                         End If
@@ -284,15 +284,15 @@ Public Class Form2
                                             KPP = ProducerNode.InnerText
                                         End If
                                         If ProducerNode.Name = "oref:ShortName" Then
-                                            Country = ProducerNode.InnerText
+                                            ShortName = ProducerNode.InnerText
                                         End If
                                         If ProducerNode.Name = "oref:address" Then
                                             For Each AdressNode As XmlElement In ProducerNode
                                                 If AdressNode.Name = "oref:Country" Then
-                                                    RegIOnCode = AdressNode.InnerText
+                                                    Country = AdressNode.InnerText
                                                 End If
                                                 If AdressNode.Name = "oref:RegionCode" Then
-                                                    FSRAR_ID = AdressNode.InnerText
+                                                    RegionCode = AdressNode.InnerText
                                                 End If
                                                 If AdressNode.Name = "oref:description" Then
                                                     Adres = AdressNode.InnerText
@@ -314,12 +314,12 @@ Public Class Form2
                         .SubItems.Add(KodeA)
                         .SubItems.Add(KodeB)
                         .SubItems.Add(Product_Vcode)
-                        .SubItems.Add(Country)
+                        .SubItems.Add(ShortName)
                         .SubItems.Add(INN)
                         .SubItems.Add(KPP)
                         .SubItems.Add(RegID)
-                        .SubItems.Add(RegIOnCode)
-                        .SubItems.Add(FSRAR_ID)
+                        .SubItems.Add(Country)
+                        .SubItems.Add(RegionCode)
                         .SubItems.Add(Adres)
                     End With
 
@@ -493,9 +493,9 @@ Public Class Form2
                                     Dim RegID As String = ""
                                     Dim INN As String = ""
                                     Dim KPP As String = ""
-                                    Dim FSRAR_ID As String = ""
-                                    Dim RegIOnCode As String = ""
+                                    Dim RegionCode As String = ""
                                     Dim Country As String = ""
+                                    Dim ShortName As String = ""
                                     Dim Adres As String = ""
 
                                     For Each ChildNode As XmlNode In NodeList
@@ -511,25 +511,25 @@ Public Class Form2
                                             KodeB = ChildNode.InnerText
                                         End If
                                         If ChildNode.Name = "rst:Product" Then
-                                            For Each barcarNode2 As XmlNode In ChildNode
-                                                If barcarNode2.Name = "pref:AlcCode" Then
-                                                    AlkoKode = barcarNode2.InnerText
+                                            For Each ProductField As XmlNode In ChildNode
+                                                If ProductField.Name = "pref:AlcCode" Then
+                                                    AlkoKode = ProductField.InnerText
                                                 End If
-                                                If barcarNode2.Name = "pref:FullName" Then
-                                                    ExportName = barcarNode2.InnerText
+                                                If ProductField.Name = "pref:FullName" Then
+                                                    ExportName = ProductField.InnerText
                                                 End If
-                                                If barcarNode2.Name = "pref:Capacity" Then
-                                                    Capacti = barcarNode2.InnerText
+                                                If ProductField.Name = "pref:Capacity" Then
+                                                    Capacti = ProductField.InnerText
                                                 End If
-                                                If barcarNode2.Name = "pref:AlcVolume" Then
-                                                    Obem = barcarNode2.InnerText
+                                                If ProductField.Name = "pref:AlcVolume" Then
+                                                    Obem = ProductField.InnerText
                                                 End If
-                                                If barcarNode2.Name = "pref:ProductVCode" Then
-                                                    Product_Vcode = barcarNode2.InnerText
+                                                If ProductField.Name = "pref:ProductVCode" Then
+                                                    Product_Vcode = ProductField.InnerText
                                                 End If
-                                                If barcarNode2.Name = "pref:Producer" Then
+                                                If ProductField.Name = "pref:Producer" Then
                                                     ' The producer's fields stand under oref:UL in the newer format.
-                                                    For Each ProducerNode As XmlElement In If(barcarNode2("oref:UL"), barcarNode2)
+                                                    For Each ProducerNode As XmlElement In If(ProductField("oref:UL"), ProductField)
                                                         If ProducerNode.Name = "oref:ClientRegId" Then
                                                             RegID = ProducerNode.InnerText
                                                         End If
@@ -540,15 +540,15 @@ Public Class Form2
                                                             KPP = ProducerNode.InnerText
                                                         End If
                                                         If ProducerNode.Name = "oref:ShortName" Then
-                                                            Country = ProducerNode.InnerText
+                                                            ShortName = ProducerNode.InnerText
                                                         End If
                                                         If ProducerNode.Name = "oref:address" Then
                                                             For Each AdressNode As XmlElement In ProducerNode
                                                                 If AdressNode.Name = "oref:Country" Then
-                                                                    RegIOnCode = AdressNode.InnerText
+                                                                    Country = AdressNode.InnerText
                                                                 End If
                                                                 If AdressNode.Name = "oref:RegionCode" Then
-                                                                    FSRAR_ID = AdressNode.InnerText
+                                                                    RegionCode = AdressNode.InnerText
                                                                 End If
                                                                 If AdressNode.Name = "oref:description" Then
                                                                     Adres = AdressNode.InnerText
@@ -569,12 +569,12 @@ Public Class Form2
                                         .SubItems.Add(KodeA)
                                         .SubItems.Add(KodeB)
                                         .SubItems.Add(Product_Vcode)
-                                        .SubItems.Add(Country)
+                                        .SubItems.Add(ShortName)
                                         .SubItems.Add(INN)
                                         .SubItems.Add(KPP)
                                         .SubItems.Add(RegID)
-                                        .SubItems.Add(RegIOnCode)
-                                        .SubItems.Add(FSRAR_ID)
+                                        .SubItems.Add(Country)
+                                        .SubItems.Add(RegionCode)
                                         .SubItems.Add(Adres)
                                     End With
 
@@ -841,8 +841,7 @@ Public Class Form2
             Dim PostionNode As XmlNode = Nothing
 
 
-            Dim doc = XMLTemplate
-            For Each node As XmlNode In doc.DocumentElement
+            For Each node As XmlNode In XMLTemplate.DocumentElement
                 If node.Name = "ns:Document" Then
                     For Each CNode As XmlNode In node
                         If CNode.Name = "ns:TransferToShop" Then
@@ -896,14 +895,13 @@ Public Class Form2
             ' request_files.
             If FileIO.FileSystem.FileExists(xmlfilepathfin) Then
                 FileIO.FileSystem.DeleteFile(xmlfilepathfin)
-                doc.Save(xmlfilepathfin)
+                XMLTemplate.Save(xmlfilepathfin)
             Else
-                doc.Save(xmlfilepathfin)
+                XMLTemplate.Save(xmlfilepathfin)
             End If
 
 
-            Dim ggg As New IO.FileInfo(xmlfilepathfin)
-            Dim filesize As Long = ggg.Length
+            Dim filesize As Long = New IO.FileInfo(xmlfilepathfin).Length
 
             Dim replya As String = ""
 
