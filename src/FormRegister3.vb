@@ -208,47 +208,47 @@ Partial Public Class FormRegister3
                     Dim fileForm2_Path As String = ""
                     Dim strFORMA2ReplyFixed As String = ""
 
-                    For Each RSTdrqw As XmlNode In RSTListItems
+                    For Each RSTPositionField As XmlNode In RSTListItems
 
-                        If RSTdrqw.Name = "rst:Quantity" Then
-                            strQuantity = RSTdrqw.InnerText
+                        If RSTPositionField.Name = "rst:Quantity" Then
+                            strQuantity = RSTPositionField.InnerText
                         End If
 
                         ' Both tag spellings are accepted for the А and Б references.
-                        If RSTdrqw.Name = "rst:InformARegId" Or RSTdrqw.Name = "rst:InformF1RegId" Then
-                            strFORMA1REGID = RSTdrqw.InnerText
+                        If RSTPositionField.Name = "rst:InformARegId" Or RSTPositionField.Name = "rst:InformF1RegId" Then
+                            strFORMA1REGID = RSTPositionField.InnerText
                         End If
 
-                        If RSTdrqw.Name = "rst:InformBRegId" Or RSTdrqw.Name = "rst:InformF2RegId" Then
-                            strFORMA2REGID = RSTdrqw.InnerText
+                        If RSTPositionField.Name = "rst:InformBRegId" Or RSTPositionField.Name = "rst:InformF2RegId" Then
+                            strFORMA2REGID = RSTPositionField.InnerText
                             ' The rest date comes from the archived mark reply for this Справка Б,
                             ' if one has been saved.
                             fileForm2_Path = PathCon("db\Archived FormB\" & RSA & "\" & strFORMA2REGID & ".xml")
                             If FileIO.FileSystem.FileExists(fileForm2_Path) Then strFORMA2RESTDATE = GetRestDate(fileForm2_Path)
                         End If
 
-                        If RSTdrqw.Name = "rst:Product" Then
+                        If RSTPositionField.Name = "rst:Product" Then
 
-                            For Each RSTProductdrqw As XmlNode In RSTdrqw
+                            For Each RSTProductField As XmlNode In RSTPositionField
 
-                                If RSTProductdrqw.Name = "pref:AlcCode" Then
-                                    strALCOCODE = RSTProductdrqw.InnerText
+                                If RSTProductField.Name = "pref:AlcCode" Then
+                                    strALCOCODE = RSTProductField.InnerText
                                 End If
 
-                                If RSTProductdrqw.Name = "pref:FullName" Then
-                                    strNAIMENOVANIE = RSTProductdrqw.InnerText
+                                If RSTProductField.Name = "pref:FullName" Then
+                                    strNAIMENOVANIE = RSTProductField.InnerText
                                 End If
 
-                                If RSTProductdrqw.Name = "pref:Capacity" Then
-                                    strCAPACITY = RSTProductdrqw.InnerText
+                                If RSTProductField.Name = "pref:Capacity" Then
+                                    strCAPACITY = RSTProductField.InnerText
                                 End If
 
-                                If RSTProductdrqw.Name = "pref:AlcVolume" Then
-                                    strALCVOLUME = RSTProductdrqw.InnerText
+                                If RSTProductField.Name = "pref:AlcVolume" Then
+                                    strALCVOLUME = RSTProductField.InnerText
                                 End If
 
-                                If RSTProductdrqw.Name = "pref:ProductVCode" Then
-                                    strPRODUCTVCODE = RSTProductdrqw.InnerText
+                                If RSTProductField.Name = "pref:ProductVCode" Then
+                                    strPRODUCTVCODE = RSTProductField.InnerText
                                 End If
 
 
@@ -436,58 +436,58 @@ Partial Public Class FormRegister3
                                     Dim strCOUNTRY As String = ""
                                     Dim strREGION As String = ""
                                     Dim strADDRESS As String = ""
-                                    For Each RSTdrqw As XmlNode In RSTListItems
-                                        If RSTdrqw.Name = "rst:Quantity" Then
-                                            strQuantity = RSTdrqw.InnerText
+                                    For Each RSTPositionField As XmlNode In RSTListItems
+                                        If RSTPositionField.Name = "rst:Quantity" Then
+                                            strQuantity = RSTPositionField.InnerText
                                         End If
-                                        If RSTdrqw.Name = "rst:InformARegId" Then
-                                            strFORMA1REGID = RSTdrqw.InnerText
+                                        If RSTPositionField.Name = "rst:InformARegId" Then
+                                            strFORMA1REGID = RSTPositionField.InnerText
                                         End If
-                                        If RSTdrqw.Name = "rst:InformBRegId" Then
-                                            strFORMA2REGID = RSTdrqw.InnerText
+                                        If RSTPositionField.Name = "rst:InformBRegId" Then
+                                            strFORMA2REGID = RSTPositionField.InnerText
                                         End If
-                                        If RSTdrqw.Name = "rst:Product" Then
-                                            For Each RSTProductdrqw As XmlNode In RSTdrqw
-                                                If RSTProductdrqw.Name = "pref:AlcCode" Then
-                                                    strALCOCODE = RSTProductdrqw.InnerText
+                                        If RSTPositionField.Name = "rst:Product" Then
+                                            For Each RSTProductField As XmlNode In RSTPositionField
+                                                If RSTProductField.Name = "pref:AlcCode" Then
+                                                    strALCOCODE = RSTProductField.InnerText
                                                 End If
-                                                If RSTProductdrqw.Name = "pref:FullName" Then
-                                                    strNAIMENOVANIE = RSTProductdrqw.InnerText
+                                                If RSTProductField.Name = "pref:FullName" Then
+                                                    strNAIMENOVANIE = RSTProductField.InnerText
                                                 End If
-                                                If RSTProductdrqw.Name = "pref:Capacity" Then
-                                                    strCAPACITY = RSTProductdrqw.InnerText
+                                                If RSTProductField.Name = "pref:Capacity" Then
+                                                    strCAPACITY = RSTProductField.InnerText
                                                 End If
-                                                If RSTProductdrqw.Name = "pref:AlcVolume" Then
-                                                    strALCVOLUME = RSTProductdrqw.InnerText
+                                                If RSTProductField.Name = "pref:AlcVolume" Then
+                                                    strALCVOLUME = RSTProductField.InnerText
                                                 End If
-                                                If RSTProductdrqw.Name = "pref:ProductVCode" Then
-                                                    strPRODUCTVCODE = RSTProductdrqw.InnerText
+                                                If RSTProductField.Name = "pref:ProductVCode" Then
+                                                    strPRODUCTVCODE = RSTProductField.InnerText
                                                 End If
 
-                                                If RSTProductdrqw.Name = "pref:Producer" Then
-                                                    For Each RSTproducerdrqw As XmlElement In RSTProductdrqw
-                                                        If RSTproducerdrqw.Name = "oref:ClientRegId" Then
-                                                            strFSRAR_ID = RSTproducerdrqw.InnerText
+                                                If RSTProductField.Name = "pref:Producer" Then
+                                                    For Each RSTProducerField As XmlElement In RSTProductField
+                                                        If RSTProducerField.Name = "oref:ClientRegId" Then
+                                                            strFSRAR_ID = RSTProducerField.InnerText
                                                         End If
-                                                        If RSTproducerdrqw.Name = "oref:INN" Then
-                                                            strINN = RSTproducerdrqw.InnerText
+                                                        If RSTProducerField.Name = "oref:INN" Then
+                                                            strINN = RSTProducerField.InnerText
                                                         End If
-                                                        If RSTproducerdrqw.Name = "oref:KPP" Then
-                                                            strKPP = RSTproducerdrqw.InnerText
+                                                        If RSTProducerField.Name = "oref:KPP" Then
+                                                            strKPP = RSTProducerField.InnerText
                                                         End If
-                                                        If RSTproducerdrqw.Name = "oref:ShortName" Then
-                                                            strFULLNAME = RSTproducerdrqw.InnerText
+                                                        If RSTProducerField.Name = "oref:ShortName" Then
+                                                            strFULLNAME = RSTProducerField.InnerText
                                                         End If
-                                                        If RSTproducerdrqw.Name = "oref:address" Then
-                                                            For Each RSTaddrdrqw As XmlElement In RSTproducerdrqw
-                                                                If RSTaddrdrqw.Name = "oref:Country" Then
-                                                                    strCOUNTRY = RSTaddrdrqw.InnerText
+                                                        If RSTProducerField.Name = "oref:address" Then
+                                                            For Each RSTAddressField As XmlElement In RSTProducerField
+                                                                If RSTAddressField.Name = "oref:Country" Then
+                                                                    strCOUNTRY = RSTAddressField.InnerText
                                                                 End If
-                                                                If RSTaddrdrqw.Name = "oref:RegionCode" Then
-                                                                    strREGION = RSTaddrdrqw.InnerText
+                                                                If RSTAddressField.Name = "oref:RegionCode" Then
+                                                                    strREGION = RSTAddressField.InnerText
                                                                 End If
-                                                                If RSTaddrdrqw.Name = "oref:description" Then
-                                                                    strADDRESS = RSTaddrdrqw.InnerText
+                                                                If RSTAddressField.Name = "oref:description" Then
+                                                                    strADDRESS = RSTAddressField.InnerText
                                                                 End If
                                                             Next
                                                         End If
