@@ -261,29 +261,29 @@ Public Class Form3_1
                                 If NodeWriteOff.Name = "awr:Content" Then
 
                                     Dim NewContentNode As XmlNode
-                                    Dim amount As XmlNode
+                                    Dim PositionField As XmlNode
                                     ' The template's sample content is cleared first, so only
                                     ' positions built below end up in the act.
                                     NodeWriteOff.RemoveAll()
 
 
-                                    For qqq As Integer = 0 To LV.CheckedItems.Count - 1
+                                    For CheckedIndex As Integer = 0 To LV.CheckedItems.Count - 1
                                         NewContentNode = xmlDoc.CreateNode(XmlNodeType.Element, NodeWriteOff.Prefix, "Position", NodeWriteOff.NamespaceURI)
-                                        amount = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Identity", NewContentNode.NamespaceURI)
+                                        PositionField = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Identity", NewContentNode.NamespaceURI)
                                         ' Identity is the 1-based index among checked rows. A row
                                         ' with no match in the register adds no Position, so the
                                         ' numbers in the act can have gaps.
-                                        amount.InnerText = CStr(qqq + 1)
-                                        NewContentNode.AppendChild(amount)
-                                        amount = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Quantity", NewContentNode.NamespaceURI)
-                                        amount.InnerText = Replace(LV.CheckedItems(qqq).SubItems(4).Text, ",", ".")
-                                        NewContentNode.AppendChild(amount)
-                                        amount = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "SumSale", NewContentNode.NamespaceURI)
+                                        PositionField.InnerText = CStr(CheckedIndex + 1)
+                                        NewContentNode.AppendChild(PositionField)
+                                        PositionField = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Quantity", NewContentNode.NamespaceURI)
+                                        PositionField.InnerText = Replace(LV.CheckedItems(CheckedIndex).SubItems(4).Text, ",", ".")
+                                        NewContentNode.AppendChild(PositionField)
+                                        PositionField = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "SumSale", NewContentNode.NamespaceURI)
                                         ' SumSale is unit price times quantity, for example 250 ×
                                         ' 2.0000 = 500. Either decimal mark is read, and the sum is
                                         ' written with a point.
-                                        amount.InnerText = (Double.Parse(LV.CheckedItems(qqq).SubItems(5).Text.Replace(",", "."), Globalization.CultureInfo.InvariantCulture) * Double.Parse(LV.CheckedItems(qqq).SubItems(4).Text.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)).ToString(Globalization.CultureInfo.InvariantCulture)
-                                        NewContentNode.AppendChild(amount)
+                                        PositionField.InnerText = (Double.Parse(LV.CheckedItems(CheckedIndex).SubItems(5).Text.Replace(",", "."), Globalization.CultureInfo.InvariantCulture) * Double.Parse(LV.CheckedItems(CheckedIndex).SubItems(4).Text.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)).ToString(Globalization.CultureInfo.InvariantCulture)
+                                        NewContentNode.AppendChild(PositionField)
 
                                         'построение тела документа на основании имеющихся данных справочника (если таковой имеется)
                                         If FileIO.FileSystem.FileExists(xmlDocReg2Path) Then
@@ -306,7 +306,7 @@ Public Class Form3_1
                                                                 ' The match is on the alcohol code only. If several
                                                                 ' register products share a code, only the first one
                                                                 ' gives the position its Product.
-                                                                If NodeLevel3.InnerText = LV.CheckedItems(qqq).SubItems(6).Text AndAlso NewContentNode.LastChild.LocalName <> "Product" Then
+                                                                If NodeLevel3.InnerText = LV.CheckedItems(CheckedIndex).SubItems(6).Text AndAlso NewContentNode.LastChild.LocalName <> "Product" Then
                                                                     Dim NodeLevel5 As XmlNode = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Product", NewContentNode.NamespaceURI)
 
                                                                     For NodeLevel4indx As Integer = 0 To (NodeLevel22.ChildNodes.Count - 1)
@@ -380,7 +380,7 @@ Public Class Form3_1
 
             'отсылка запроса производится только если в настройках не заявлена работа в офф-лайн режиме
             'начиная с версии 1.1 сохранение файла-документа делается в подпапку Archived Write-off вместо сохранения в корне программы
-            Dim replyId As String = ""
+            Dim ArchivePath As String = ""
 
             If Not FileIO.FileSystem.DirectoryExists("db\Archived Write-off") Then
                 FileIO.FileSystem.CreateDirectory("db\Archived Write-off")
@@ -389,9 +389,9 @@ Public Class Form3_1
             ' The act is archived under the first free number, 1 to 10000. For example, if -1 and
             ' -2 exist, the act is saved as -3. If all numbers are taken, nothing is archived.
             For i As Integer = 1 To 10000
-                replyId = "db\Archived Write-off\ActWriteOfShopv2-" & CStr(i.ToString) & ".xml"
-                If Not FileIO.FileSystem.FileExists(replyId) Then
-                    xmlDoc.Save(replyId)
+                ArchivePath = "db\Archived Write-off\ActWriteOfShopv2-" & i.ToString & ".xml"
+                If Not FileIO.FileSystem.FileExists(ArchivePath) Then
+                    xmlDoc.Save(ArchivePath)
                     Exit For
                 End If
             Next
@@ -529,17 +529,17 @@ Public Class Form3_1
                                 'если найден узел контента, то выполняется добавлении в него тела документа
                                 If NodeWriteOff.Name = "awr:Content" Then
                                     Dim NewContentNode As XmlNode
-                                    Dim amount As XmlNode
+                                    Dim PositionField As XmlNode
                                     NodeWriteOff.RemoveAll()
 
-                                    For qqq As Integer = 0 To LV.CheckedItems.Count - 1
+                                    For CheckedIndex As Integer = 0 To LV.CheckedItems.Count - 1
                                         NewContentNode = xmlDoc.CreateNode(XmlNodeType.Element, NodeWriteOff.Prefix, "Position", NodeWriteOff.NamespaceURI)
-                                        amount = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Identity", NewContentNode.NamespaceURI)
-                                        amount.InnerText = CStr(qqq + 1)
-                                        NewContentNode.AppendChild(amount)
-                                        amount = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Quantity", NewContentNode.NamespaceURI)
-                                        amount.InnerText = Replace(LV.CheckedItems(qqq).SubItems(4).Text, ",", ".")
-                                        NewContentNode.AppendChild(amount)
+                                        PositionField = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Identity", NewContentNode.NamespaceURI)
+                                        PositionField.InnerText = CStr(CheckedIndex + 1)
+                                        NewContentNode.AppendChild(PositionField)
+                                        PositionField = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Quantity", NewContentNode.NamespaceURI)
+                                        PositionField.InnerText = Replace(LV.CheckedItems(CheckedIndex).SubItems(4).Text, ",", ".")
+                                        NewContentNode.AppendChild(PositionField)
                                         'построение тела документа на основании имеющихся данных справочника (если таковой имеется)
                                         If FileIO.FileSystem.FileExists(xmlDocReg2Path) Then
                                             xmlDocReg2.Load(xmlDocReg2Path)
@@ -555,7 +555,7 @@ Public Class Form3_1
                                                             If NodeLevel3.Name = "pref:AlcCode" Then
                                                                 ' In this layout the alcohol code is in column 5,
                                                                 ' not column 6.
-                                                                If NodeLevel3.InnerText = LV.CheckedItems(qqq).SubItems(5).Text AndAlso NewContentNode.LastChild.LocalName <> "Product" Then
+                                                                If NodeLevel3.InnerText = LV.CheckedItems(CheckedIndex).SubItems(5).Text AndAlso NewContentNode.LastChild.LocalName <> "Product" Then
                                                                     Dim NodeLevel5 As XmlNode = xmlDoc.CreateNode(XmlNodeType.Element, NewContentNode.Prefix, "Product", NewContentNode.NamespaceURI)
 
                                                                     For NodeLevel4indx As Integer = 0 To (NodeLevel22.ChildNodes.Count - 1)
@@ -621,16 +621,16 @@ Public Class Form3_1
 
             'отсылка запроса производится только если в настройках не заявлена работа в офф-лайн режиме
             'начиная с версии 1.1 сохранение файла-документа делается в подпапку Archived Write-off вместо сохранения в корне программы
-            Dim replyId As String = ""
+            Dim ArchivePath As String = ""
 
             If Not FileIO.FileSystem.DirectoryExists("db\Archived Write-off") Then
                 FileIO.FileSystem.CreateDirectory("db\Archived Write-off")
             End If
 
             For i As Integer = 1 To 10000
-                replyId = "db\Archived Write-off\ActWriteOfShopv2-" & CStr(i.ToString) & ".xml"
-                If Not FileIO.FileSystem.FileExists(replyId) Then
-                    xmlDoc.Save(replyId)
+                ArchivePath = "db\Archived Write-off\ActWriteOfShopv2-" & i.ToString & ".xml"
+                If Not FileIO.FileSystem.FileExists(ArchivePath) Then
+                    xmlDoc.Save(ArchivePath)
                     Exit For
                 End If
             Next

@@ -321,16 +321,16 @@ Public Class FormWriteOff
                 xmlDoc.Save(Request1)
             End If
 
-            Dim resultURL As String = ""
+            Dim ArchivePath As String = ""
 
             If Not FileIO.FileSystem.DirectoryExists("db\Archived Write-off") Then
                 FileIO.FileSystem.CreateDirectory("db\Archived Write-off")
             End If
             'Сохраняем в Базе
             For i As Integer = 1 To 10000
-                resultURL = "db\Archived Write-off\ActWriteOff_v3-" & i.ToString & ".xml"
-                If Not FileIO.FileSystem.FileExists(resultURL) Then
-                    xmlDoc.Save(resultURL) 'сохраняем шаблон в базу
+                ArchivePath = "db\Archived Write-off\ActWriteOff_v3-" & i.ToString & ".xml"
+                If Not FileIO.FileSystem.FileExists(ArchivePath) Then
+                    xmlDoc.Save(ArchivePath) 'сохраняем шаблон в базу
                     Exit For
                 End If
             Next
