@@ -248,16 +248,16 @@ Public Class Form3_2
                     If ComboBox1.Text <> "" Then
                         If НоваяПозиция1.Name = "ainp:Header" Then
 
-                            For Each strano1 As System.Xml.XmlElement In НоваяПозиция1
-                                If strano1.Name = "ainp:TypeChargeOn" Then
-                                    strano1.InnerText = ComboBox1.Text
+                            For Each HeaderField As System.Xml.XmlElement In НоваяПозиция1
+                                If HeaderField.Name = "ainp:TypeChargeOn" Then
+                                    HeaderField.InnerText = ComboBox1.Text
                                 End If
-                                If strano1.Name = "ainp:ActWriteOff" Then
+                                If HeaderField.Name = "ainp:ActWriteOff" Then
                                     ' The write-off number is written only for "Пересортица"; for
                                     ' the other reasons the template's ainp:ActWriteOff text stays
                                     ' as it is.
                                     If (ComboBox1.SelectedItem = "Пересортица") Then
-                                        strano1.InnerText = TextBoxWOF.Text
+                                        HeaderField.InnerText = TextBoxWOF.Text
                                     End If
                                 End If
                             Next
@@ -280,9 +280,9 @@ Public Class Form3_2
                 StrDatDay = "0" & StrDatDay
             End If
             Dim StrDat1 As String = StrDat & "-" & StrDatMonth & "-" & StrDatDay
-            For Each actid As System.Xml.XmlElement In doc.GetElementsByTagName("ainp:ActDate")
-                If actid.FirstChild.Value = "#DATE_TIRE#" Then
-                    actid.FirstChild.Value = StrDat1
+            For Each ActDateNode As System.Xml.XmlElement In doc.GetElementsByTagName("ainp:ActDate")
+                If ActDateNode.FirstChild.Value = "#DATE_TIRE#" Then
+                    ActDateNode.FirstChild.Value = StrDat1
                 End If
             Next
             'заполнение перечня строк
@@ -559,15 +559,15 @@ Public Class Form3_2
                 Dim UTMReply As String = RequestUTM(url & "/opt/in/ActChargeOnShop_v2", ActWriteOnShopRequestPath)
                 'обработка ответа от УТМ
                 docAnsver.LoadXml(UTMReply)
-                For Each Unitttt As System.Xml.XmlElement In docAnsver.GetElementsByTagName("url")
-                    ActWriteOnShop_InpurText = Unitttt.FirstChild.Value
+                For Each UrlElement As System.Xml.XmlElement In docAnsver.GetElementsByTagName("url")
+                    ActWriteOnShop_InpurText = UrlElement.FirstChild.Value
                 Next
                 ' The error text is used only when the reply has no url element. With neither
                 ' element the result is "".
                 If ActWriteOnShop_InpurText = "" Then
                     'ошибка в ответе
-                    For Each Unitttt As System.Xml.XmlElement In docAnsver.GetElementsByTagName("error")
-                        ActWriteOnShop_InpurText = "error: " & Unitttt.FirstChild.Value
+                    For Each ErrorElement As System.Xml.XmlElement In docAnsver.GetElementsByTagName("error")
+                        ActWriteOnShop_InpurText = "error: " & ErrorElement.FirstChild.Value
                     Next
 
                 End If
@@ -816,10 +816,10 @@ Public Class Form3_2
                     'запись акта
                     Call SetStatus("Обработка запроса...")
                     Dim AstCounter As Integer = 0
-                    For Each AlConETAIS As Object In AlcocodeForRequest
-                        Call SetStatus("Запрос " & AlConETAIS & "...")
+                    For Each AlcoCode As Object In AlcocodeForRequest
+                        Call SetStatus("Запрос " & AlcoCode & "...")
 
-                        Dim QeryApReply As String = QueryAPCode(LocalHost, AlConETAIS)
+                        Dim QeryApReply As String = QueryAPCode(LocalHost, AlcoCode)
                         ' An empty result counts as a failure too. A failed code does not stop the
                         ' loop; the remaining codes are still requested.
                         If Mid(QeryApReply, 1, 5) = "error" Or Mid(QeryApReply, 1, 5) = "" Then
@@ -997,7 +997,7 @@ Public Class Form3_2
                     Dim OrgADINN As String = ""
                     Dim OrgADShortName As String = ""
                     Dim OrgADAddress As String = ""
-                    Dim OrflAdF_full As String = ""
+                    Dim OrgFullAddress As String = ""
                     Dim typefromrest As String = ""
 
                     For Each WK1 As System.Xml.XmlNode In childnodesAP
@@ -1051,7 +1051,7 @@ Public Class Form3_2
                                                     OrgRegionCode = adr.InnerText
                                                 End If
                                                 If WK3.Name = "oref:description" Then
-                                                    OrflAdF_full = adr.InnerText
+                                                    OrgFullAddress = adr.InnerText
                                                 End If
                                             Next
                                         End If
@@ -1080,7 +1080,7 @@ Public Class Form3_2
                                                     OrgRegionCode = adr.InnerText
                                                 End If
                                                 If adr.Name = "oref:description" Then
-                                                    OrflAdF_full = adr.InnerText
+                                                    OrgFullAddress = adr.InnerText
                                                 End If
                                             Next
                                         End If
@@ -1132,7 +1132,7 @@ Public Class Form3_2
                             LV.Items.Item(k).SubItems(12).Text = OrgRegId
                             LV.Items.Item(k).SubItems(13).Text = OrgCountry
                             LV.Items.Item(k).SubItems(14).Text = OrgRegionCode
-                            LV.Items.Item(k).SubItems(15).Text = OrflAdF_full
+                            LV.Items.Item(k).SubItems(15).Text = OrgFullAddress
                             LV.Items.Item(k).SubItems(16).Text = OrgADRegId
                             LV.Items.Item(k).SubItems(17).Text = OrgADINN
                             LV.Items.Item(k).SubItems(18).Text = OrgADShortName
