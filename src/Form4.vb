@@ -551,7 +551,7 @@ Public Class Form4
             End If
         Catch ex As System.SystemException
             ErrorLogWrite(ex)
-            MsgBox(ex.Message, 16 + 0, "Ошибка!")
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "Ошибка!")
         End Try
     End Sub
     ' Таймер ожидания подтвержения запроса списка торговых точек - при его срабатывании спиок ТД загрузится

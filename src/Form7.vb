@@ -610,8 +610,8 @@ Public Class Form7
     Private Sub TextBox2_KeyDown(sender As Object, e As KeyEventArgs) Handles TextBox2.KeyDown
         Try
             If TextBox2.Text <> "" Then
-                ' Keys.Enter has the value 13. An empty search box is ignored here.
-                If e.KeyCode = "13" Then
+                ' An empty search box is ignored here.
+                If e.KeyCode = Keys.Enter Then
                     Button2_Click(Me, e)
                 End If
             End If
