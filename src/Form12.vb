@@ -198,10 +198,10 @@ Public Class Form12
                 If FileIO.FileSystem.FileExists(WaitresendDoc_file) Then WaitTTN = FileIO.FileSystem.ReadAllText(WaitresendDoc_file)
                 Dim xml As New XmlDocument
                 xml.XmlResolver = Nothing
-                Dim Doc, FixNum, FixDate, Shipper As String
-                Doc = ""
-                FixNum = ""
-                FixDate = ""
+                Dim WbRegID, TTNNumber, TTNDate, Shipper As String
+                WbRegID = ""
+                TTNNumber = ""
+                TTNDate = ""
                 Shipper = ""
                 xml.Load("db\RSA\" & RSA & "\QueryNATTN.xml")
                 Dim node As XmlNode = xml.GetElementsByTagName("ttn:ttnlist").Item(0)
@@ -210,33 +210,33 @@ Public Class Form12
                 For i = 0 To qty - 1
                     Dim ChildNodes As XmlNodeList = node.ChildNodes.Item(i).ChildNodes
                     ' A row is added only when ttn:Shipper is reached, so ttn:WbRegID,
-                    ' ttn:ttnNumber and ttn:ttnDate must come before it in each entry. Doc, FixNum
-                    ' and FixDate are not reset between entries, so a missing element takes the
+                    ' ttn:ttnNumber and ttn:ttnDate must come before it in each entry. WbRegID,
+                    ' TTNNumber and TTNDate are not reset between entries, so a missing element takes the
                     ' value from the previous entry.
                     For Each TTNchild As XmlNode In ChildNodes
-                        If TTNchild.Name = "ttn:WbRegID" Then Doc = TTNchild.InnerText
-                        If TTNchild.Name = "ttn:ttnNumber" Then FixNum = TTNchild.InnerText
-                        If TTNchild.Name = "ttn:ttnDate" Then FixDate = TTNchild.InnerText
+                        If TTNchild.Name = "ttn:WbRegID" Then WbRegID = TTNchild.InnerText
+                        If TTNchild.Name = "ttn:ttnNumber" Then TTNNumber = TTNchild.InnerText
+                        If TTNchild.Name = "ttn:ttnDate" Then TTNDate = TTNchild.InnerText
                         If TTNchild.Name = "ttn:Shipper" Then
                             Shipper = TTNchild.InnerText
                             SetStatus("Найдено непринятых ТТН: " & qty.ToString)
-                            Dim item As ListViewItem = ListView1.Items.Add(Doc)
-                            item.SubItems.Add(FixNum)
-                            item.SubItems.Add(CDate(FixDate).ToShortDateString)
+                            Dim item As ListViewItem = ListView1.Items.Add(WbRegID)
+                            item.SubItems.Add(TTNNumber)
+                            item.SubItems.Add(CDate(TTNDate).ToShortDateString)
                             item.SubItems.Add(Shipper)
                             If FileIO.FileSystem.FileExists(FileList) Then
                                 ' A non-empty value under TTNFileList keyed by waybill number
                                 ' means the waybill was already received.
-                                If ReadIni(FileList, "TTNFileList", FixNum) <> "" Then 'накладная загружена
+                                If ReadIni(FileList, "TTNFileList", TTNNumber) <> "" Then 'накладная загружена
                                     item.SubItems.Add("Загружена")
                                     item.SubItems.Add("")
                                     ' A waybill found among received ones no longer needs the
                                     ' pending re-send marker.
-                                    If Doc = WaitTTN Then 'если была в ожидании на повторную отправку, но при этом найдена среди полученных и обработанных
+                                    If WbRegID = WaitTTN Then 'если была в ожидании на повторную отправку, но при этом найдена среди полученных и обработанных
                                         If FileIO.FileSystem.FileExists(WaitresendDoc_file) Then FileIO.FileSystem.DeleteFile(WaitresendDoc_file)
                                     End If
                                 Else
-                                    If Doc = WaitTTN Then
+                                    If WbRegID = WaitTTN Then
                                         item.SubItems.Add("Ожидание...")
                                         item.SubItems.Add("")
                                     Else

@@ -130,9 +130,9 @@ Public Class Form9
                         End If
                     End If
                 End If
-                Dim WaitTTNнodelist As Xml.XmlNode = nodes.Item(0)
-                For i As Integer = 0 To WaitTTNнodelist.ChildNodes.Count - 1
-                    Dim WaitTTNPosition As Xml.XmlNodeList = WaitTTNнodelist.ChildNodes.Item(i).ChildNodes
+                Dim WaitTTNContent As Xml.XmlNode = nodes.Item(0)
+                For i As Integer = 0 To WaitTTNContent.ChildNodes.Count - 1
+                    Dim WaitTTNPosition As Xml.XmlNodeList = WaitTTNContent.ChildNodes.Item(i).ChildNodes
                     Dim p_Quantity As String = ""
                     Dim p_InformF1, p_InformF2, p_Name, p_AlcCode, p_Price, p_Capacity As String
                     Dim p_AlcVolume, p_ProductVCode As String
