@@ -4,7 +4,7 @@ Imports Microsoft.VisualBasic.FileIO
 
 Public Class frmMenu
     Public WaitAnswerGUIDv2 As String
-    Public qprb As Integer = 0
+    Public WaitDotsStep As Integer = 0
     Public isINNChange As Boolean = False
     Public Sub Menu_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
 
@@ -68,10 +68,10 @@ Public Class frmMenu
                 End If
             End If
 
-20:         Try
+            Try
 
-30:             Label5.Text = RSA
-40:             If INN = Nothing Then
+                Label5.Text = RSA
+                If INN = Nothing Then
 
                     ' In VB, comparing a String to Nothing is also true for "", so an empty INN
                     ' shows the change-link text too.
@@ -83,9 +83,9 @@ Public Class frmMenu
 
                 End If
 
-60:             Label8.Text = GetCompanyName(LocalHost)
+                Label8.Text = GetCompanyName(LocalHost)
 
-61:             If FileIO.FileSystem.DirectoryExists(PathCon("db\Archived QueryAP")) = False Then
+                If FileIO.FileSystem.DirectoryExists(PathCon("db\Archived QueryAP")) = False Then
                     FileIO.FileSystem.CreateDirectory(PathCon("db\Archived QueryAP"))
                 End If
 
@@ -249,17 +249,17 @@ Public Class frmMenu
     Private Sub TmrAnswer_Tick(sender As System.Object, e As System.EventArgs) Handles TmrAnswer.Tick
         If OfflineMode = False Then
 
-            ' qprb runs 1, 2, 3 and then resets to 0, so the dots change on every 5000 ms tick.
+            ' WaitDotsStep runs 1, 2, 3 and then resets to 0, so the dots change on every 5000 ms tick.
             ' One full cycle takes 15 seconds.
-            qprb += 1
-            Select Case qprb
+            WaitDotsStep += 1
+            Select Case WaitDotsStep
                 Case 1
                     Button8.Text = "Ожидание ответа перехода на документооборот v3..."
                 Case 2
                     Button8.Text = "Ожидание ответа перехода на документооборот v3."
                 Case 3
                     Button8.Text = "Ожидание ответа перехода на документооборот v3.."
-                    qprb = 0
+                    WaitDotsStep = 0
             End Select
             Dim XmlDocument = New XmlDocument()
             Dim STr As Boolean = False
