@@ -97,9 +97,9 @@ Public Class FrmIPSelect
                         Me.Text = "Загрузка меню..."
                         Me.UseWaitCursor = True
                         webClient.Dispose()
-                        ' Only the trailing-slash branch hands the downloaded page to IChDOc and
+                        ' Only the trailing-slash branch hands the downloaded page to UTMStartPage and
                         ' shows the address in the menu caption.
-                        IChDOc = doc
+                        UTMStartPage = doc
                         doc = ""
                         frmMenu.Show()
                         frmMenu.Text = LocalHost
@@ -163,8 +163,8 @@ Public Class FrmIPSelect
                 Try
                     Me.Text = "Проверка адреса..."
                     Dim webClient = New WebClient()
-                    IChDOc = webClient.DownloadString(LocalHost)
-                    Dim Check = Regex.Match(IChDOc, "\<title\b[^>]*\>\s*(?<Title>[\s\S]*?)\</title\>", RegexOptions.IgnoreCase).Groups("Title").Value
+                    UTMStartPage = webClient.DownloadString(LocalHost)
+                    Dim Check = Regex.Match(UTMStartPage, "\<title\b[^>]*\>\s*(?<Title>[\s\S]*?)\</title\>", RegexOptions.IgnoreCase).Groups("Title").Value
                     If Check <> "УТМ" Then
                         Me.Text = "Загрузка меню..."
                         Me.UseWaitCursor = True
@@ -193,8 +193,8 @@ Public Class FrmIPSelect
                     Try
                         Me.Text = "Проверка адреса..."
                         Dim webClient = New WebClient()
-                        IChDOc = webClient.DownloadString(LocalHost)
-                        Dim Check = Regex.Match(IChDOc, "\<title\b[^>]*\>\s*(?<Title>[\s\S]*?)\</title\>", RegexOptions.IgnoreCase).Groups("Title").Value
+                        UTMStartPage = webClient.DownloadString(LocalHost)
+                        Dim Check = Regex.Match(UTMStartPage, "\<title\b[^>]*\>\s*(?<Title>[\s\S]*?)\</title\>", RegexOptions.IgnoreCase).Groups("Title").Value
                         If Check <> "УТМ" Then
                             Me.Text = "Загрузка меню..."
                             Me.UseWaitCursor = True

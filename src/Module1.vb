@@ -9,7 +9,7 @@ Imports System.Reflection
 ''' before any request is built.
 ''' </summary>
 Module Module1
-    Public IChDOc As String
+    Public UTMStartPage As String
     Public RSA As String = ""
     Public INN As String = ""
     Public GOST As String = ""
