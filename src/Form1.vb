@@ -9,7 +9,7 @@ Public Class Form1
     Public AcceptValue As Boolean = False
     Dim StringsFortranslateTo As String = ""
 
-    Public FirtsOpen As Boolean = False
+    Public FirstOpen As Boolean = False
 
     Private Sub TextBox1_KeyDown(sender As Object, e As KeyEventArgs) Handles TextBox1.KeyDown
         If e.KeyCode = Keys.Enter Then
@@ -29,7 +29,7 @@ Public Class Form1
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Stops the index 0 change during load from dividing the value. Selecting index 1 still
         ' multiplies it by ten.
-        FirtsOpen = True
+        FirstOpen = True
         ' Captured before the unit is set, since selecting litres multiplies the text by ten.
         DefaultValue = TextBox1.Text
         Select Case Measure
@@ -46,7 +46,7 @@ Public Class Form1
         AcceptValue = False
         TextBox1.Focus()
         TextBox1.SelectAll()
-        FirtsOpen = False
+        FirstOpen = False
     End Sub
 
     ''' <summary>
@@ -70,7 +70,7 @@ Public Class Form1
             ' Pieces are never converted.
             If Measure = "шт" Then Exit Sub
             If ComboBox1.SelectedIndex = 0 Then
-                If FirtsOpen Then Exit Sub
+                If FirstOpen Then Exit Sub
                 StringsFortranslateTo = (TextBox1.Text.Replace(".", ",")) / 10  'CDbl
                 TextBox1.Text = StringsFortranslateTo.Replace(",", ".")
             End If

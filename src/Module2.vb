@@ -162,8 +162,8 @@ Module Module2
             req.KeepAlive = True
             req.UserAgent = "curl/7.50.2"
 
-            Dim ContentDispositio As String = "Content-Disposition: form-data; name=" & Chr(34) & "xml_file" & Chr(34) & "; " & "filename=" & Chr(34) & file_path & Chr(34)
-            req.Headers.Add(ContentDispositio)
+            Dim ContentDisposition As String = "Content-Disposition: form-data; name=" & Chr(34) & "xml_file" & Chr(34) & "; " & "filename=" & Chr(34) & file_path & Chr(34)
+            req.Headers.Add(ContentDisposition)
         Catch ex As Exception
             ErrorLogWrite(ex)
             Return Nothing
