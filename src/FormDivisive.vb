@@ -139,8 +139,8 @@ Public Class FormDivisive
 				For i As Integer = 0 To ns_Header.ChildNodes.Count - 1
 					Dim position As XmlNodeList = ns_Header.ChildNodes.Item(i).ChildNodes
 					Dim Quantity As String = "" ' количество
-					Dim cb_RegID As String = "" 'справка А
-					Dim a_RegID As String = "" 'справка Б
+					Dim FormA_RegID As String = "" 'справка А
+					Dim FormB_RegID As String = "" 'справка Б
 					Dim ProductName As String = "" 'имя продукта
 					Dim AlcCode As String = "" 'алкокод
 					Dim Price As String = "" 'цена
@@ -176,15 +176,15 @@ Public Class FormDivisive
 						If xe.LocalName = "InformA" Or xe.LocalName = "InformF1" Or xe.LocalName = "FARegId" Then
 							For Each xee As XmlNode In xe
 								If xee.LocalName = "RegId" Or xee.LocalName = "InformF1" Then
-									cb_RegID = xee.InnerText
+									FormA_RegID = xee.InnerText
 								End If
 
 								Try
 									' For element children Value is Nothing, which VB compares
 									' equal to "". Only a text node directly inside InformA,
-									' InformF1 or FARegId sets cb_RegID here.
+									' InformF1 or FARegId sets FormA_RegID here.
 									If xee.Value <> "" Then
-										cb_RegID = xee.InnerText
+										FormA_RegID = xee.InnerText
 									End If
 								Catch ex As Exception
 									ErrorLogWrite(ex)
@@ -194,18 +194,18 @@ Public Class FormDivisive
 							Next
 						End If
 						' Same rule for the B-certificate: BRegId or F2RegId grandchildren, or
-						' bare text, give a_RegID, and the last match wins.
+						' bare text, give FormB_RegID, and the last match wins.
 						If xe.LocalName = "InformB" Or xe.LocalName = "InformF2" Then
 							For Each xee As XmlNode In xe
 								If xee.LocalName = "InformBItem" Or xee.LocalName = "InformF2Item" Or xee.LocalName = "F2RegId" Then
 									For Each xeee As XmlNode In xee
 										If xeee.LocalName = "BRegId" Or xeee.LocalName = "F2RegId" Then
-											a_RegID = xeee.InnerText
+											FormB_RegID = xeee.InnerText
 										End If
 
 										Try
 											If xeee.Value <> "" Then
-												a_RegID = xeee.InnerText
+												FormB_RegID = xeee.InnerText
 											End If
 										Catch ex As Exception
 											ErrorLogWrite(ex)
@@ -391,8 +391,8 @@ Public Class FormDivisive
 						.SubItems.Add(Capacity)
 						.SubItems.Add(AlcVolume)
 						.SubItems.Add(AlcCode)
-						.SubItems.Add(cb_RegID)
-						.SubItems.Add(a_RegID)
+						.SubItems.Add(FormA_RegID)
+						.SubItems.Add(FormB_RegID)
 						.SubItems.Add(ProductVocCode)
 						.SubItems.Add(ShortName)
 						.SubItems.Add(FullName)
@@ -446,7 +446,7 @@ Public Class FormDivisive
 				' Assigning the same text once per character acts like a single assignment, except
 				' that an empty entry assigns nothing and the old quantity stays. Double-click
 				' writes the text even when it is empty.
-				For i As Integer = 1 To CInt(Form1.TextBox1.Text.Length)
+				For i As Integer = 1 To Form1.TextBox1.Text.Length
 					LV.Items.Item(k).SubItems(3).Text = Form1.TextBox1.Text
 				Next
 				reCheckSumm()
