@@ -24,7 +24,7 @@ Module ErrorLog
         If Not (FileIO.FileSystem.DirectoryExists(LogDirectory)) Then
             FileIO.FileSystem.CreateDirectory(LogDirectory)
             FileIO.FileSystem.WriteAllText(ErrorLogFile, "[ " & Date.Now.ToString & " ] " &
-                                  "(" & Application.ProductName.ToString & " " & Application.ProductVersion.ToString & ")" &
+                                  "(" & Application.ProductName & " " & Application.ProductVersion & ")" &
                                   " Лог-файл для записи ошибок начат" & vbNewLine &
                                   "_____________________________________________________________" & vbNewLine, False)
         End If
@@ -43,7 +43,7 @@ Module ErrorLog
         ' IsLogWrite starts False, so nothing is written until the caller enables it.
         If IsLogWrite Then
             Try
-                Dim Ident As String = "" & Application.ProductName.ToString() & " " & Application.ProductVersion.ToString() & " {" & ProductMode & "} "
+                Dim Ident As String = "" & Application.ProductName & " " & Application.ProductVersion & " {" & ProductMode & "} "
                 FileIO.FileSystem.WriteAllText(LogFile, "[ " & Date.Now.ToString & " ] " &
                                   "(" & Ident & ")" &
                                   " - " & Message & vbNewLine, Append)
@@ -69,11 +69,11 @@ Module ErrorLog
 #End If
         Try
             Dim Detail As String
-            Detail = Space(1) & "Message: " & excep.Message.ToString & vbNewLine &
+            Detail = Space(1) & "Message: " & excep.Message & vbNewLine &
                             Space(1) & "GetType: " & excep.GetType.Name & vbNewLine &
                             Space(1) & "Stack Trace: " & excep.StackTrace & vbNewLine &
                             Space(1) & "Source: " & excep.Source.ToString
-            Dim Ident As String = "" & Application.ProductName.ToString() & " " & Application.ProductVersion.ToString() & " {" & ProductMode & "} "
+            Dim Ident As String = "" & Application.ProductName & " " & Application.ProductVersion & " {" & ProductMode & "} "
             FileIO.FileSystem.WriteAllText(ErrorLogFile, "[ " & Date.Now.ToString & " ] " &
                                   "(" & Ident & ") - " & vbNewLine &
                                   Detail & vbNewLine &

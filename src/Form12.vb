@@ -256,7 +256,7 @@ Public Class Form12
             End If
         Catch ex As Exception
             ErrorLog.ErrorLogWrite(ex)
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -339,7 +339,7 @@ Public Class Form12
             End If
         Catch ex As Exception
             ErrorLog.ErrorLogWrite(ex)
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -442,7 +442,7 @@ Public Class Form12
             End If
         Catch ex As Exception
             ErrorLog.ErrorLogWrite(ex)
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
     End Sub
 

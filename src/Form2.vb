@@ -1241,7 +1241,7 @@ Public Class Form2
                 Clipboard.SetText(FullText)
             Next
         Catch ex As Exception
-            MsgBox(ex.Message.ToString, MsgBoxStyle.Exclamation, "Ошибка копирования ячейки!")
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Ошибка копирования ячейки!")
         End Try
     End Sub
 

@@ -1358,7 +1358,7 @@ Public Class Form3
                     End If
 
                 Catch ex As Exception
-                    MsgBox("Возникла непредвиденная ошибка:" + vbNewLine + vbNewLine + ex.Message.ToString)
+                    MsgBox("Возникла непредвиденная ошибка:" + vbNewLine + vbNewLine + ex.Message)
                 End Try
             End If
         Else
@@ -1767,7 +1767,7 @@ Public Class Form3
                 End If
 
             Catch ex As Exception
-                MsgBox("Возникла непредвиденная ошибка:" + vbNewLine + vbNewLine + ex.Message.ToString)
+                MsgBox("Возникла непредвиденная ошибка:" + vbNewLine + vbNewLine + ex.Message)
             End Try
         End If
     End Sub
@@ -1967,7 +1967,7 @@ Public Class Form3
                 Clipboard.SetText(ClipboardText)
             Next
         Catch ex As Exception
-            MsgBox(ex.Message.ToString, MsgBoxStyle.Exclamation, "Ошибка копирования ячейки!")
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Ошибка копирования ячейки!")
         End Try
     End Sub
 

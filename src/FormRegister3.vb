@@ -952,7 +952,7 @@ Partial Public Class FormRegister3
                 Clipboard.SetText(CellStr)
             Next
         Catch ex As Exception
-            MsgBox(ex.Message.ToString, MsgBoxStyle.Exclamation, "Ошибка копирования ячейки!")
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Ошибка копирования ячейки!")
         End Try
     End Sub
 

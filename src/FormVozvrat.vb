@@ -646,7 +646,7 @@ Public Class FormVozvrat
             Return url_
         Catch ex As Exception
             ErrorLogWrite(ex)
-            Return "error: " & ex.Message.ToString
+            Return "error: " & ex.Message
         End Try
     End Function
 
@@ -801,7 +801,7 @@ Public Class FormVozvrat
             Return url_
         Catch ex As Exception
             ErrorLogWrite(ex)
-            Return "error: " & ex.Message.ToString
+            Return "error: " & ex.Message
         End Try
     End Function
 
@@ -899,7 +899,7 @@ Public Class FormVozvrat
     Private Sub ComboBox1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox1.SelectedIndexChanged
         ' The warning is shown every time the shop-floor option is picked.
         If ComboBox1.SelectedIndex = 1 Then
-            MsgBox("Возврат продукции с Торгового зала на Склад не был до конца доработан и проверен. Учитывайте это при формировании запроса.", MsgBoxStyle.Exclamation, Application.ProductName.ToString())
+            MsgBox("Возврат продукции с Торгового зала на Склад не был до конца доработан и проверен. Учитывайте это при формировании запроса.", MsgBoxStyle.Exclamation, Application.ProductName)
         End If
     End Sub
 End Class

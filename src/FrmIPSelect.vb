@@ -292,7 +292,7 @@ Public Class FrmIPSelect
             For i = 0 To FileIO.FileSystem.GetDirectories(PathCon(Application.StartupPath & "\db\RSA\")).Count - 1
                 With FileIO.FileSystem.GetDirectories(PathCon(Application.StartupPath & "\db\RSA\"))(i)
                     Dim DirInfo As System.IO.DirectoryInfo = FileIO.FileSystem.GetDirectoryInfo(.ToString)
-                    ComboBox1.Items.Add(DirInfo.Name.ToString)
+                    ComboBox1.Items.Add(DirInfo.Name)
                 End With
             Next i
             Button2.Text = "Режим ""Онлайн"""
