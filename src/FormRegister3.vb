@@ -1428,9 +1428,9 @@ Partial Public Class FormRegister3
         Application.DoEvents()
         Dim listMarksFormB As List(Of String) = GetListAllFormB()
         If listMarksFormB.Count <> 0 Then
-            ' The value is a Справка Б from column 7, whatever the variable name says. The head is
-            ' removed only in IsMarkRequestReceived, after a reply for it has been found.
-            Dim AlcoCode As String = listMarksFormB.Item(0).ToString
+            ' The value is a Справка Б from column 7. The head is removed only in
+            ' IsMarkRequestReceived, after a reply for it has been found.
+            Dim FormB As String = listMarksFormB.Item(0)
             If Not Timer10MinCalc.Enabled Then
                 ' WaitRestBCode_AUTOMATED.txt is written here and deleted only in
                 ' IsMarkRequestReceived. While it exists, no new query is sent.
@@ -1440,7 +1440,7 @@ Partial Public Class FormRegister3
                         ' Cleared before sending, so that a stop requested in
                         ' tmrAutoRequestMark_Tick keeps polling until this query is answered.
                         LastReplyIsReceived = False
-                        Dim ret = QueryRestBCode(LocalHost, AlcoCode)
+                        Dim ret = QueryRestBCode(LocalHost, FormB)
                         If ret = "" Or Mid(ret, 1, 5) = "error" Then
                             ' On error, the run is switched off and marked as answered, so
                             ' tmrAutoRequestMark_Tick can finish on its next tick.
