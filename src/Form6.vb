@@ -224,7 +224,7 @@ Public Class Form6
 
                 For i = 1 To CInt(StrCount)
 
-                    SetStatus("Загрузка накладных: " & i.ToString() & " из " & StrCount.ToString)
+                    SetStatus("Загрузка накладных: " & i.ToString() & " из " & StrCount)
 
                     '--- читаем название файла в массиве 
                     Dim str As String = ReadIni(Folder & "\" & "TTN_NumberList.ini", "TTNNumberList", i)
@@ -273,7 +273,7 @@ Public Class Form6
                             LVI.SubItems.Add(GetWayBill_Provider(FilePath))
                             ' The sum is shown with the current culture's currency symbol
                             ' appended.
-                            LVI.SubItems.Add(GetWayBill_Summ(FilePath) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol.ToString())
+                            LVI.SubItems.Add(GetWayBill_Summ(FilePath) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol)
 
                             ' The unload point is tried under wb, wb2, wb3 and wb4, and the first
                             ' non-empty value wins.
@@ -302,7 +302,7 @@ Public Class Form6
                             LVI.SubItems.Add(GetWayBill_Date(FilePath))
                             LVI.SubItems.Add(GetWayBill_ShippingDate(FilePath))
                             LVI.SubItems.Add(GetWayBill_Provider(FilePath))
-                            LVI.SubItems.Add(GetWayBill_Summ(FilePath) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol.ToString())
+                            LVI.SubItems.Add(GetWayBill_Summ(FilePath) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol)
 
                             Dim UnLoadPoint As String = GetAtrib_Single(FilePath, "wb:TRAN_UNLOADPOINT")
 
@@ -371,7 +371,7 @@ Public Class Form6
 
                 For i = 1 To CInt(StrCount)
 
-                    SetStatus("Cортировка позиций в файлах FormBRegInfo: " & i.ToString() & " из " & StrCount.ToString)
+                    SetStatus("Cортировка позиций в файлах FormBRegInfo: " & i.ToString() & " из " & StrCount)
 
                     '--- читаем название файла в массиве 
                     Dim str As String = ReadIni(Folder & "\" & "TTN_NumberList.ini", "TTNNumberList", i)
@@ -613,7 +613,7 @@ Public Class Form6
                         LVI.SubItems.Add(GetWayBill_Date(fileName))
                         LVI.SubItems.Add(GetWayBill_ShippingDate(fileName))
                         LVI.SubItems.Add(GetWayBill_Provider(fileName))
-                        LVI.SubItems.Add(GetWayBill_Summ(fileName) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol.ToString())
+                        LVI.SubItems.Add(GetWayBill_Summ(fileName) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol)
 
                         Dim UnLoadPoint As String = GetAtrib_Single(fileName, "wb:TRAN_UNLOADPOINT")
 

@@ -15,7 +15,7 @@ Public Class Form9
 
     Private Sub Form9_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
-            Me.Text = "Накладная " & GetWayBill_Name(LoadedTTNForAdvancedView) & " от " & GetWayBill_Provider(LoadedTTNForAdvancedView) & " (" & Date.Parse(GetWayBill_Date(LoadedTTNForAdvancedView)).ToLongDateString & ") на сумму " & GetWayBill_Summ(LoadedTTNForAdvancedView) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol.ToString()
+            Me.Text = "Накладная " & GetWayBill_Name(LoadedTTNForAdvancedView) & " от " & GetWayBill_Provider(LoadedTTNForAdvancedView) & " (" & Date.Parse(GetWayBill_Date(LoadedTTNForAdvancedView)).ToLongDateString & ") на сумму " & GetWayBill_Summ(LoadedTTNForAdvancedView) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol
 
             'Проверяем, если ТТН свёрнута
             Dim TransitFile As String = Microsoft.VisualBasic.Left(LoadedTTNForAdvancedView, LoadedTTNForAdvancedView.Length - 4) & "-TransitInfo.xml"
@@ -68,9 +68,9 @@ Public Class Form9
         'msg - сообщение
         Try
             If msg <> "" Then
-                Me.Text = "Накладная " & GetWayBill_Name(LoadedTTNForAdvancedView) & " от " & GetWayBill_Provider(LoadedTTNForAdvancedView) & " (" & Date.Parse(GetWayBill_Date(LoadedTTNForAdvancedView)).ToLongDateString & ") на сумму " & GetWayBill_Summ(LoadedTTNForAdvancedView) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol.ToString() + "  -  " + msg
+                Me.Text = "Накладная " & GetWayBill_Name(LoadedTTNForAdvancedView) & " от " & GetWayBill_Provider(LoadedTTNForAdvancedView) & " (" & Date.Parse(GetWayBill_Date(LoadedTTNForAdvancedView)).ToLongDateString & ") на сумму " & GetWayBill_Summ(LoadedTTNForAdvancedView) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol + "  -  " + msg
             Else
-                Me.Text = "Накладная " & GetWayBill_Name(LoadedTTNForAdvancedView) & " от " & GetWayBill_Provider(LoadedTTNForAdvancedView) & " (" & Date.Parse(GetWayBill_Date(LoadedTTNForAdvancedView)).ToLongDateString & ") на сумму " & GetWayBill_Summ(LoadedTTNForAdvancedView) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol.ToString()
+                Me.Text = "Накладная " & GetWayBill_Name(LoadedTTNForAdvancedView) & " от " & GetWayBill_Provider(LoadedTTNForAdvancedView) & " (" & Date.Parse(GetWayBill_Date(LoadedTTNForAdvancedView)).ToLongDateString & ") на сумму " & GetWayBill_Summ(LoadedTTNForAdvancedView) & " " & System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencySymbol
             End If
         Catch ex As Exception
             ErrorLogWrite(ex)

@@ -186,10 +186,10 @@ Public Class FrmIPSelect
         ElseIf Args.Count >= 2 Then
             ' "/setutmadr" is matched in any letter case, and the address that follows is
             ' lowercased before use.
-            If Args.Item(0).ToString.ToLower = "/setutmadr" Then
+            If Args.Item(0).ToLower = "/setutmadr" Then
                 If Not IsTEMP() Then
                     If FileIO.FileSystem.FileExists(Application.StartupPath & "\Updater.exe") Then Process.Start(Application.StartupPath & "\Updater.exe")
-                    LocalHost = Args.Item(1).ToString.ToLower
+                    LocalHost = Args.Item(1).ToLower
                     Try
                         Me.Text = "Проверка адреса..."
                         Dim webClient = New WebClient()
