@@ -483,7 +483,7 @@ Public Class Form6
                 Dim Folder As String = "db\Archived TTN"
 
                 ' The current row count is the next free index in WayBillListFileID.
-                Dim Folder_Count As Integer = Me.ListView1.Items.Count
+                Dim NextIndex As Integer = Me.ListView1.Items.Count
 
                 If FileIO.FileSystem.DirectoryExists(Folder) Then
                     If FileIO.FileSystem.DirectoryExists(TTN_FolderRSA) = False Then
@@ -560,10 +560,10 @@ Public Class Form6
                     ' example, number "A/12" gives "<date>-A12-<guid>". The GUID keeps names unique
                     ' when sanitized numbers collide.
                     Dim outputFile As String = GetDateTire() & "-" & ToAcceptedFileName(TTNPair.Number) & "-" & Guid.NewGuid().ToString()
-                    Dim FileList = outputFile & ".xml"
-                    Dim FileListFormFBRegInfo = outputFile & "-FormBRegInfo.xml"
+                    Dim WayBillFileName = outputFile & ".xml"
+                    Dim FormBRegInfoFileName = outputFile & "-FormBRegInfo.xml"
 
-                    Dim fileName = TTN_FolderRSA & FileList
+                    Dim fileName = TTN_FolderRSA & WayBillFileName
 
                     SetStatus(String.Format("Сохранение новой накладной {0}...", TTNPair.Number))
 
@@ -571,14 +571,14 @@ Public Class Form6
                     ' index is never updated for this number, and the number is not skipped on a later
                     ' tick.
                     TTNPair.TTN.XMLDoc.Save(fileName)
-                    TTNPair.Form2RegInfo.XMLDoc.Save(TTN_FolderRSA & FileListFormFBRegInfo)
+                    TTNPair.Form2RegInfo.XMLDoc.Save(TTN_FolderRSA & FormBRegInfoFileName)
 
                     ' The file name is stored without the folder; LoadTTNList prefixes the folder
                     ' again.
                     WriteIni(TTN_FolderRSA & "TTN_List.ini",
                              "TTNFileList",
                              TTNPair.Number,
-                             FileList)
+                             WayBillFileName)
 
                     '--- проверка на файл n записать в файл новый номер накладной
                     If IO.File.Exists(TTN_FolderRSA & "TTN_NumberList.ini") Then
@@ -598,12 +598,12 @@ Public Class Form6
                     SetStatus(String.Format("Загрузка накладной {0} в программу...", TTNPair.Number))
 
                     ' The array grows so that the new path sits at the same index as the row added
-                    ' below. Folder_Count started at the row count, so row index and array index stay
+                    ' below. NextIndex started at the row count, so row index and array index stay
                     ' aligned.
-                    ReDim Preserve WayBillListFileID(Folder_Count)
+                    ReDim Preserve WayBillListFileID(NextIndex)
 
-                    WayBillListFileID(Folder_Count) = TTN_FolderRSA & FileList
-                    Folder_Count += 1
+                    WayBillListFileID(NextIndex) = TTN_FolderRSA & WayBillFileName
+                    NextIndex += 1
 
                     With Me.ListView1
                         ' The number comes from the pair here, not from GetWayBill_Name as in
@@ -894,8 +894,8 @@ Public Class Form6
         Try
             ' An empty version string is taken to mean Excel is not installed.
             If GetExcelVersion() <> "" Then
-                Dim OpenFDialog As New SaveFileDialog
-                With OpenFDialog
+                Dim SaveDialog As New SaveFileDialog
+                With SaveDialog
                     .Filter = "Файл Excel (*.xlsx)|*.xlsx|Файл Excel (*.xls)|*.xls"
                     .Title = "Сохранить как файл Microsoft Excel "
                     .FileName = ToAcceptedFileName(Me.Text)
@@ -920,8 +920,8 @@ Public Class Form6
         Try
             ' Either suite is accepted for the ODS export.
             If GetLibreOfficeVersion() <> "" Or GetOpenOfficeVersion() <> "" Then
-                Dim OpenFDialog As New SaveFileDialog
-                With OpenFDialog
+                Dim SaveDialog As New SaveFileDialog
+                With SaveDialog
                     .Filter = "Файл OpenDocument Spreadsheet|*.ods"
                     .Title = "Сохранить как файл OpenOffice/LibreOffice "
                     .FileName = ToAcceptedFileName(Me.Text)
