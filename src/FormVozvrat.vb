@@ -195,15 +195,15 @@ Public Class FormVozvrat
 
                     ' Position fields are matched by local name, so their prefix does not matter;
                     ' a repeated field keeps the last value.
-                    For Each xmlPosAttribute As XmlNode In Position
-                        If xmlPosAttribute.LocalName = "Quantity" Then
-                            Quantity = xmlPosAttribute.InnerText
+                    For Each xmlPosField As XmlNode In Position
+                        If xmlPosField.LocalName = "Quantity" Then
+                            Quantity = xmlPosField.InnerText
                         End If
-                        If xmlPosAttribute.LocalName = "Price" Then
-                            ProductPrice = xmlPosAttribute.InnerText
+                        If xmlPosField.LocalName = "Price" Then
+                            ProductPrice = xmlPosField.InnerText
                         End If
-                        If xmlPosAttribute.LocalName = "InformA" Or xmlPosAttribute.LocalName = "InformF1" Or xmlPosAttribute.LocalName = "FARegId" Then
-                            For Each xmlPosA As XmlNode In xmlPosAttribute
+                        If xmlPosField.LocalName = "InformA" Or xmlPosField.LocalName = "InformF1" Or xmlPosField.LocalName = "FARegId" Then
+                            For Each xmlPosA As XmlNode In xmlPosField
                                 If xmlPosA.LocalName = "RegId" Or xmlPosA.LocalName = "InformF1" Then
                                     InformARegId = xmlPosA.InnerText
                                 End If
@@ -218,8 +218,8 @@ Public Class FormVozvrat
                                 End Try
                             Next
                         End If
-                        If xmlPosAttribute.LocalName = "InformB" Or xmlPosAttribute.LocalName = "InformF2" Then
-                            For Each xmlPosA As XmlNode In xmlPosAttribute
+                        If xmlPosField.LocalName = "InformB" Or xmlPosField.LocalName = "InformF2" Then
+                            For Each xmlPosA As XmlNode In xmlPosField
                                 If xmlPosA.LocalName = "InformBItem" Or xmlPosA.LocalName = "InformF2Item" Or xmlPosA.LocalName = "F2RegId" Then
                                     For Each xmlPos As XmlNode In xmlPosA
                                         If xmlPos.LocalName = "BRegId" Or xmlPos.LocalName = "F2RegId" Then
@@ -237,8 +237,8 @@ Public Class FormVozvrat
                                 End If
                             Next
                         End If
-                        If xmlPosAttribute.LocalName = "Product" Then
-                            For Each xmlProd As XmlNode In xmlPosAttribute
+                        If xmlPosField.LocalName = "Product" Then
+                            For Each xmlProd As XmlNode In xmlPosField
                                 If xmlProd.LocalName = "AlcCode" Then
                                     ProductAlcCode = xmlProd.InnerText
                                 End If
@@ -372,7 +372,7 @@ Public Class FormVozvrat
     Private Sub TmrAnswer_Tick(sender As Object, e As EventArgs) Handles TmrAnswer.Tick
         Dim oXML As New XmlDocument
         oXML.XmlResolver = Nothing
-        Dim repW3 As Boolean = False
+        Dim IsReply As Boolean = False
         Dim strA As String = ""
         Dim strInfo As String = ""
         Dim strStatus As String = ""
@@ -384,7 +384,7 @@ Public Class FormVozvrat
                 If oElm.Item(i).Attributes.Count = 1 Then
                     If oElm.Item(i).Attributes.Item(0).Name = "replyId" Then
                         If oElm.Item(i).Attributes.Item(0).Value = WaitAnswer_GUID Then
-                            repW3 = True
+                            IsReply = True
                             Dim oXML3 As New XmlDocument
                             If Get_XMLType(oElm.Item(i).InnerText) = "ns:Ticket" Then
                                 strInfo = GetAtrib_Single(oElm.Item(i).InnerText, "tc:Comments")
@@ -413,7 +413,7 @@ Public Class FormVozvrat
             Next
             ' Resets the form so a new request can be sent. Only the return marker file is
             ' deleted; WaitFrom.txt, written by a transfer, is left in place.
-            If repW3 Then
+            If IsReply Then
                 TmrAnswer.Stop()
                 TmrAnswer.Enabled = False
                 MsgBox(strA)
@@ -447,14 +447,14 @@ Public Class FormVozvrat
             ' with "error", which is tested by its first five characters.
             Select Case ComboBox1.SelectedIndex
                 Case 0
-                    Dim perem = 0
+                    Dim ReturnCount = 0
                     ' The test is on text: a row counts unless its cell is exactly "0" or
                     ' "0.0000".
                     For z As Integer = 0 To LV.Items.Count - 1
-                        If LV.Items.Item(z).SubItems(2).Text <> "0" And LV.Items.Item(z).SubItems(2).Text <> "0.0000" Then perem = perem + 1
+                        If LV.Items.Item(z).SubItems(2).Text <> "0" And LV.Items.Item(z).SubItems(2).Text <> "0.0000" Then ReturnCount = ReturnCount + 1
                     Next
-                    If perem <> 0 Then
-                        If MsgBox("ВЕРНУТЬ данные позиции поставщику?" & vbCrLf & vbCrLf & Label1.Text & vbCrLf & perem & " позиций.", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+                    If ReturnCount <> 0 Then
+                        If MsgBox("ВЕРНУТЬ данные позиции поставщику?" & vbCrLf & vbCrLf & Label1.Text & vbCrLf & ReturnCount & " позиций.", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
 
                             SetStatus("Обработка запроса...")
                             Dim sS As String = SendTTNFromVosvrat(LocalHost)
@@ -532,7 +532,7 @@ Public Class FormVozvrat
     ''' </summary>
     Public Function From2(url) As String
         Try
-            Dim content_ As String = ""
+            Dim TransferNumber As String = ""
             Dim xdoc As New XmlDocument
             Dim sFile As String = "templates\TransferFromShop.xml"
             Dim sFileOut As String = "request_files\TransferFromShop.xml"
@@ -550,21 +550,21 @@ Public Class FormVozvrat
                 If FileIO.FileSystem.FileExists(GlobalRSAFolder & "\TransferFrom.xml") Then
                     xdd.Load(GlobalRSAFolder & "\TransferFrom.xml")
                     For Each xmlElementn As XmlElement In xdd.GetElementsByTagName("TransferCount")
-                        content_ = CDbl(xmlElementn.FirstChild.Value) + 1
-                        xmlElementn.FirstChild.Value = content_
+                        TransferNumber = CDbl(xmlElementn.FirstChild.Value) + 1
+                        xmlElementn.FirstChild.Value = TransferNumber
                     Next
                     xdd.Save(GlobalRSAFolder & "\TransferFrom.xml")
-                    xmlElement.FirstChild.Value = content_
+                    xmlElement.FirstChild.Value = TransferNumber
                 Else
                     FileIO.FileSystem.WriteAllText(GlobalRSAFolder & "\TransferFrom.xml", "<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " standalone=" & Chr(34) & "yes" & Chr(34) & "?><TransferCount>0</TransferCount>", False)
 
                     xdd.Load(GlobalRSAFolder & "\TransferFrom.xml")
                     For Each xmlElementn As XmlElement In xdd.GetElementsByTagName("TransferCount")
-                        content_ = CDbl(xmlElementn.FirstChild.Value) + 1
-                        xmlElementn.FirstChild.Value = content_
+                        TransferNumber = CDbl(xmlElementn.FirstChild.Value) + 1
+                        xmlElementn.FirstChild.Value = TransferNumber
                     Next
                     xdd.Save(GlobalRSAFolder & "\TransferFrom.xml")
-                    xmlElement.FirstChild.Value = content_
+                    xmlElement.FirstChild.Value = TransferNumber
                 End If
             Next
             For Each xmlElement As XmlElement In xdoc.GetElementsByTagName("ns:TransferFromShop")
@@ -606,12 +606,12 @@ Public Class FormVozvrat
             Next
             ' Identity numbers the sent rows 1, 2, 3 with no gaps: if only rows 1 and 3 are sent,
             ' they get 1 and 2.
-            Dim clientid As Integer = 0
+            Dim SentRows As Integer = 0
             For i As Integer = 0 To LV.Items.Count - 1
                 If LV.Items.Item(i).SubItems(2).Text <> "0" And LV.Items.Item(i).SubItems(2).Text <> "0.0000" Then
                     Dim nodeClone As XmlNode = oXmlNd_Position.CloneNode(True)
                     For Each xmlElement As XmlElement In nodeClone
-                        If xmlElement.Name = "tfs:Identity" Then xmlElement.InnerText = clientid + 1
+                        If xmlElement.Name = "tfs:Identity" Then xmlElement.InnerText = SentRows + 1
                         ' Product code and form B reg ID come from list columns 7 and 9, not from
                         ' the waybill file.
                         If xmlElement.Name = "tfs:ProductCode" Then xmlElement.InnerText = LV.Items.Item(i).SubItems(7).Text
@@ -622,7 +622,7 @@ Public Class FormVozvrat
                         End If
                     Next
                     oXmlNd_Content.AppendChild(nodeClone)
-                    clientid = clientid + 1
+                    SentRows = SentRows + 1
                 End If
             Next
             If FileIO.FileSystem.FileExists(sFileOut) Then
@@ -640,8 +640,8 @@ Public Class FormVozvrat
             Dim RR As String = RequestUTM(url & "/opt/in/TransferFromShop", sFileOut)
             xmlR_.LoadXml(RR)
             Dim Elem As XmlNodeList = xmlR_.GetElementsByTagName("url")
-            For Each ELXData As XmlElement In Elem
-                url_ = ELXData.FirstChild.Value
+            For Each UrlElement As XmlElement In Elem
+                url_ = UrlElement.FirstChild.Value
             Next
             Return url_
         Catch ex As Exception
@@ -795,8 +795,8 @@ Public Class FormVozvrat
             Dim RR As String = RequestUTM(url & "/opt/in/WayBill_v4", sFileOut)
             xmlR_.LoadXml(RR)
             Dim Elem As XmlNodeList = xmlR_.GetElementsByTagName("url")
-            For Each ELXData As XmlElement In Elem
-                url_ = ELXData.FirstChild.Value
+            For Each UrlElement As XmlElement In Elem
+                url_ = UrlElement.FirstChild.Value
             Next
             Return url_
         Catch ex As Exception
@@ -825,13 +825,13 @@ Public Class FormVozvrat
                     If identityIsFinded Then Exit For
                     For Each formBPosition As XmlElement In formBContent
                         If identityIsFinded Then Exit For
-                        For Each formBPositron As XmlElement In formBPosition
-                            If identityIsFinded AndAlso formBPositron.LocalName = "InformF2RegId" Then
-                                newFormB = formBPositron.InnerText
+                        For Each formBPositionField As XmlElement In formBPosition
+                            If identityIsFinded AndAlso formBPositionField.LocalName = "InformF2RegId" Then
+                                newFormB = formBPositionField.InnerText
                                 Exit For
                             End If
-                            If formBPositron.LocalName = "Identity" Then
-                                If formBPositron.InnerText = identity Then
+                            If formBPositionField.LocalName = "Identity" Then
+                                If formBPositionField.InnerText = identity Then
                                     identityIsFinded = True
                                 End If
                             End If
