@@ -156,144 +156,111 @@ Public Class Form9
 
                         If attr.LocalName = "InformA" Or attr.LocalName = "InformF1" Or attr.LocalName = "FARegId" Then
 
-                            Try
-                                For Each attr1 As Xml.XmlNode In attr
-                                    If attr1.LocalName = "RegId" Or attr1.LocalName = "InformF1" Then
+                            For Each attr1 As Xml.XmlNode In attr
+                                If attr1.LocalName = "RegId" Or attr1.LocalName = "InformF1" Then
+                                    p_InformF1 = attr1.InnerText
+                                End If
+                                Try
+                                    If attr1.Value <> "" Then
                                         p_InformF1 = attr1.InnerText
                                     End If
-                                    Try
-                                        If attr1.Value <> "" Then
-                                            p_InformF1 = attr1.InnerText
-                                        End If
-                                    Catch ex As Exception
-                                        ErrorLogWrite(ex)
-                                    End Try
-                                Next
-                            Finally
-                            End Try
+                                Catch ex As Exception
+                                    ErrorLogWrite(ex)
+                                End Try
+                            Next
                         End If
 
                         If attr.LocalName = "InformB" Or attr.LocalName = "InformF2" Then
 
-                            Try
-                                For Each attr1 As Xml.XmlNode In attr
-                                    If attr1.LocalName = "InformBItem" Or attr1.LocalName = "InformF2Item" Or attr1.LocalName = "F2RegId" Then
+                            For Each attr1 As Xml.XmlNode In attr
+                                If attr1.LocalName = "InformBItem" Or attr1.LocalName = "InformF2Item" Or attr1.LocalName = "F2RegId" Then
+                                    For Each attr2 As Xml.XmlNode In attr1
+                                        If attr2.LocalName = "BRegId" Or attr2.LocalName = "F2RegId" Then
+                                            p_InformF2 = attr2.InnerText
+                                        End If
                                         Try
-                                            For Each attr2 As Xml.XmlNode In attr1
-                                                If attr2.LocalName = "BRegId" Or attr2.LocalName = "F2RegId" Then
-                                                    p_InformF2 = attr2.InnerText
-                                                End If
-                                                Try
-                                                    If attr2.Value <> "" Then
-                                                        p_InformF2 = attr2.InnerText
-                                                    End If
-                                                Catch ex As Exception
-                                                    ErrorLogWrite(ex)
-                                                End Try
-                                            Next
-                                        Finally
+                                            If attr2.Value <> "" Then
+                                                p_InformF2 = attr2.InnerText
+                                            End If
+                                        Catch ex As Exception
+                                            ErrorLogWrite(ex)
                                         End Try
-                                    End If
-                                Next
-                            Finally
-                            End Try
+                                    Next
+                                End If
+                            Next
                         End If
 
                         If attr.LocalName = "Product" Then
 
-                            Try
-                                For Each attr1 As Xml.XmlNode In attr
-                                    If attr1.LocalName = "AlcCode" Then
-                                        p_AlcCode = attr1.InnerText
-                                    End If
-                                    If attr1.LocalName = "FullName" Then
-                                        p_Name = attr1.InnerText
-                                    End If
-                                    If attr1.LocalName = "Capacity" Then
-                                        p_Capacity = attr1.InnerText
-                                    End If
-                                    If attr1.LocalName = "AlcVolume" Then
-                                        p_AlcVolume = attr1.InnerText
-                                    End If
-                                    If attr1.LocalName = "ProductVCode" Then
-                                        p_ProductVCode = attr1.InnerText
-                                    End If
-                                    If attr1.LocalName = "Producer" Then
-                                        Try
-                                            For Each attr2 As Xml.XmlElement In attr1
-                                                If attr2.LocalName = "UL" Or attr2.LocalName = "UL" Or attr2.LocalName = "FO" Or attr2.LocalName = "TS" Then
-                                                    Try
-                                                        For Each attr3 As Xml.XmlElement In attr2
-                                                            If attr3.LocalName = "ClientRegId" Then p_ClientRegId = attr3.InnerText
-                                                            If attr3.LocalName = "INN" Then p_INN = attr3.InnerText
-                                                            If attr3.LocalName = "KPP" Then p_KPP = attr3.InnerText
-                                                            If attr3.LocalName = "FullName" Then p_ProduserFullName = attr3.InnerText
-                                                            If attr3.LocalName = "ShortName" Then p_ProduserShortName = attr3.InnerText
-                                                            If attr3.LocalName = "address" Then
-                                                                Try
-                                                                    For Each attr4 As Xml.XmlElement In attr3
-                                                                        If attr4.LocalName = "Country" Then p_CountrySSTCode = attr4.InnerText
-                                                                        If attr4.LocalName = "RegionCode" Then p_RegionCode = attr4.InnerText
-                                                                        If attr4.LocalName = "description" Then p_description = attr4.InnerText
-                                                                    Next
-                                                                Finally
-                                                                End Try
-                                                            End If
-                                                        Next
-                                                    Finally
-                                                    End Try
+                            For Each attr1 As Xml.XmlNode In attr
+                                If attr1.LocalName = "AlcCode" Then
+                                    p_AlcCode = attr1.InnerText
+                                End If
+                                If attr1.LocalName = "FullName" Then
+                                    p_Name = attr1.InnerText
+                                End If
+                                If attr1.LocalName = "Capacity" Then
+                                    p_Capacity = attr1.InnerText
+                                End If
+                                If attr1.LocalName = "AlcVolume" Then
+                                    p_AlcVolume = attr1.InnerText
+                                End If
+                                If attr1.LocalName = "ProductVCode" Then
+                                    p_ProductVCode = attr1.InnerText
+                                End If
+                                If attr1.LocalName = "Producer" Then
+                                    For Each attr2 As Xml.XmlElement In attr1
+                                        If attr2.LocalName = "UL" Or attr2.LocalName = "UL" Or attr2.LocalName = "FO" Or attr2.LocalName = "TS" Then
+                                            For Each attr3 As Xml.XmlElement In attr2
+                                                If attr3.LocalName = "ClientRegId" Then p_ClientRegId = attr3.InnerText
+                                                If attr3.LocalName = "INN" Then p_INN = attr3.InnerText
+                                                If attr3.LocalName = "KPP" Then p_KPP = attr3.InnerText
+                                                If attr3.LocalName = "FullName" Then p_ProduserFullName = attr3.InnerText
+                                                If attr3.LocalName = "ShortName" Then p_ProduserShortName = attr3.InnerText
+                                                If attr3.LocalName = "address" Then
+                                                    For Each attr4 As Xml.XmlElement In attr3
+                                                        If attr4.LocalName = "Country" Then p_CountrySSTCode = attr4.InnerText
+                                                        If attr4.LocalName = "RegionCode" Then p_RegionCode = attr4.InnerText
+                                                        If attr4.LocalName = "description" Then p_description = attr4.InnerText
+                                                    Next
                                                 End If
                                             Next
-                                        Finally
-                                        End Try
+                                        End If
+                                    Next
 
-                                        Try
-                                            For Each attr2 As Xml.XmlElement In attr1
-                                                If attr2.LocalName = "ClientRegId" Then p_ClientRegId = attr2.InnerText
-                                                If attr2.LocalName = "INN" Then p_INN = attr2.InnerText
-                                                If attr2.LocalName = "KPP" Then p_KPP = attr2.InnerText
-                                                If attr2.LocalName = "FullName" Then p_ProduserFullName = attr2.InnerText
-                                                If attr2.LocalName = "ShortName" Then p_ProduserShortName = attr2.InnerText
-                                                If attr2.LocalName = "address" Then
-                                                    Try
-                                                        For Each attr3 As Xml.XmlElement In attr2
-                                                            If attr3.LocalName = "Country" Then p_CountrySSTCode = attr3.InnerText
-                                                            If attr3.LocalName = "RegionCode" Then p_RegionCode = attr3.InnerText
-                                                            If attr3.LocalName = "description" Then p_description = attr3.InnerText
-                                                        Next
-                                                    Finally
-                                                    End Try
-                                                End If
+                                    For Each attr2 As Xml.XmlElement In attr1
+                                        If attr2.LocalName = "ClientRegId" Then p_ClientRegId = attr2.InnerText
+                                        If attr2.LocalName = "INN" Then p_INN = attr2.InnerText
+                                        If attr2.LocalName = "KPP" Then p_KPP = attr2.InnerText
+                                        If attr2.LocalName = "FullName" Then p_ProduserFullName = attr2.InnerText
+                                        If attr2.LocalName = "ShortName" Then p_ProduserShortName = attr2.InnerText
+                                        If attr2.LocalName = "address" Then
+                                            For Each attr3 As Xml.XmlElement In attr2
+                                                If attr3.LocalName = "Country" Then p_CountrySSTCode = attr3.InnerText
+                                                If attr3.LocalName = "RegionCode" Then p_RegionCode = attr3.InnerText
+                                                If attr3.LocalName = "description" Then p_description = attr3.InnerText
                                             Next
-                                        Finally
-                                        End Try
-                                    End If
+                                        End If
+                                    Next
+                                End If
 
-                                    If attr1.LocalName = "Importer" Then
-                                        Try
-                                            For Each attr2 As Xml.XmlElement In attr1
-                                                If attr2.LocalName = "ClientRegId" Then p_ClientRegIdImporter = attr2.InnerText
-                                                If attr2.LocalName = "INN" Then p_INNImporter = attr2.InnerText
-                                                If attr2.LocalName = "KPP" Then p_KPPImporter = attr2.InnerText
-                                                If attr2.LocalName = "ShortName" Then p_ImporterShortName = attr2.InnerText
-                                                If attr2.LocalName = "FullName" Then p_ImporterFullName = attr2.InnerText
-                                                If attr2.LocalName = "address" Then
-                                                    Try
-                                                        For Each attr3 As Xml.XmlElement In attr2
-                                                            If attr3.LocalName = "Country" Then p_ImporterCountrySSTCode = attr3.InnerText
-                                                            If attr3.LocalName = "RegionCode" Then p_ImporterRegionCode = attr3.InnerText
-                                                            If attr3.LocalName = "description" Then p_Importeraddress = attr3.InnerText
-                                                        Next
-                                                    Finally
-                                                    End Try
-                                                End If
+                                If attr1.LocalName = "Importer" Then
+                                    For Each attr2 As Xml.XmlElement In attr1
+                                        If attr2.LocalName = "ClientRegId" Then p_ClientRegIdImporter = attr2.InnerText
+                                        If attr2.LocalName = "INN" Then p_INNImporter = attr2.InnerText
+                                        If attr2.LocalName = "KPP" Then p_KPPImporter = attr2.InnerText
+                                        If attr2.LocalName = "ShortName" Then p_ImporterShortName = attr2.InnerText
+                                        If attr2.LocalName = "FullName" Then p_ImporterFullName = attr2.InnerText
+                                        If attr2.LocalName = "address" Then
+                                            For Each attr3 As Xml.XmlElement In attr2
+                                                If attr3.LocalName = "Country" Then p_ImporterCountrySSTCode = attr3.InnerText
+                                                If attr3.LocalName = "RegionCode" Then p_ImporterRegionCode = attr3.InnerText
+                                                If attr3.LocalName = "description" Then p_Importeraddress = attr3.InnerText
                                             Next
-                                        Finally
-                                        End Try
-                                    End If
-                                Next
-                            Finally
-                            End Try
+                                        End If
+                                    Next
+                                End If
+                            Next
                         End If
                     Next
 
