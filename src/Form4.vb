@@ -135,10 +135,10 @@ Public Class Form4
                     Dim VersionWB As String = ""
                     Dim Description As String = ""
                     Dim FullName As String = ""
-                    Dim Get3 As XmlNodeList = NODE1.ChildNodes.Item(i).ChildNodes
+                    Dim ClientNodes As XmlNodeList = NODE1.ChildNodes.Item(i).ChildNodes
 
                     ' Deep
-                    For Each c As XmlNode In Get3
+                    For Each c As XmlNode In ClientNodes
 
                         If c.Name = "oref:State" Then
                             State = c.InnerText
@@ -232,29 +232,29 @@ Public Class Form4
                 If FileIO.FileSystem.FileExists("db\" & Module1.INN & "-cpp.xml") Then
                     Dim xmlDoc As New XmlDocument
                     xmlDoc.Load("db\" & Module1.INN & "-cpp.xml")
-                    Dim Nodes As XmlNodeList = docCPP.GetElementsByTagName("rc:Clients")
-                    Dim isAdset As Boolean = False
+                    Dim Clients As XmlNodeList = docCPP.GetElementsByTagName("rc:Clients")
+                    Dim isAddressSet As Boolean = False
 
-                    For Each node1_ As XmlNode In Nodes
-                        For Each element As XmlElement In node1_
-                            For Each element_ As XmlElement In element
-                                For Each element__ As XmlElement In element_
-                                    If element__.ChildNodes.Count <> 0 Then
+                    For Each NodeCli As XmlNode In Clients
+                        For Each NodeClientItem As XmlElement In NodeCli
+                            For Each NodeClient As XmlElement In NodeClientItem
+                                For Each NodeValidRSA As XmlElement In NodeClient
+                                    If NodeValidRSA.ChildNodes.Count <> 0 Then
                                         ' An entry with no children is skipped, because FirstChild
                                         ' would be Nothing.
-                                        If element__.FirstChild.InnerText = RSA Then
-                                            For Each element___ As XmlElement In element__
-                                                If element___.Name = "oref:address" Or element___.Name = "oref2:address" Then
-                                                    For Each element____ As XmlElement In element___
-                                                        If element____.Name = "oref:description" Or element____.Name = "oref2:description" Then
+                                        If NodeValidRSA.FirstChild.InnerText = RSA Then
+                                            For Each oref_address As XmlElement In NodeValidRSA
+                                                If oref_address.Name = "oref:address" Or oref_address.Name = "oref2:address" Then
+                                                    For Each oref_description As XmlElement In oref_address
+                                                        If oref_description.Name = "oref:description" Or oref_description.Name = "oref2:description" Then
 
-                                                            frmMenu.Label7.Text = element____.InnerText
+                                                            frmMenu.Label7.Text = oref_description.InnerText
 
                                                             Dim toolTip1 As New ToolTip()
                                                             toolTip1.SetToolTip(frmMenu.Label7, frmMenu.Label7.Text)
 
-                                                            isAdset = True
-                                                            ' This leaves only the description loop. isAdset
+                                                            isAddressSet = True
+                                                            ' This leaves only the description loop. isAddressSet
                                                             ' stays True, which turns off the deeper search
                                                             ' below for every later entry.
                                                             Exit For
@@ -266,14 +266,14 @@ Public Class Form4
                                     End If
                                     ' If the match was not found at this depth, the search goes
                                     ' one level deeper.
-                                    If isAdset = False Then
-                                        For Each element___ As XmlElement In element__
-                                            If element___.FirstChild.InnerText = RSA Then
-                                                For Each element____ As XmlElement In element___
-                                                    If element____.Name = "oref:address" Or element____.Name = "oref2:address" Then
-                                                        For Each element_____ As XmlElement In element____
-                                                            If element_____.Name = "oref:description" Or element_____.Name = "oref2:description" Then
-                                                                frmMenu.Label7.Text = element_____.InnerText
+                                    If isAddressSet = False Then
+                                        For Each NodeOref As XmlElement In NodeValidRSA
+                                            If NodeOref.FirstChild.InnerText = RSA Then
+                                                For Each oref_address As XmlElement In NodeOref
+                                                    If oref_address.Name = "oref:address" Or oref_address.Name = "oref2:address" Then
+                                                        For Each oref_description As XmlElement In oref_address
+                                                            If oref_description.Name = "oref:description" Or oref_description.Name = "oref2:description" Then
+                                                                frmMenu.Label7.Text = oref_description.InnerText
 
                                                                 Dim toolTip1 As New ToolTip()
                                                                 toolTip1.SetToolTip(frmMenu.Label7, frmMenu.Label7.Text)
