@@ -1307,18 +1307,18 @@ Partial Public Class FormRegister3
     End Sub
 
     Private Function GetListEmptyMarks() As Dictionary(Of Integer, String)
-        Dim Emt_Mks As New Dictionary(Of Integer, String)
+        Dim EmptyMarks As New Dictionary(Of Integer, String)
         Dim listLength As Integer = LV.Items.Count
         Dim cntryfor As Integer = 0
         For z = 0 To listLength - 1
             Dim obj As System.Windows.Forms.ListViewItem.ListViewSubItemCollection = LV.Items(z).SubItems
             If obj(9).Text = "" And IsLowAlcoProduction(obj(8).Text) = False Then
-                Emt_Mks.Add(obj(0).Text, obj(7).Text)
+                EmptyMarks.Add(obj(0).Text, obj(7).Text)
                 cntryfor = cntryfor + 1
             End If
         Next
 
-        Return Emt_Mks
+        Return EmptyMarks
     End Function
 
     Private Function GetListAllFormB() As List(Of String)
