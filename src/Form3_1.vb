@@ -114,19 +114,21 @@ Public Class Form3_1
             Form1.Text = LV.Items(CurrentRow).SubItems(1).Text
             Form1.TextBox1.Text = LV.Items(CurrentRow).SubItems(4).Text
 
-            ' Column 6 sets the unit in the quantity dialog: decalitres for "Unpacked", pieces for
-            ' "Packed". Any other value leaves the dialog as it was last set.
-            If LV.Items(CurrentRow).SubItems(6).Text = "Unpacked" Then
+            ' The packing type sets the unit in the quantity dialog: decalitres for "Unpacked", pieces
+            ' for "Packed". Any other value leaves the dialog as it was last set. It is column 7 in the
+            ' priced layout of a sales report and column 6 in the plain one.
+            Dim PackingType As String = LV.Items(CurrentRow).SubItems(If(LV.Columns(5).Text = "Цена за единицу", 7, 6)).Text
+            If PackingType = "Unpacked" Then
                 Form1.ComboBox1.Visible = True
                 Form1.Measure = "декалитры"
             End If
-            If LV.Items(CurrentRow).SubItems(6).Text = "Packed" Then
+            If PackingType = "Packed" Then
                 Form1.ComboBox1.Visible = False
                 Form1.Measure = "шт"
             End If
             Form1.ShowDialog()
             ' Unpacked quantities are stored exactly as typed. All others get the ".0000" suffix.
-            If LV.Items(CurrentRow).SubItems(6).Text <> "Unpacked" Then
+            If PackingType <> "Unpacked" Then
                 For i As Integer = 1 To Form1.TextBox1.Text.Length
                     If Mid(Form1.TextBox1.Text, i, 5) = ".0000" Then
                         LV.Items(CurrentRow).SubItems(4).Text = Form1.TextBox1.Text

@@ -2,6 +2,8 @@ Public Class ReportImportTests
     <Fact>
     Public Sub ASalesReportFillsTheShopWriteOffFromTheXls()
         Using utm As New TestUtm()
+            ' The report's vodka row stands for loose goods here.
+            utm.Egais.Products("0000000000011111111").UnitType = "Unpacked"
             utm.SaveReply(Module1.Ostatki_reg2(Module1.LocalHost), "db\" & Module1.RSA & "-ost_reg2.xml")
             Dim f3 As New Form3()
             TestUtm.Call(f3, "LoadOst")
@@ -27,13 +29,19 @@ Public Class ReportImportTests
 
             ' The priced act reads a quantity with a decimal point and writes the sum with one.
             rows(0).SubItems(4).Text = "3.0000"
+            ' A loose row's double click offers decalitres and keeps the quantity as typed.
+            Dim writeOff = ЕГАИС.My.MyProject.Forms.Form3_1
+            Assert.Equal("декалитры", RegisterTests.TypeQuantity(writeOff, rows(1), "1,5"))
+            Assert.Equal("1,5", rows(1).SubItems(4).Text)
             rows(0).Checked = True
+            rows(1).Checked = True
             Dim reply As String
             Using New Dialogs()
-                reply = ЕГАИС.My.MyProject.Forms.Form3_1.ActWriteOfShopWithPrice(Module1.LocalHost)
+                reply = writeOff.ActWriteOfShopWithPrice(Module1.LocalHost)
             End Using
             Assert.Equal("Accepted", TestUtm.Text(utm.Replies(reply).Single(), "tc:Conclusion"))
             Assert.Contains(">255<", File.ReadAllText(Module1.PathCon("request_files\ActWriteOfShopv2_SumSale.xml")))
+            Assert.Equal(4.5D, utm.Egais.Register2("0000000000011111111"))
         End Using
     End Sub
 End Class
